@@ -1,0 +1,80 @@
+Partial Class FormSettings
+    Inherits Form
+
+    Private tabGen As TabPage
+    Private lblUILang As Label
+    Private cboUILang As ComboBox
+    Private btnApplyLang As Button
+    Private chkMinimizeToTray As CheckBox
+    Private chkAutoStartWindows As CheckBox
+    Private tabs As TabControl
+    Private chkStartInTrayWindows As CheckBox
+    Private chkStartInTrayManual As CheckBox
+    Private tabBg As TabPage
+    Private tabAcc As TabPage
+    Private tabExp As TabPage
+    Private tabAudio As TabPage
+    Private lblFile As Label
+    Private txtFile As TextBox
+    Private btnSfoglia As Button
+    Private chkRememberBgPath As CheckBox
+    Private chkLoop As CheckBox
+    Private chkDuckingIncludeLoopback As CheckBox
+    Private lblOffset As Label
+    Private numOffset As NumericUpDown
+    Private lblVol As Label
+    Private numVol As NumericUpDown
+    Private chkDucking As CheckBox
+    Private lblSoglia As Label
+    Private numSoglia As NumericUpDown
+    Private lblAtt As Label
+    Private numAtt As NumericUpDown
+    Private lblAtk As Label
+    Private numAtk As NumericUpDown
+    Private lblRel As Label
+    Private numRel As NumericUpDown
+    Private grpStartup As GroupBox
+    Private chkEnableSounds As CheckBox
+    Private chkHotkeyErrors As CheckBox
+    Private lblHotkeyListNote As Label
+    Private grpDuringRec As GroupBox
+    Private chkSuspendDuringRec As CheckBox
+    Private grpVerb As GroupBox
+    Private lblVerb As Label
+    Private cboVerb As ComboBox
+    Private grpAfter As GroupBox
+    Private chkOpenFolder As CheckBox
+    Private chkPlayChime As CheckBox
+    Private grpNaming As GroupBox
+    Private lblPreview As Label
+    Private txtPreview As TextBox
+    Private grpFade As GroupBox
+    Private chkFadeIn As CheckBox
+    Private lblFadeIn As Label
+    Private numFadeIn As NumericUpDown
+    Private chkFadeOut As CheckBox
+    Private lblFadeOut As Label
+    Private numFadeOut As NumericUpDown
+    Private chkSoftStopFade As CheckBox
+    Private grpMonitor As GroupBox
+    Private chkIncludeLoop As CheckBox
+    Private chkAutostart As CheckBox
+    Private btnStartPreview As Button
+    Private chkAutoMuteMic As CheckBox
+    Private lblMonOut As Label
+    Private cboMonOut As ComboBox
+    Private lblPreviewLatency As Label
+    Private sldPreviewLatency As TrackBar
+    Private lblLatencyValue As Label
+    Private btnTestLatency As Button
+    Private btnApplyLatency As Button
+
+    ''' <summary> TreeView associata al pannello tastiera </summary>
+    Private lvShortcuts As TreeView
+    Private btnEditShortcut As Button
+    Private btnResetShortcut As Button
+    Private btnResetAllShortcuts As Button
+    Private chkEnableGlobalShortcuts As CheckBox
+    Private btnChiudi As Button
+
+End Class
