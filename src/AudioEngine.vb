@@ -3289,7 +3289,7 @@ Public Class AudioEngine
     ''' <summary>
     ''' Costruisce un provider per il background file, sempre a 48k float stereo, applicando:
     ''' - Offset e ripetizione (My.Settings)
-    ''' - Volume BG (BgVolumePercent)
+    ''' - Volume BG (RecBgGainPercent)
     ''' - Ducking dinamico esterno (controlSource) - opzionale
     ''' - Tronca alla lunghezza passata (totalSamples)
     ''' 
@@ -3304,7 +3304,7 @@ Public Class AudioEngine
         End If
 
         ' The BG volume is capped at 100%, giving a linear 0..1.
-        Dim bgVol As Single = Math.Max(0.0F, Math.Min(1.0F, My.Settings.BgVolumePercent / 100.0F))
+        Dim bgVol As Single = Math.Max(0.0F, Math.Min(1.0F, My.Settings.RecBgGainPercent / 100.0F))
         Dim [loop] As Boolean = My.Settings.BgLoop
         Dim offsetMs As Integer = Math.Max(0, My.Settings.BgOffsetMs)
         Dim bgFormat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)

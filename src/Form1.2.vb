@@ -184,8 +184,8 @@ Partial Public Class Form1
         menuBtn.ContextMenuStrip = cmsMain
 
         ' AddHandler menu
-        AddHandler menuBtn.Click, AddressOf MenuBtn_Click
-        AddHandler cmsMain.Opening, AddressOf CmsMain_Opening
+        AddHandler menuBtn.Click, AddressOf ShowMainMenu
+        AddHandler cmsMain.Opening, AddressOf PlayOpenMenuSound
         AddHandler menuBtn.KeyDown, Sub(s, e)
                                         ' Shift+F10 and the Applications key are the standard
                                         ' Windows keys for a context menu. Selecting the first
@@ -197,16 +197,16 @@ Partial Public Class Form1
                                             e.Handled = True
                                         End If
                                     End Sub
-        AddHandler miPrefs.Click, AddressOf MiPrefs_Click
-        AddHandler miChannelStrip.Click, AddressOf MiChannelStrip_Click
-        AddHandler miAutoRecording.Click, AddressOf MiAutoRecording_Click
-        AddHandler miScheduler.Click, AddressOf MiScheduler_Click
-        AddHandler miCheckUpdates.Click, AddressOf MiCheckUpdates_Click
-        AddHandler miHelp.Click, AddressOf MiHelp_Click
-        AddHandler miDonate.Click, AddressOf MiDonate_Click
-        AddHandler miContact.Click, AddressOf MiContact_Click
-        AddHandler miAbout.Click, AddressOf MiAbout_Click
-        AddHandler miExit.Click, AddressOf MiExit_Click
+        AddHandler miPrefs.Click, AddressOf MenuOpenSettings
+        AddHandler miChannelStrip.Click, AddressOf MenuOpenChannelStrip
+        AddHandler miAutoRecording.Click, AddressOf MenuOpenAutoRecording
+        AddHandler miScheduler.Click, AddressOf MenuOpenScheduler
+        AddHandler miCheckUpdates.Click, AddressOf MenuCheckForUpdates
+        AddHandler miHelp.Click, AddressOf MenuOpenManual
+        AddHandler miDonate.Click, AddressOf MenuOpenDonatePage
+        AddHandler miContact.Click, AddressOf MenuOpenContactForm
+        AddHandler miAbout.Click, AddressOf MenuShowAbout
+        AddHandler miExit.Click, AddressOf MenuExitApp
         Me.Controls.Add(menuBtn)
 
         ' Each Tag holds a localization key, matching the key used with Localization.T where one
@@ -251,9 +251,9 @@ Partial Public Class Form1
             .AutoSize = True,
             .AccessibleName = Localization.T("Acc_MuteBg")
         }
-        AddHandler chkMuteMic.CheckedChanged, AddressOf ChkMuteMic_CheckedChanged
-        AddHandler chkMuteLoop.CheckedChanged, AddressOf ChkMuteLoop_CheckedChanged
-        AddHandler chkMuteBg.CheckedChanged, AddressOf ChkMuteBg_CheckedChanged
+        AddHandler chkMuteMic.CheckedChanged, AddressOf ChkMuteMic_Changed
+        AddHandler chkMuteLoop.CheckedChanged, AddressOf ChkMuteLoop_Changed
+        AddHandler chkMuteBg.CheckedChanged, AddressOf ChkMuteBg_Changed
 
         grpRecGain.Tag = "Grp_RecGain"
         lblRecMicGain.Tag = "Lbl_RecMicGain"
@@ -288,9 +288,9 @@ Partial Public Class Form1
         AddHandler cboOut.SelectedIndexChanged, AddressOf CboOut_SelectedIndexChanged
         AddHandler cboBitrate.SelectedIndexChanged, AddressOf cboBitrate_SelectedIndexChanged
         AddHandler optUnito.CheckedChanged, AddressOf OptMode_CheckedChanged
-        AddHandler numRecMicGain.ValueChanged, AddressOf NumRecMicGain_ValueChanged
-        AddHandler numRecLoopGain.ValueChanged, AddressOf NumRecLoopGain_ValueChanged
-        AddHandler numRecBgGain.ValueChanged, AddressOf NumRecBgGain_ValueChanged
+        AddHandler numRecMicGain.ValueChanged, AddressOf NumRecMicGain_Changed
+        AddHandler numRecLoopGain.ValueChanged, AddressOf NumRecLoopGain_Changed
+        AddHandler numRecBgGain.ValueChanged, AddressOf NumRecBgGain_Changed
 
         ' Live preview subscription
         AddHandler FxLiveBus.PreviewGainsChanged,
@@ -386,7 +386,7 @@ Partial Public Class Form1
                     ' Settings are reloaded after the dialog closes. Auto-start happens only when
                     ' the mode is not Disabled and the start behaviour is Automatic.
                     config.LoadFromSettings()
-                    If config.CurrentMode <> AutoRecordingMode.Disabled AndAlso config.StartBehaviorMode = AutoRecordingConfiguration.StartBehavior.Automatic Then
+                    If config.CurrentMode <> AutoRecordingConfiguration.Mode.Disabled AndAlso config.StartBehaviorMode = AutoRecordingConfiguration.StartBehavior.Automatic Then
                         Logger.Info("Modalità automatica attivata, avvio immediato", "AutoRec")
 
                         ' Immediate start needs both a microphone and an output device selected.
@@ -394,10 +394,9 @@ Partial Public Class Form1
                         ' screen-reader users.
                         If cboMic.SelectedItem IsNot Nothing AndAlso cboOut.SelectedItem IsNot Nothing Then
                             SafeSpeak(Localization.T("Say_AutoModeActivated"))
-                            ' StartRecording runs on a pool thread, not the UI thread. This Try
-                            ' only covers queuing it, so an exception thrown inside StartRecording
-                            ' is not caught or logged here.
-                            ThreadPool.QueueUserWorkItem(Sub() StartRecording())
+                            ' AutoStartRecordingDelayed waits on a pool thread, not the UI thread,
+                            ' and then starts the recording through BtnAvvia_Click.
+                            ThreadPool.QueueUserWorkItem(Sub() AutoStartRecordingDelayed())
                         Else
                             MessageBox.Show(Me, Localization.T("FormAutoRec_MsgNeedDevices"), Localization.T("App_Title"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
                             SafeSpeak(Localization.T("FormAutoRec_MsgNeedDevices"))

@@ -487,7 +487,7 @@ Partial Public Class Form1
                         If btnStop Is Nothing OrElse Not btnStop.IsHandleCreated Then Return
 
                         ' NON fermare se è esattamente il minuto successivo (es. 11:00 quando scade alle 11:00)
-                        If btnStop.Enabled AndAlso DateTime.Now.Minute <> schedule.Minutes + 1 Then
+                        If btnStop.Enabled AndAlso DateTime.Now.Minute <> schedule.DurationMinutes + 1 Then
                             BtnStop_Click(btnStop, EventArgs.Empty)
                         End If
 

@@ -534,7 +534,7 @@ Partial Public Class Form1
                 My.Settings.Save()
 
                 ' throttle scrittura
-                AddHandler txtCartella.Validated, Sub(s, a) fj()
+                AddHandler txtCartella.Validated, Sub(s, a) SaveFolderIfValid()
             End If
         End Using
 
@@ -576,7 +576,7 @@ Partial Public Class Form1
 
             ' --- Parametri formato/modalità/bitrate
             Dim formatToken As String = ExtractFormatToken(cboFormato.SelectedItem.ToString())
-            Dim saveModeEnum As SaveMode = If(optUnito.Checked, SaveMode.Sommato, SaveMode.Separati)
+            Dim saveModeEnum As SaveMode = If(optUnito.Checked, SaveMode.Merged, SaveMode.Separate)
             ' The bitrate is 0 when the combo is disabled or empty. A non-numeric item throws in
             ' Integer.Parse, and the general Catch reports it.
             Dim bitrateKbps As Integer = If(cboBitrate.Enabled AndAlso cboBitrate.SelectedItem IsNot Nothing,

@@ -143,6 +143,11 @@ Partial Public Class Form1
 		End Try
 	End Function
 
+	' Testo localizzato (usato senza prefisso in Form1.7.vb)
+	Private Shared Function T(key As String, ParamArray args() As Object) As String
+		Return Localization.T(key, args)
+	End Function
+
 	' Sintesi vocale con screen reader
 	Private Sub SafeSpeak(text As String)
 		' The text is stored even when the screen reader is off. Speech runs on a pool thread so
@@ -150,7 +155,7 @@ Partial Public Class Form1
 		lastAnnounce = text
 		If My.Settings.UseSR Then
 			Try
-				ThreadPool.QueueUserWorkItem(Sub() ScreenReaderManager.Speak(text))
+				ThreadPool.QueueUserWorkItem(Sub() sr.SayString(text))
 			Catch
 			End Try
 		End If
@@ -305,8 +310,6 @@ Partial Public Class Form1
 	Private chkMuteMic As System.Windows.Forms.CheckBox
 	Private chkMuteLoop As System.Windows.Forms.CheckBox
 	Private chkMuteBg As System.Windows.Forms.CheckBox
-	Private prevOutIndex As Integer
-	Private prevBitrateIndex As Integer
 	Private formatsList As String()
 
 	Private Sub PopolaFormati()

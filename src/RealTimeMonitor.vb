@@ -794,9 +794,8 @@ Public Class RealTimeMonitor
             End If
 
             bgVolume = New VolumeSampleProvider(bgFloat)
-            ' The starting gain comes from BgVolumePercent, while SetBgMute and
-            ' RefreshGainsFromSettings use RecBgGainPercent.
-            bgVolume.Volume = Math.Max(0.0F, Math.Min(2.0F, My.Settings.BgVolumePercent / 100.0F))
+            ' The starting gain comes from RecBgGainPercent, as in SetBgMute and RefreshGainsFromSettings.
+            bgVolume.Volume = Math.Max(0.0F, Math.Min(2.0F, My.Settings.RecBgGainPercent / 100.0F))
 
             ' Attiva il background nel mixer
             ActivateBackgroundInMixer()

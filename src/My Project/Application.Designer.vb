@@ -1,0 +1,24 @@
+'------------------------------------------------------------------------------
+' Application framework: Form1 è la finestra principale.
+'------------------------------------------------------------------------------
+Option Strict On
+Option Explicit On
+
+Namespace My
+
+    Partial Friend Class MyApplication
+
+        Public Sub New()
+            MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+            Me.IsSingleInstance = False
+            Me.EnableVisualStyles = True
+            Me.SaveMySettingsOnExit = True
+            Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+        End Sub
+
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.MiriLor.Form1
+        End Sub
+    End Class
+
+End Namespace
