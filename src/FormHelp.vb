@@ -102,6 +102,9 @@ Public Class FormHelp
             .Tag = "Help_Content"
         }
         Controls.Add(txtContent)
+        ' Docking runs from the last control added to the first, so the Fill box goes to the
+        ' front to fill only what the list and the search bar leave.
+        txtContent.BringToFront()
 
         btnClose = New Button With {
             .Text = Localization.T("Help_CloseButton"),
