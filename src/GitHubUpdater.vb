@@ -14,7 +14,8 @@ Public Class GitHubUpdater
 
     Private ReadOnly Property LatestReleaseUrl As String
         Get
-            Return $"https://api.github.com/repos/{GITHUB_USER}/{GITHUB_REPO}/releases/latest"
+            ' The setting's default is GitHub's address for GITHUB_USER/GITHUB_REPO.
+            Return My.Settings.LatestReleaseUrl
         End Get
     End Property
 

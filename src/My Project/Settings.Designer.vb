@@ -846,6 +846,16 @@ Namespace My
             End Set
         End Property
 
+        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("https://api.github.com/repos/example-dev/MiriLor/releases/latest")>
+        Public Property LatestReleaseUrl() As String
+            Get
+                Return CType(Me("LatestReleaseUrl"), String)
+            End Get
+            Set
+                Me("LatestReleaseUrl") = Value
+            End Set
+        End Property
+
         <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("Mono")>
         Public Property MicInputMode() As String
             Get
