@@ -15,7 +15,7 @@ Public Class Logger
             _minLevel = minLevel
             If _writer IsNot Nothing Then Return
             Try
-                _writer = New StreamWriter(Path.Combine(Application.StartupPath, "MiriLor.log"), True) With {.AutoFlush = True}
+                _writer = New StreamWriter(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MiriLor.log"), True) With {.AutoFlush = True}
             Catch
                 ' Senza file di log l'applicazione continua
             End Try
