@@ -139,8 +139,9 @@ Partial Public Class FormScheduler
             ClearForm()
         End If
 
-        ' The edit panel is sized to the whole form, so showing it covers the list.
+        ' The edit panel is sized to the whole form, so showing it on top covers the list.
         pnlEdit.Visible = True
+        pnlEdit.BringToFront()
         txtName.Focus()
     End Sub
 
@@ -583,13 +584,11 @@ Partial Public Class FormScheduler
 
         Dim filteredSchedules As New List(Of ScheduleItem)
 
-        ' Only enabled entries are listed, and of those only weekly ones or one-time ones that
-        ' have not run yet.
+        ' Enabled and disabled entries are listed, so a disabled one can be enabled again; of
+        ' those only weekly ones or one-time ones that have not run yet.
         For Each schedule In schedules
-            If schedule.IsEnabled Then
-                If schedule.IsRecurring OrElse Not schedule.HasBeenExecuted Then
-                    filteredSchedules.Add(schedule)
-                End If
+            If schedule.IsRecurring OrElse Not schedule.HasBeenExecuted Then
+                filteredSchedules.Add(schedule)
             End If
         Next
 
