@@ -207,7 +207,8 @@ Partial Public Class Form1
 
                 ' PRIMA: Gestione avviso 5 minuti
                 If isRecordingUI AndAlso Not isAutomaticRecording AndAlso secondsToExecution >= 290 AndAlso secondsToExecution <= 310 Then
-                    SafeSpeak(Localization.T("Schedule_EarlyWarning", s.Name))
+                    ' Detto una volta per esecuzione, non a ogni tick del timer
+                    If lastTriggeredSchedules.Add(executionKey) Then SafeSpeak(Localization.T("Schedule_EarlyWarning", s.Name))
                     ' DOPO: Gestione avvio programmato (2 secondi tolleranza)
                 ElseIf secondsToExecution >= -2 AndAlso secondsToExecution <= 0 AndAlso
                    Not lastTriggeredRecurring.Contains(executionKey) AndAlso

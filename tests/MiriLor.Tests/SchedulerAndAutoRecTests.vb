@@ -317,6 +317,10 @@ Public Class SchedulerAndAutoRecTests
             Assert.True(engine.IsRecording)
             Run(form, "CheckSchedules", Nothing, EventArgs.Empty)
             Assert.Equal(Localization.T("Schedule_EarlyWarning", "Soon"), Field(form, "lastAnnounce"))
+            ' The next tick, still inside the warning window, does not say it again.
+            SetField(form, "lastAnnounce", Nothing)
+            Run(form, "CheckSchedules", Nothing, EventArgs.Empty)
+            Assert.Null(Field(form, "lastAnnounce"))
             Click(form, "BtnStop_Click")
             Assert.True(Pump(Function() Not CBool(Field(form, "isRecordingUI")), 10000))
             schedules.Remove(soon)
