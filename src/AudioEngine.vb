@@ -547,7 +547,6 @@ Public Class AudioEngine
             loopCapture.StartRecording()
 
             onLog?.Invoke($"Cattura avviata. Temporanei in: {tempDir}")
-            onSpeak?.Invoke(Localization.T("Say_RecStarted"))
 
             ' Aggiorna manifest con sample rates e salva
             If currentManifest IsNot Nothing Then

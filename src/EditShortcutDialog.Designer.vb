@@ -50,8 +50,7 @@ Partial Class EditShortcutDialog
         btnOK = New Button With {
             .Text = Localization.T("Common_OK"),
             .Location = New Point(135, 130),
-            .Size = New Size(75, 23),
-            .DialogResult = DialogResult.OK
+            .Size = New Size(75, 23)
         }
 
         btnCancel = New Button With {

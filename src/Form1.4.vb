@@ -203,9 +203,12 @@ Partial Public Class Form1
 
             If shouldStartInTray Then
                 ' A tray start skips the announcement in this block.
-                Me.WindowState = FormWindowState.Minimized
                 Me.ShowInTaskbar = False
+                Me.WindowState = FormWindowState.Minimized
                 Me.Visible = False
+                ' Load runs while the form is being shown, which undoes Visible = False: the
+                ' hide is queued until the form is up.
+                Me.BeginInvoke(New MethodInvoker(AddressOf Me.Hide))
             Else
                 ' Se NON parte in tray, annuncia "Programma pronto" normalmente
                 If (My.Settings.AnnounceStartup = True) Then
@@ -297,14 +300,8 @@ Partial Public Class Form1
             ' Taken again after the validator so the snapshot includes any settings it
             ' repaired.
             SalvaStatoAttualeComePrecedente()
-            If (My.Settings.AnnounceStartup = True) Then
-                SafeSpeak(Localization.T("Say_Ready"))
-            End If
 
             CheckForRecoverySessions()
-            If (My.Settings.AnnounceStartup = True) Then
-                SafeSpeak(Localization.T("Say_Ready"))
-            End If
 
         Catch ex As Exception
             ' The error is shown, but EndInit still runs, and the multi-mic, tray and

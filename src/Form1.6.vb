@@ -408,7 +408,6 @@ Partial Public Class Form1
         End If
         btnPausa.Text = If(isPaused, Localization.T("Btn_Resume"), Localization.T("Btn_Pausa"))
         btnStop.Text = If(isPaused, Localization.T("Btn_StopWhilePaused"), Localization.T("Btn_Stop"))
-        SafeSpeak(If(isPaused, Localization.T("Say_Pause"), Localization.T("Say_Resume")))
     End Sub
     ' === GESTIONE CHIUSURA FINESTRA PER IMPEDIRE EXIT DURANTE REGISTRAZIONE ===
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
@@ -441,6 +440,8 @@ Partial Public Class Form1
         If engine IsNot Nothing AndAlso engine.IsRecording Then
             If MessageBox.Show(Me, Localization.T("Msg_RecInProgressExit"), Localization.T("App_Title"),
                                MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No Then
+                ' The exit was refused, so a later close goes back to the tray again.
+                isExitingFromTray = False
                 e.Cancel = True
                 Exit Sub
             End If

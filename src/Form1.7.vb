@@ -147,17 +147,8 @@ Partial Public Class Form1
     ''' Chiude l'applicazione
     ''' </summary>
     Private Sub ExitApplication()
-        ' Pulisci la tray icon
-        Try
-            ' Hiding the icon before Dispose removes it from the tray at once instead of leaving
-            ' it until the mouse passes over it.
-            If notifyIcon IsNot Nothing Then
-                notifyIcon.Visible = False
-                notifyIcon.Dispose()
-            End If
-        Catch
-            ' Ignora errori nella pulizia
-        End Try
+        ' The tray icon is removed by Form1_FormClosing once the close goes through, so it stays
+        ' when the user keeps a running recording.
 
         ' Imposta il flag per permettere la chiusura
         isExitingFromTray = True
@@ -250,7 +241,6 @@ Partial Public Class Form1
                     If chkMuteMic IsNot Nothing Then chkMuteMic.Checked = nv
                     My.Settings.MuteMicDefault = nv
                     My.Settings.Save()
-                    SafeSpeak(If(nv, T("Say_MicMuted"), T("Say_MicUnmuted")))
                 End If
                 Return True
 
@@ -261,16 +251,15 @@ Partial Public Class Form1
                     If chkMuteLoop IsNot Nothing Then chkMuteLoop.Checked = nv
                     My.Settings.MuteLoopDefault = nv
                     My.Settings.Save()
-                    SafeSpeak(If(nv, T("Say_LoopMuted"), T("Say_LoopUnmuted")))
                 End If
                 Return True
 
             Case "MuteBg"
-                ' Unlike mic and loop, this only flips the checkbox and announces the new state;
-                ' it calls neither the engine nor My.Settings here.
+                ' Unlike mic and loop, this only flips the checkbox; it calls neither the engine
+                ' nor My.Settings here. The checkbox's CheckedChanged handler does that and
+                ' announces the new state, as it does for mic and loop.
                 If chkMuteBg IsNot Nothing Then
                     chkMuteBg.Checked = Not chkMuteBg.Checked
-                    SafeSpeak(If(chkMuteBg.Checked, T("Say_BgMuted"), T("Say_BgUnmuted")))
                 End If
                 Return True
 

@@ -69,7 +69,6 @@ Partial Public Class Form1
         Dim idx As Integer = Math.Max(0, cboFormato.SelectedIndex)
         Dim nextIdx As Integer = (idx + 1) Mod cboFormato.Items.Count
         cboFormato.SelectedIndex = nextIdx
-        SafeSpeak(Localization.T("Say_Format", cboFormato.SelectedItem.ToString()))
     End Sub
 
     ' Reload Devices
