@@ -48,8 +48,10 @@ Partial Public Class Form1
             grpSalvataggio.Controls.Add(optSeparato)
         End If
 
-        ' This flips only optUnito. The announcement below is based on optUnito alone.
+        ' This flips optUnito, and optSeparato is set to the opposite: unchecking a radio button
+        ' does not check its sibling. The announcement below is based on optUnito alone.
         optUnito.Checked = Not optUnito.Checked
+        optSeparato.Checked = Not optUnito.Checked
 
         SafeSpeak(If(optUnito.Checked, Localization.T("Say_ModeMerged"), Localization.T("Say_ModeSeparate")))
     End Sub
