@@ -189,8 +189,10 @@ Public Class ShellTests
             If Not handled Then notHandled.Add(s.ActionId)
         Next
         Assert.Empty(notHandled)
-        ' ToggleAnnouncements above turned the voice off.
+        ' ToggleAnnouncements above turned the voice off; a preview that started is stopped.
         settings.UseSR = True
+        Dim monitor = Field(Of RealTimeMonitor)(form, "rtMon")
+        If monitor IsNot Nothing AndAlso monitor.IsActive Then Press(form, Keys.Control Or Keys.U)
         Pump(500)
         Assert.True(Field(Of CheckBox)(form, "chkMuteMic").Checked)
         Assert.Equal(1, SpokenCount("Say_MicMuted"))
@@ -218,6 +220,13 @@ Public Class ShellTests
                 Assert.InRange(reader.TotalTime.TotalSeconds, 1.0, 10.0)
             End Using
         Next
+
+        Assert.True(Press(form, Keys.Control Or Keys.T))
+        Pump(1000)
+        Assert.True(Field(Of Boolean)(form, "isTestUI"))
+        Assert.True(Press(form, Keys.Control Or Keys.T))
+        Pump(12000, Function() Not Field(Of Boolean)(form, "isTestUI"))
+        Assert.False(Field(Of Boolean)(form, "isTestUI"))
 
         Assert.True(Press(form, Keys.Control Or Keys.Q))
         Pump(300)
@@ -649,8 +658,9 @@ Public Class ShellTests
         Return file
     End Function
 
+    ''' <summary>Recording session folders of this process (the engine names them after its id).</summary>
     Private Shared Function Sessions() As HashSet(Of String)
-        Return New HashSet(Of String)(Directory.GetDirectories(Path.GetTempPath(), "MiriLor_*"))
+        Return New HashSet(Of String)(Directory.GetDirectories(Path.GetTempPath(), "MiriLor_*_" & Process.GetCurrentProcess().Id))
     End Function
 
     Private Sub ClearSpeech()
