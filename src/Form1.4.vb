@@ -202,7 +202,9 @@ Partial Public Class Form1
             End If
 
             If shouldStartInTray Then
-                ' A tray start skips the announcement in this block.
+                ' A tray start skips the announcement in this block. ShowInTaskbar recreates the
+                ' window, so it comes before the minimize: a window recreated minimized never
+                ' reports being mapped under Mono, and Load waits for it.
                 Me.ShowInTaskbar = False
                 Me.WindowState = FormWindowState.Minimized
                 Me.Visible = False
