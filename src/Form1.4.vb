@@ -202,10 +202,15 @@ Partial Public Class Form1
             End If
 
             If shouldStartInTray Then
-                ' A tray start skips the announcement in this block.
-                Me.WindowState = FormWindowState.Minimized
+                ' A tray start skips the announcement in this block. ShowInTaskbar recreates the
+                ' window, so it comes before the minimize: a window recreated minimized never
+                ' reports being mapped under Mono, and Load waits for it.
                 Me.ShowInTaskbar = False
+                Me.WindowState = FormWindowState.Minimized
                 Me.Visible = False
+                ' Load runs while the form is being shown, which undoes Visible = False: the
+                ' hide is queued until the form is up.
+                Me.BeginInvoke(New MethodInvoker(AddressOf Me.Hide))
             Else
                 ' Se NON parte in tray, annuncia "Programma pronto" normalmente
                 If (My.Settings.AnnounceStartup = True) Then
@@ -297,14 +302,8 @@ Partial Public Class Form1
             ' Taken again after the validator so the snapshot includes any settings it
             ' repaired.
             SalvaStatoAttualeComePrecedente()
-            If (My.Settings.AnnounceStartup = True) Then
-                SafeSpeak(Localization.T("Say_Ready"))
-            End If
 
             CheckForRecoverySessions()
-            If (My.Settings.AnnounceStartup = True) Then
-                SafeSpeak(Localization.T("Say_Ready"))
-            End If
 
         Catch ex As Exception
             ' The error is shown, but EndInit still runs, and the multi-mic, tray and
