@@ -1,6 +1,6 @@
 ' Stand-in for NAudio's Media Foundation classes (mfplat.dll is Windows only). The reader
-' decodes WAV through NAudio.Core's WaveFileReader and MP3 through the NLayer package; the
-' resampler converts with NAudio.Core's sample providers.
+' decodes WAV (plain or WAVE_FORMAT_EXTENSIBLE) through NAudio.Core's WaveFileReader and MP3
+' through the NLayer package; the resampler converts with NAudio.Core's sample providers.
 Imports NAudio.Wave.SampleProviders
 
 Namespace NAudio.MediaFoundation
@@ -31,6 +31,13 @@ Namespace NAudio.Wave
             Else
                 _wav = New WaveFileReader(file)
                 _format = _wav.WaveFormat
+                ' WAVE_FORMAT_EXTENSIBLE (24/32-bit or multichannel files): the same samples under
+                ' the plain PCM or IEEE float tag named by the first bytes of its SubFormat GUID.
+                If _format.Encoding = WaveFormatEncoding.Extensible Then
+                    Dim subFormat = BitConverter.ToInt16(DirectCast(_format, WaveFormatExtraData).ExtraData, 6)
+                    _format = If(subFormat = 3, WaveFormat.CreateIeeeFloatWaveFormat(_format.SampleRate, _format.Channels),
+                                 New WaveFormat(_format.SampleRate, _format.BitsPerSample, _format.Channels))
+                End If
             End If
         End Sub
 

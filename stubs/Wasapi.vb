@@ -79,7 +79,7 @@ Namespace NAudio.Wave
         ''' <summary>Reads a WAV file whole as 48 kHz stereo float; empty when no file is named.</summary>
         Friend Shared Function LoadSource(path As String) As Single()
             If String.IsNullOrEmpty(path) Then Return New Single() {}
-            Using reader As New WaveFileReader(path)
+            Using reader As New MediaFoundationReader(path)
                 Dim source As ISampleProvider = reader.ToSampleProvider()
                 If source.WaveFormat.SampleRate <> 48000 Then source = New WdlResamplingSampleProvider(source, 48000)
                 If source.WaveFormat.Channels = 1 Then source = New MonoToStereoSampleProvider(source)
