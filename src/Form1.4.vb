@@ -549,6 +549,11 @@ Partial Public Class Form1
                 ' Applica gain al motore per compatibilità
                 engine.SetRecordingGains(session.RecMicGainPercent, session.RecLoopGainPercent)
 
+                ' The export names the files from the engine's start time and reads its mic input
+                ' mode, so both are handed on from the session, like the extra mic paths below.
+                engine.GetType().GetField("recordingStartTime", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).SetValue(engine, session.StartTime)
+                engine.GetType().GetField("micInputMode", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).SetValue(engine, session.MicInputMode)
+
                 ' ===== STEP 5: RIPRISTINA MICROFONI AGGIUNTIVI =====
                 If session.AdditionalMicConfigs IsNot Nothing AndAlso session.AdditionalMicConfigs.Count > 0 Then
                     Logger.Info($"Recovery: ripristino {session.AdditionalMicConfigs.Count} microfoni aggiuntivi con compensazione latenza", "Recovery")
