@@ -39,6 +39,8 @@ Partial Public Class Form1
 
             engine.StopRecording(
     AddressOf HandleEngineLog,
+    Sub()
+    End Sub,
     Sub()                               ' OnFullyStopped
         Try
             ' This callback can run off the UI thread, so only the timer is handled here. All
@@ -70,8 +72,6 @@ Partial Public Class Form1
             End If
         Catch
         End Try
-    End Sub,
-    Sub()
     End Sub,
             Sub(percent As Integer) ' OnExportProgress
                 ' VOID: Mantenuto senza aggiornamenti UI per progresso barra
