@@ -302,10 +302,12 @@ Public Class RecordingTests
         Console.SetOut(TextWriter.Synchronized(said))
         Try
             Using form = NewMainWindow()
-                Dim engine = Field(Of AudioEngine)(form, "engine")
                 Dim speak = DirectCast(GetType(Form1).GetMethod("SafeSpeak", BindingFlags.NonPublic Or BindingFlags.Instance).CreateDelegate(GetType(Action(Of String)), form), Action(Of String))
+                Field(Of ComboBox)(form, "cboFormato").Items.Add("WAV")
+                Field(Of ComboBox)(form, "cboFormato").SelectedIndex = 0
+                Field(Of TextBox)(form, "txtCartella").Text = outDir
                 NoDialogsWhile(form, Sub()
-                                         Start(engine, "WAV", SaveMode.Merged, speak)
+                                         Call0(form, "BtnAvvia_Click", Field(Of Button)(form, "btnAvvia"), EventArgs.Empty)
                                          Thread.Sleep(400)
                                          Call0(form, "TogglePauseUI")
                                          Call0(form, "TogglePauseUI")
