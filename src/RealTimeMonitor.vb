@@ -1040,12 +1040,12 @@ Public Class RealTimeMonitor
                 ch = 1
             End If
             If ch = 1 Then
-                sp = New MonoToStereoSampleProvider(sp)
+                sp = New NAudio.Wave.SampleProviders.MonoToStereoSampleProvider(sp)
                 ch = 2
             End If
         Else
             If ch = 1 Then
-                sp = New MonoToStereoSampleProvider(sp)
+                sp = New NAudio.Wave.SampleProviders.MonoToStereoSampleProvider(sp)
                 ch = 2
             ElseIf ch > 2 Then
                 Dim muxList = New List(Of ISampleProvider) From {sp}
