@@ -1,7 +1,8 @@
 ' Stand-in for NAudio's WASAPI capture and playback (Windows only). A capture delivers 48 kHz
 ' stereo IEEE float at real-time pace, in buffers of its latency, from the WAV file named by its
 ' endpoint's environment variable (looped; silence when unset). WasapiOut pulls its provider at
-' real-time pace and, when STANDIN_SPEAKERS_WAV is set, writes what it played to that file.
+' real-time pace, once per 10 ms device period as shared-mode WASAPI does (never more than its
+' latency), and, when STANDIN_SPEAKERS_WAV is set, writes what it played to that file.
 Imports System.Collections.Generic
 Imports System.Diagnostics
 Imports System.Threading
@@ -167,7 +168,7 @@ Namespace NAudio.Wave
             Try
                 If Not String.IsNullOrEmpty(outPath) Then writer = New WaveFileWriter(outPath, format)
                 While Not _stopRequested
-                    Thread.Sleep(_latencyMs)
+                    Thread.Sleep(Math.Min(_latencyMs, 10))
                     Dim frames = CInt(CLng(clock.Elapsed.TotalSeconds * format.SampleRate) - framesPlayed)
                     framesPlayed += frames
                     If _PlaybackState <> PlaybackState.Playing OrElse frames <= 0 Then Continue While
