@@ -1,8 +1,9 @@
 ' Stand-in for NAudio's WASAPI capture and playback (Windows only). A capture delivers 48 kHz
-' stereo IEEE float at real-time pace, in buffers of its latency, from the WAV file named by its
-' endpoint's environment variable (looped; silence when unset). WasapiOut pulls its provider at
-' real-time pace, once per 10 ms device period as shared-mode WASAPI does (never more than its
-' latency), and, when STANDIN_SPEAKERS_WAV is set, writes what it played to that file.
+' stereo IEEE float at real-time pace, every half of its latency as NAudio's capture thread
+' reads, from the WAV file named by its endpoint's environment variable (looped; silence when
+' unset). WasapiOut pulls its provider at real-time pace, once per 10 ms device period as
+' shared-mode WASAPI does (never more than its latency), and, when STANDIN_SPEAKERS_WAV is set,
+' writes what it played to that file.
 Imports System.Collections.Generic
 Imports System.Diagnostics
 Imports System.Threading
@@ -50,7 +51,7 @@ Namespace NAudio.Wave
             Dim failure As Exception = Nothing
             Try
                 While Not _stopRequested
-                    Thread.Sleep(_bufferMs)
+                    Thread.Sleep(Math.Max(1, _bufferMs \ 2))
                     Dim frames = CInt(CLng(clock.Elapsed.TotalSeconds * 48000) - framesSent)
                     If frames <= 0 Then Continue While
                     Dim buffer(frames * 8 - 1) As Byte
