@@ -51,6 +51,7 @@ Public Class MonitorAndSettingsTests
         S.MicInputMode = "Mono"
         S.EnableLoopbackInMonitor = True
         S.BgFilePath = Tone("bg.wav", 3, 880)
+        S.BgOffsetMs = 500
         Environment.SetEnvironmentVariable("STANDIN_MIC1_WAV", Tone("mic.wav", 3, 440))
         Environment.SetEnvironmentVariable("STANDIN_MIC2_WAV", Tone("mic2.wav", 3, 1000))
         Environment.SetEnvironmentVariable("STANDIN_LOOPBACK_WAV", Tone("system.wav", 3, 660))
@@ -64,6 +65,8 @@ Public Class MonitorAndSettingsTests
         For Each hz In {440, 1000, 660, 880}
             AssertLevel(speakers, 0, hz, 0.6, 1.4, atLeast:=0.05)
         Next
+        ' The background starts after its offset.
+        AssertLevel(speakers, 0, 880, 0.0, 0.4, below:=0.03)
     End Sub
 
     <Fact>
