@@ -41,19 +41,19 @@ Public Class HelpAndUpdateTests
 
             ' Enter in the search box: title hits first, then text hits; F3 / Shift+F3 walk them.
             search.Text = "sottofondo"
-            Call_(help, "TxtSearch_KeyDown", search, New KeyEventArgs(Keys.Enter))
+            Run(help, "TxtSearch_KeyDown", search, New KeyEventArgs(Keys.Enter))
             Assert.Equal("Musica di sottofondo", list.SelectedItem.ToString())
             Assert.Contains("Ctrl+B", content.Text)
-            Call_(help, "FormHelp_KeyDown", help, New KeyEventArgs(Keys.F3))
+            Run(help, "FormHelp_KeyDown", help, New KeyEventArgs(Keys.F3))
             Assert.Equal("Formati e modalità di salvataggio", list.SelectedItem.ToString())
-            Call_(help, "FormHelp_KeyDown", help, New KeyEventArgs(Keys.F3 Or Keys.Shift))
+            Run(help, "FormHelp_KeyDown", help, New KeyEventArgs(Keys.F3 Or Keys.Shift))
             Assert.Equal("Musica di sottofondo", list.SelectedItem.ToString())
 
             search.Text = "recupera"
-            Call_(help, "BtnSearch_Click", Nothing, EventArgs.Empty)
+            Run(help, "BtnSearch_Click", Nothing, EventArgs.Empty)
             Assert.Equal("Recupero dopo un arresto", list.SelectedItem.ToString())
 
-            Call_(help, "FormHelp_KeyDown", help, New KeyEventArgs(Keys.Escape))
+            Run(help, "FormHelp_KeyDown", help, New KeyEventArgs(Keys.Escape))
             Assert.False(help.Visible)
         End Using
     End Sub
@@ -67,9 +67,9 @@ Public Class HelpAndUpdateTests
             Dim list = Field(Of ListBox)(help, "lstTopics")
             list.SelectedIndex = 3
             Field(Of TextBox)(help, "txtSearch").Text = "zzqqxx"
-            Dim said = AnsweringDialogs(Sub() Call_(help, "BtnSearch_Click", Nothing, EventArgs.Empty))
+            Dim said = AnsweringDialogs(Sub() Run(help, "BtnSearch_Click", Nothing, EventArgs.Empty))
             Assert.Equal({Localization.T("Help_NoResults")}, said.ToArray())
-            Call_(help, "FormHelp_KeyDown", help, New KeyEventArgs(Keys.F3))
+            Run(help, "FormHelp_KeyDown", help, New KeyEventArgs(Keys.F3))
             Assert.Equal(3, list.SelectedIndex)
         End Using
     End Sub
@@ -116,8 +116,8 @@ Public Class HelpAndUpdateTests
                 "9;A;c.txt;Same id again",
                 "x;c;c.txt;Order not a number"), Encoding.UTF8)
             Using help As New FormHelp()
-                Call_(help, "LoadIndex", Path.Combine(dir, "index.hidx"))
-                Call_(help, "PopulateTopicsList")
+                Run(help, "LoadIndex", Path.Combine(dir, "index.hidx"))
+                Run(help, "PopulateTopicsList")
                 Dim list = Field(Of ListBox)(help, "lstTopics")
                 Assert.Equal({"Order not a number", "First", "Second"},
                              list.Items.Cast(Of Object).Select(Function(x) x.ToString()).ToArray())
@@ -146,7 +146,7 @@ Public Class HelpAndUpdateTests
                         shown.Add(Field(Of Label)(f, "lblTitle").Text)
                         shown.Add(Field(Of Label)(f, "lblInfo").Text)
                         shown.Add(Field(Of TextBox)(f, "txtReleaseNotes").Text)
-                        Call_(f, "BtnYes_Click", Nothing, EventArgs.Empty)
+                        Run(f, "BtnYes_Click", Nothing, EventArgs.Empty)
                         Return True
                     End Function)
 
@@ -190,7 +190,7 @@ Public Class HelpAndUpdateTests
     <Fact>
     Public Sub VersionsCompareNumericallyPartByPart()
         Dim updater As New GitHubUpdater()
-        Dim newer = Function(remote As String, current As String) CBool(Call_(updater, "IsNewerVersion", remote, current))
+        Dim newer = Function(remote As String, current As String) CBool(Run(updater, "IsNewerVersion", remote, current))
         Assert.True(newer("1.10.0", "1.9.9"))
         Assert.True(newer("1.6", "1.5.6"))
         Assert.True(newer("1.5.6.1", "1.5.6"))
@@ -202,7 +202,7 @@ Public Class HelpAndUpdateTests
     <Fact>
     Public Sub ReleaseJsonGivesVersionWithoutVDateAndSizeAndNeedsZipAsset()
         Dim updater As New GitHubUpdater()
-        Dim info = Call_(updater, "ParseGitHubRelease", ReleaseJson("v2.0.1", "notes", "2025-12-31T23:00:00Z", "http://x/r.zip", 2048))
+        Dim info = Run(updater, "ParseGitHubRelease", ReleaseJson("v2.0.1", "notes", "2025-12-31T23:00:00Z", "http://x/r.zip", 2048))
         Dim prop = Function(name As String) info.GetType().GetProperty(name).GetValue(info)
         Assert.Equal("2.0.1", prop("Version"))
         Assert.Equal(New Date(2025, 12, 31).ToString("dd/MM/yyyy"), prop("PublishedDate"))
@@ -210,7 +210,7 @@ Public Class HelpAndUpdateTests
         Assert.Equal("http://x/r.zip", prop("DownloadUrl"))
 
         Dim noZip = "{""tag_name"":""v9.0"",""body"":"""",""published_at"":""2025-01-01T00:00:00Z"",""assets"":[{""name"":""setup.exe"",""browser_download_url"":""http://x/setup.exe"",""size"":1}]}"
-        Assert.Null(Call_(updater, "ParseGitHubRelease", noZip))
+        Assert.Null(Run(updater, "ParseGitHubRelease", noZip))
     End Sub
 
     ' ---------------------------------------------------------------- helpers
@@ -263,14 +263,6 @@ Public Class HelpAndUpdateTests
             work()
         End Using
         Return said
-    End Function
-
-    Private Shared Function Field(Of T)(target As Object, name As String) As T
-        Return DirectCast(target.GetType().GetField(name, Flags).GetValue(target), T)
-    End Function
-
-    Private Shared Function Call_(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(name, Flags).Invoke(target, args)
     End Function
 
     Private Shared Function FreePort() As Integer

@@ -126,7 +126,7 @@ Public Class MonitorAndSettingsTests
             Field(Of CheckBox)(f, "chkAutoStartWindows").Checked = False
             Assert.False(File.Exists(launcher))
             Field(Of TextBox)(f, "txtFile").Text = bg
-            Invoke(f, "SavePath", f, EventArgs.Empty)
+            Run(f, "SavePath", f, EventArgs.Empty)
             Field(Of CheckBox)(f, "chkLoop").Checked = True
             Field(Of NumericUpDown)(f, "numOffset").Value = 2500
             Field(Of NumericUpDown)(f, "numVol").Value = 40
@@ -143,9 +143,9 @@ Public Class MonitorAndSettingsTests
             outs.SelectedIndex = -1 : outs.SelectedIndex = 0
             Field(Of TrackBar)(f, "sldPreviewLatency").Value = 30
             AnswerNextDialog()
-            Invoke(f, "BtnApplyLatency_Click", f, EventArgs.Empty)
+            Run(f, "BtnApplyLatency_Click", f, EventArgs.Empty)
             AnswerNextDialog()
-            Invoke(f, "BtnTestLatency_Click", f, EventArgs.Empty)
+            Run(f, "BtnTestLatency_Click", f, EventArgs.Empty)
             ' The stand-in output plays at the first latency probed, 20 ms.
             Assert.Equal(3, Field(Of TrackBar)(f, "sldPreviewLatency").Value)
             Field(Of CheckBox)(f, "chkEnableGlobalShortcuts").Checked = False
@@ -183,18 +183,18 @@ Public Class MonitorAndSettingsTests
             Dim preview = Field(Of TextBox)(f, "txtPreview")
             Dim remove = Sub(i As Integer)
                              list.SelectedIndex = i
-                             Invoke(f, "BtnRemove_Click", f, EventArgs.Empty)
+                             Run(f, "BtnRemove_Click", f, EventArgs.Empty)
                          End Sub
             Dim addAfter = Sub(i As Integer, id As String)
                                list.SelectedIndex = i
                                Dim node = Field(Of TreeView)(f, "tvCategories").Nodes.Cast(Of TreeNode)().SelectMany(Function(c) c.Nodes.Cast(Of TreeNode)()).First(Function(n) DirectCast(n.Tag, FileNamingToken).Id = id)
-                               Invoke(f, "TvCategories_NodeMouseClick", f, New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0))
+                               Run(f, "TvCategories_NodeMouseClick", f, New TreeNodeMouseClickEventArgs(node, MouseButtons.Left, 1, 0, 0))
                            End Sub
 
             ' Default: name _ date _ time. Remove one, then Reset brings it back.
             Assert.Equal(5, list.Items.Count)
             remove(4)
-            Invoke(f, "BtnReset_Click", f, EventArgs.Empty)
+            Run(f, "BtnReset_Click", f, EventArgs.Empty)
             Assert.Equal(5, list.Items.Count)
 
             ' name - date _ mode, the mode moved up and back down, the name typed by the user.
@@ -203,16 +203,16 @@ Public Class MonitorAndSettingsTests
             remove(1)
             addAfter(0, "separator_dash")
             list.SelectedIndex = 4
-            Invoke(f, "BtnMoveUp_Click", f, EventArgs.Empty)
+            Run(f, "BtnMoveUp_Click", f, EventArgs.Empty)
             Assert.Equal(3, list.SelectedIndex)
-            Invoke(f, "BtnMoveDown_Click", f, EventArgs.Empty)
+            Run(f, "BtnMoveDown_Click", f, EventArgs.Empty)
             list.SelectedIndex = 0
             AnswerNextDialog("Intervista/Rossi ")
-            Invoke(f, "BtnEditCustom_Click", f, EventArgs.Empty)
+            Run(f, "BtnEditCustom_Click", f, EventArgs.Empty)
 
             Dim expected = "Intervista_Rossi-" & Date.Now.ToString("yyyyMMdd") & "_" & Localization.T("FileNaming_Mode_Merged")
             Assert.Equal(expected & ".wav", preview.Text)
-            Invoke(f, "BtnOK_Click", f, EventArgs.Empty)
+            Run(f, "BtnOK_Click", f, EventArgs.Empty)
 
             Assert.Equal("custom_name|separator_dash|date_numeric|separator_underscore|mode", S.FileNamingPattern)
             Assert.Equal("custom_name:Intervista_Rossi", S.FileNamingCustomValues)
@@ -224,7 +224,7 @@ Public Class MonitorAndSettingsTests
     Public Sub InputModeChosenInMainWindowReachesPreviewAndExport()
         Environment.SetEnvironmentVariable("STANDIN_MIC1_WAV", Tone("mic.wav", 3, 440, 1320))
         Using main As New Form1()
-            Invoke(main, "PopulateInputModeCombo")
+            Run(main, "PopulateInputModeCombo")
             Dim mode = Field(Of ComboBox)(main, "cboInputMode")
 
             mode.SelectedIndex = 1
@@ -265,7 +265,7 @@ Public Class MonitorAndSettingsTests
         Buffer.BlockCopy(samples, 0, bytes, 0, bytes.Length)
         source.AddSamples(bytes, 0, bytes.Length)
 
-        Dim normalized = DirectCast(Invoke(New RealTimeMonitor(), "NormalizeToFloat48kStereo", source, "Stereo"), ISampleProvider)
+        Dim normalized = DirectCast(Run(New RealTimeMonitor(), "NormalizeToFloat48kStereo", source, "Stereo"), ISampleProvider)
 
         Assert.Equal(2, normalized.WaveFormat.Channels)
         Assert.Equal(48000, normalized.WaveFormat.SampleRate)
@@ -381,13 +381,5 @@ Public Class MonitorAndSettingsTests
                            End Sub
         t.Start()
     End Sub
-
-    Private Shared Function Field(Of T)(owner As Object, name As String) As T
-        Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
-    End Function
-
-    Private Shared Function Invoke(owner As Object, name As String, ParamArray args() As Object) As Object
-        Return owner.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(owner, args)
-    End Function
 
 End Class

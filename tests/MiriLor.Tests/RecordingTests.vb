@@ -133,7 +133,7 @@ Public Class RecordingTests
                                      Thread.Sleep(500)
                                      Field(Of CheckBox)(form, "chkMuteMic").Checked = True
                                      Thread.Sleep(500)
-                                     Call0(form, "ExecuteShortcutAction", "MuteMic")
+                                     Run(form, "ExecuteShortcutAction", "MuteMic")
                                      Field(Of NumericUpDown)(form, "numRecLoopGain").Value = 50
                                      Thread.Sleep(500)
                                      StopAndWait(engine)
@@ -273,9 +273,9 @@ Public Class RecordingTests
             Dim offered = RecoveryManager.FindOrphanedSessions().Where(Function(o) ids.Contains(o.SessionId)).OrderBy(Function(o) ids.IndexOf(o.SessionId)).ToList()
             Assert.Equal(2, offered.Count)
             Using form = NewMainWindow()
-                Dim dialogs = CloseDialogsWhile(form, Sub() Call0(form, "PerformRecovery", offered(0)))
+                Dim dialogs = CloseDialogsWhile(form, Sub() Run(form, "PerformRecovery", offered(0)))
                 Assert.Single(dialogs) ' the success message
-                Call0(form, "DeleteRecoverySession", offered(1))
+                Run(form, "DeleteRecoverySession", offered(1))
             End Using
 
             ' Named by the default pattern from the session's start time; Mono input mode kept.
@@ -307,12 +307,12 @@ Public Class RecordingTests
                 Field(Of ComboBox)(form, "cboFormato").SelectedIndex = 0
                 Field(Of TextBox)(form, "txtCartella").Text = outDir
                 NoDialogsWhile(form, Sub()
-                                         Call0(form, "BtnAvvia_Click", Field(Of Button)(form, "btnAvvia"), EventArgs.Empty)
+                                         Run(form, "BtnAvvia_Click", Field(Of Button)(form, "btnAvvia"), EventArgs.Empty)
                                          Thread.Sleep(400)
-                                         Call0(form, "TogglePauseUI")
-                                         Call0(form, "TogglePauseUI")
+                                         Run(form, "TogglePauseUI")
+                                         Run(form, "TogglePauseUI")
                                          Thread.Sleep(400)
-                                         Call0(form, "BtnStop_Click", Nothing, EventArgs.Empty)
+                                         Run(form, "BtnStop_Click", Nothing, EventArgs.Empty)
                                          Dim keys = {"Say_RecStarted", "Say_Pause", "Say_Resume", "Say_RecStoppedProcessing", "Say_ExportDone"}
                                          Assert.True(PumpUntil(Function() keys.All(Function(k) said.ToString().Contains("[speech] " & Localization.T(k))), 10), said.ToString())
                                          S.UseSR = False
@@ -342,10 +342,10 @@ Public Class RecordingTests
             Field(Of TextBox)(form, "txtCartella").Text = outDir
             Dim btnAvvia = Field(Of Button)(form, "btnAvvia")
             NoDialogsWhile(form, Sub()
-                                     Call0(form, "BtnAvvia_Click", btnAvvia, EventArgs.Empty)
+                                     Run(form, "BtnAvvia_Click", btnAvvia, EventArgs.Empty)
                                      Assert.False(btnAvvia.Enabled)
                                      Thread.Sleep(1000)
-                                     Call0(form, "BtnStop_Click", Nothing, EventArgs.Empty)
+                                     Run(form, "BtnStop_Click", Nothing, EventArgs.Empty)
                                      Assert.True(PumpUntil(Function() btnAvvia.Enabled, 15))
                                      Dim mp3 = Directory.GetFiles(outDir, "*.mp3")
                                      Assert.Single(mp3)
@@ -435,17 +435,9 @@ Public Class RecordingTests
     Private Function NewMainWindow() As Form1
         Dim form As New Form1()
         Dim handle = form.Handle
-        Call0(form, "CaricaDispositivi")
+        Run(form, "CaricaDispositivi")
         started.Add(Field(Of AudioEngine)(form, "engine"))
         Return form
-    End Function
-
-    Private Shared Function Field(Of T)(target As Object, name As String) As T
-        Return DirectCast(target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target), T)
-    End Function
-
-    Private Shared Function Call0(target As Object, name As String, ParamArray args() As Object) As Object
-        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
     End Function
 
     Private Shared Function PumpUntil(condition As Func(Of Boolean), seconds As Double) As Boolean

@@ -19,18 +19,6 @@ Public Class SchedulerAndAutoRecTests
 
     ' ===== Helpers =====
 
-    Private Shared Function Field(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, Flags).GetValue(target)
-    End Function
-
-    Private Shared Sub SetField(target As Object, name As String, value As Object)
-        target.GetType().GetField(name, Flags).SetValue(target, value)
-    End Sub
-
-    Private Shared Function Run(target As Object, name As String, ParamArray args() As Object) As Object
-        Return target.GetType().GetMethod(name, Flags).Invoke(target, args)
-    End Function
-
     Private Shared Sub Click(target As Object, handler As String)
         Run(target, handler, Nothing, EventArgs.Empty)
     End Sub

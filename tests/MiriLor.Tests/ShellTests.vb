@@ -569,25 +569,6 @@ Public Class ShellTests
         GetType(KeyCaptureTextBox).GetMethod("OnKeyDown", Flags).Invoke(box, {New KeyEventArgs(keyData)})
     End Sub
 
-    Private Shared Function Field(Of T)(target As Object, name As String) As T
-        Dim type = target.GetType()
-        While type IsNot Nothing
-            ' A WithEvents field is kept under its name with a leading underscore.
-            Dim fi = If(type.GetField(name, Flags), type.GetField("_" & name, Flags))
-            If fi IsNot Nothing Then Return DirectCast(fi.GetValue(target), T)
-            type = type.BaseType
-        End While
-        Throw New MissingFieldException(target.GetType().Name, name)
-    End Function
-
-    Private Shared Sub SetField(target As Object, name As String, value As Object)
-        target.GetType().GetField(name, Flags).SetValue(target, value)
-    End Sub
-
-    Private Shared Function Run(target As Object, name As String, ParamArray args() As Object) As Object
-        Return target.GetType().GetMethod(name, Flags).Invoke(target, args)
-    End Function
-
     Private Shared Function OpeningHandlers(menu As ContextMenuStrip) As List(Of [Delegate])
         Dim key = GetType(ToolStripDropDown).GetField("OpeningEvent", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
         Dim events = DirectCast(GetType(System.ComponentModel.Component).GetProperty("Events", Flags).GetValue(menu), System.ComponentModel.EventHandlerList)
