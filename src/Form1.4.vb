@@ -223,8 +223,7 @@ Partial Public Class Form1
             engine.SetLevelCallback(
                 Sub(micDb As Single?, loopDb As Single?)
                     ' rimanda sul thread UI
-                    Me.BeginInvoke(New Action(Sub()
-                                              End Sub))
+                    Me.BeginInvoke(New Action(Sub() ShowLevels(micDb, loopDb)))
                 End Sub)
 
             ' ===== TEST FFMPEG AVVIO =====

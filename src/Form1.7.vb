@@ -661,9 +661,7 @@ Partial Public Class Form1
             ' Callback per UI: aggiorna slider Volume Microfono e Volume Loop in Preview
             rtMon.SetLevelCallback(Sub(micDb As Single?, loopDb As Single?)
                                        ' Chiamata da thread audio: marshalla sul UI thread
-                                       Me.BeginInvoke(New Action(Sub()
-
-                                                                 End Sub))
+                                       Me.BeginInvoke(New Action(Sub() ShowLevels(micDb, loopDb)))
                                    End Sub)
 
             ' Gain iniziali dalle impostazioni

@@ -182,6 +182,12 @@ Partial Public Class Form1
         SafeSpeak(status)
     End Sub
 
+    ' Shows the levels sent by the engine or the monitor; each call may carry one of the two.
+    Private Sub ShowLevels(micDb As Single?, loopDb As Single?)
+        If micDb.HasValue Then lblMicLevel.Text = String.Format(Localization.T("Lbl_LevelFmt"), Localization.T("Lbl_MicLevel"), micDb.Value)
+        If loopDb.HasValue Then lblLoopLevel.Text = String.Format(Localization.T("Lbl_LevelFmt"), Localization.T("Lbl_LoopLevel"), loopDb.Value)
+    End Sub
+
     ' Announce Mic Level (supports both recording/monitor and temporary capture)
     Private Sub AnnounceMicLevel()
         Dim level As String = Nothing

@@ -326,6 +326,25 @@ Public Class RecordingTests
         Assert.DoesNotContain("not spoken", said.ToString())
     End Sub
 
+    <Fact>
+    Public Sub LevelLabelsShowTheLiveInputLevelsWhileRecording()
+        Prepare(mic1:=440)
+        S.LastFolder = outDir
+        Using form As New Form1()
+            form.Show()
+            started.Add(Field(Of AudioEngine)(form, "engine"))
+            Dim fmt = Localization.T("Lbl_LevelFmt")
+            NoDialogsWhile(form, Sub()
+                                     Field(Of Button)(form, "btnAvvia").PerformClick()
+                                     PumpUntil(Function() False, 1)
+                                     Assert.Equal(String.Format(fmt, Localization.T("Lbl_MicLevel"), -6.0F), Field(Of Label)(form, "lblMicLevel").Text)
+                                     Assert.Equal(String.Format(fmt, Localization.T("Lbl_LoopLevel"), -90.0F), Field(Of Label)(form, "lblLoopLevel").Text)
+                                     Field(Of Button)(form, "btnStop").PerformClick()
+                                     PumpUntil(Function() Field(Of Button)(form, "btnAvvia").Enabled, 15)
+                                 End Sub)
+        End Using
+    End Sub
+
     ' ---------- rules the jobs rest on ----------
 
     ''' <summary>
