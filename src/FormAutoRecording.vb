@@ -490,7 +490,6 @@ Public Class FormAutoRecording
             .Top = 700,
             .Width = 100,
             .Height = 32,
-            .DialogResult = DialogResult.OK,
             .Tag = "FormAutoRec_BtnOK",
             .AccessibleName = Localization.T("FormAutoRec_BtnOK")
         }
@@ -891,9 +890,8 @@ Public Class FormAutoRecording
     End Sub
 
     ''' <summary>
-    ''' Clicking btnOK copies its DialogResult.OK onto the form before this handler runs, so a modal
-    ''' dialog would close even when validation fails. Setting DialogResult back to None below is
-    ''' what keeps it open.
+    ''' btnOK carries no DialogResult: the form closes with OK only once the values are valid and saved,
+    ''' so a refused OK keeps it open with the entries.
     ''' </summary>
     Private Sub BtnOK_Click(sender As Object, e As EventArgs)
         ' ===== VALIDAZIONE PRE-SALVATAGGIO =====
@@ -910,13 +908,12 @@ Public Class FormAutoRecording
                            Localization.T("App_Title"),
                            MessageBoxButtons.OK, MessageBoxIcon.Warning)
 
-            ' Reset DialogResult a None per rimanere sulla form
-            Me.DialogResult = DialogResult.None
             Return
         End If
 
         ' Se valido, salva definitivamente in AppSettings
         config.SaveToSettings()
+        Me.DialogResult = DialogResult.OK
     End Sub
 
     ''' <summary>

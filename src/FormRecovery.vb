@@ -100,10 +100,10 @@ Public Class FormRecovery
             If Not File.Exists(manifest.TempMicPath) Then Return "N/A"
 
             Dim fileInfo As New FileInfo(manifest.TempMicPath)
-            ' The estimate assumes 192000 bytes per second. For example, 11,520,000 bytes is 60
-            ' seconds and shows as "1 minuti e 0 secondi". CInt rounds halves to even, so 96,000
-            ' bytes (0.5 s) shows as 0.
-            Dim estimatedSeconds As Integer = CInt(fileInfo.Length / 192000.0)
+            ' The temp file is in the capture format, 48 kHz stereo 32-bit float: 384000 bytes per
+            ' second. For example, 23,040,000 bytes is 60 seconds and shows as "1 minuti e 0 secondi".
+            ' CInt rounds halves to even, so 192,000 bytes (0.5 s) shows as 0.
+            Dim estimatedSeconds As Integer = CInt(fileInfo.Length / 384000.0)
 
             If estimatedSeconds < 60 Then
                 Return $"{estimatedSeconds} secondi"

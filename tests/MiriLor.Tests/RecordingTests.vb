@@ -373,6 +373,21 @@ Public Class RecordingTests
         End Using
     End Sub
 
+    ''' <summary>The recovery offer estimates the length from the temp mic file, which is in the capture format.</summary>
+    <Fact>
+    Public Sub RecoveryOfferEstimatesTheLengthOfTheRecordedTempFile()
+        Prepare(mic1:=440)
+        Dim engine As New AudioEngine()
+        Start(engine, "WAV", SaveMode.Merged)
+        Thread.Sleep(2200)
+        Dim live = Field(Of String)(engine, "tempDir")
+        Dim m = JsonConvert.DeserializeObject(Of RecoveryManager.SessionManifest)(File.ReadAllText(Path.Combine(live, ".recovery.json")))
+        Using dlg As New FormRecovery(m)
+            Assert.Contains(" 2 secondi", Field(Of Label)(dlg, "lblMessage").Text)
+        End Using
+        engine.ForceStop()
+    End Sub
+
     ' ---------- helpers ----------
 
     ''' <summary>Settings at the values these jobs assume, stand-in sources, fresh folders.</summary>

@@ -387,6 +387,38 @@ Public Class SchedulerAndAutoRecTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AutoRecordingWindowStaysOpenWithItsEntriesWhenOkIsRefused()
+        ResetSettings()
+        Using dlg As New FormAutoRecording(), answerer As New Timer With {.Interval = 50}, later As New Timer With {.Interval = 500}
+            Dim btnOK = DirectCast(Field(dlg, "btnOK"), Button)
+            Dim trkStop = DirectCast(Field(dlg, "trkStopThreshold"), TrackBar)
+            Dim openAfterRefusal = False
+            ' The warning box is answered; the window itself is left alone.
+            AddHandler answerer.Tick, Sub()
+                                          For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot dlg AndAlso x.Modal).ToList()
+                                              f.DialogResult = DialogResult.OK
+                                          Next
+                                      End Sub
+            AddHandler dlg.Shown, Sub()
+                                      trkStop.Value = -30 ' above the start threshold (-40)
+                                      answerer.Start()
+                                      btnOK.PerformClick()
+                                      later.Start()
+                                  End Sub
+            AddHandler later.Tick, Sub()
+                                       later.Stop()
+                                       openAfterRefusal = dlg.Visible AndAlso trkStop.Value = -30
+                                       trkStop.Value = -45
+                                       btnOK.PerformClick()
+                                   End Sub
+            Assert.Equal(DialogResult.OK, dlg.ShowDialog())
+            Assert.True(openAfterRefusal)
+            Assert.Equal(-45.0F, Settings.AutoRecStopThresholdDb)
+        End Using
+        ResetSettings()
+    End Sub
+
     ' ===== 4. Auto-start =====
 
     <Fact>
