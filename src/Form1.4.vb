@@ -549,8 +549,14 @@ Partial Public Class Form1
 
                 ' The export names the files from the engine's start time and reads its mic input
                 ' mode, so both are handed on from the session, like the extra mic paths below.
-                engine.GetType().GetField("recordingStartTime", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).SetValue(engine, session.StartTime)
-                engine.GetType().GetField("micInputMode", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).SetValue(engine, session.MicInputMode)
+                Dim startField As System.Reflection.FieldInfo = engine.GetType().GetField("recordingStartTime", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
+                If startField IsNot Nothing Then
+                    startField.SetValue(engine, session.StartTime)
+                End If
+                Dim modeField As System.Reflection.FieldInfo = engine.GetType().GetField("micInputMode", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
+                If modeField IsNot Nothing Then
+                    modeField.SetValue(engine, session.MicInputMode)
+                End If
 
                 ' ===== STEP 5: RIPRISTINA MICROFONI AGGIUNTIVI =====
                 If session.AdditionalMicConfigs IsNot Nothing AndAlso session.AdditionalMicConfigs.Count > 0 Then

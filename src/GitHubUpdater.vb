@@ -14,8 +14,9 @@ Public Class GitHubUpdater
 
     Private ReadOnly Property LatestReleaseUrl As String
         Get
-            ' The setting's default is GitHub's address for GITHUB_USER/GITHUB_REPO.
-            Return My.Settings.LatestReleaseUrl
+            ' The setting, empty by default, points the check at another server.
+            If My.Settings.LatestReleaseUrl <> "" Then Return My.Settings.LatestReleaseUrl
+            Return $"https://api.github.com/repos/{GITHUB_USER}/{GITHUB_REPO}/releases/latest"
         End Get
     End Property
 

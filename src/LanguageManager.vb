@@ -12,21 +12,10 @@ Public Class LanguageManager
 
     ''' <summary>
     ''' Applica il codice lingua ("auto", "it", "en", "es", "pt") e alza LanguageChanged.
-    ''' Ogni iscritto è chiamato a parte: un errore in una finestra non ferma le altre.
     ''' </summary>
     Public Shared Sub ChangeLanguage(code As String)
         Localization.SetLanguage(code)
-
-        Dim handlers = LanguageChangedEvent
-        If handlers Is Nothing Then Return
-
-        For Each handler As LanguageChangedEventHandler In handlers.GetInvocationList()
-            Try
-                handler.Invoke()
-            Catch ex As Exception
-                Logger.Error($"Errore aggiornamento lingua: {ex.Message}", "Localization")
-            End Try
-        Next
+        RaiseEvent LanguageChanged()
     End Sub
 
 End Class

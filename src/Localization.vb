@@ -40,18 +40,12 @@ Public Class Localization
 
         If args Is Nothing OrElse args.Length = 0 Then Return text
 
-        Try
-            Return String.Format(CultureInfo.CurrentCulture, text, args)
-        Catch ex As FormatException
-            ' Un segnaposto sbagliato in una traduzione non deve far cadere il chiamante.
-            Logger.Warning($"Formato non valido per la chiave {key}: {ex.Message}", "Localization")
-            Return text
-        End Try
+        Return String.Format(CultureInfo.CurrentCulture, text, args)
     End Function
 
     ''' <summary>
     ''' Carica la lingua indicata: "auto" o vuoto = lingua dell'interfaccia del sistema; un codice
-    ''' non supportato diventa "en". Accetta anche forme come "pt-BR" o "es_MX".
+    ''' non supportato diventa "en".
     ''' </summary>
     Public Shared Sub SetLanguage(code As String)
         Dim lang As String = NormalizeCode(code)
@@ -123,9 +117,7 @@ Public Class Localization
                TypeOf ctrl Is UpDownBase OrElse
                TypeOf ctrl Is DateTimePicker OrElse
                TypeOf ctrl Is TrackBar OrElse
-               TypeOf ctrl Is ListView OrElse
-               TypeOf ctrl Is TreeView OrElse
-               TypeOf ctrl Is ProgressBar
+               TypeOf ctrl Is ListView
     End Function
 
     ' Solo un Tag String che è una chiave nota conta; altri Tag (oggetti, marcatori) no.
@@ -160,8 +152,6 @@ Public Class Localization
             lang = CultureInfo.CurrentUICulture.TwoLetterISOLanguageName
         End If
 
-        ' "pt-BR" / "es_MX" -> "pt" / "es"
-        lang = lang.Split("-"c, "_"c)(0).ToLowerInvariant()
         If Array.IndexOf(SupportedLanguages, lang) < 0 Then lang = FallbackLanguage
         Return lang
     End Function

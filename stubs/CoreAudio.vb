@@ -8,27 +8,18 @@ Namespace NAudio.CoreAudioApi
     Public Enum DataFlow
         Render
         Capture
-        All
     End Enum
 
-    <Flags>
     Public Enum DeviceState
         Active = 1
-        Disabled = 2
-        NotPresent = 4
-        Unplugged = 8
-        All = 15
     End Enum
 
     Public Enum Role
-        Console
         Multimedia
-        Communications
     End Enum
 
     Public Enum AudioClientShareMode
         [Shared]
-        Exclusive
     End Enum
 
     Public Class MMDevice
@@ -45,10 +36,6 @@ Namespace NAudio.CoreAudioApi
             DataFlow = flow
             Me.SourceVariable = sourceVariable
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return FriendlyName
-        End Function
     End Class
 
     Public Class MMDeviceEnumerator
@@ -60,7 +47,7 @@ Namespace NAudio.CoreAudioApi
             New MMDevice("{0.0.0.00000000}.{standin-speakers}", "Speakers (stand-in)", DataFlow.Render, "STANDIN_LOOPBACK_WAV")}
 
         Public Function EnumerateAudioEndPoints(flow As DataFlow, stateMask As DeviceState) As List(Of MMDevice)
-            Return Devices.Where(Function(d) (flow = DataFlow.All OrElse d.DataFlow = flow) AndAlso (d.State And stateMask) <> 0).ToList()
+            Return Devices.Where(Function(d) d.DataFlow = flow AndAlso (d.State And stateMask) <> 0).ToList()
         End Function
 
         Public Function GetDefaultAudioEndpoint(flow As DataFlow, role As Role) As MMDevice

@@ -89,15 +89,8 @@ Namespace NAudio.Wave
         Public Sub New(sourceProvider As IWaveProvider, outputFormat As WaveFormat)
             Dim samples = sourceProvider.ToSampleProvider()
             If samples.WaveFormat.Channels = 1 AndAlso outputFormat.Channels = 2 Then samples = New MonoToStereoSampleProvider(samples)
-            If samples.WaveFormat.Channels = 2 AndAlso outputFormat.Channels = 1 Then samples = New StereoToMonoSampleProvider(samples)
             If samples.WaveFormat.SampleRate <> outputFormat.SampleRate Then samples = New WdlResamplingSampleProvider(samples, outputFormat.SampleRate)
-            If outputFormat.Encoding = WaveFormatEncoding.IeeeFloat Then
-                _output = New SampleToWaveProvider(samples)
-            ElseIf outputFormat.BitsPerSample = 24 Then
-                _output = New SampleToWaveProvider24(samples)
-            Else
-                _output = New SampleToWaveProvider16(samples)
-            End If
+            _output = If(outputFormat.Encoding = WaveFormatEncoding.IeeeFloat, New SampleToWaveProvider(samples), DirectCast(New SampleToWaveProvider16(samples), IWaveProvider))
         End Sub
 
         Public ReadOnly Property WaveFormat As WaveFormat Implements IWaveProvider.WaveFormat

@@ -13,7 +13,7 @@ Imports NAudio.Wave.SampleProviders
 Namespace NAudio.Wave
 
     Public Class WasapiCapture
-        Implements IWaveIn
+        Implements IDisposable
 
         Private ReadOnly _device As MMDevice
         Private ReadOnly _bufferMs As Integer
@@ -22,17 +22,17 @@ Namespace NAudio.Wave
         Private _thread As Thread
         Private _stopRequested As Boolean
 
-        Public Event DataAvailable As EventHandler(Of WaveInEventArgs) Implements IWaveIn.DataAvailable
-        Public Event RecordingStopped As EventHandler(Of StoppedEventArgs) Implements IWaveIn.RecordingStopped
+        Public Event DataAvailable As EventHandler(Of WaveInEventArgs)
+        Public Event RecordingStopped As EventHandler(Of StoppedEventArgs)
 
-        Public Property WaveFormat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2) Implements IWaveIn.WaveFormat
+        Public Property WaveFormat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
 
         Public Sub New(captureDevice As MMDevice, useEventSync As Boolean, audioBufferMillisecondsLength As Integer)
             _device = captureDevice
             _bufferMs = Math.Max(1, audioBufferMillisecondsLength)
         End Sub
 
-        Public Sub StartRecording() Implements IWaveIn.StartRecording
+        Public Sub StartRecording()
             If _thread IsNot Nothing Then Throw New InvalidOperationException("Previous recording still in progress")
             _samples = LoadSource(Environment.GetEnvironmentVariable(_device.SourceVariable))
             _stopRequested = False
@@ -41,7 +41,7 @@ Namespace NAudio.Wave
             _thread.Start()
         End Sub
 
-        Public Sub StopRecording() Implements IWaveIn.StopRecording
+        Public Sub StopRecording()
             _stopRequested = True
         End Sub
 
@@ -115,35 +115,25 @@ Namespace NAudio.Wave
     End Class
 
     Public Class WasapiOut
-        Implements IWavePlayer
+        Implements IDisposable
 
         Private ReadOnly _latencyMs As Integer
         Private _provider As IWaveProvider
         Private _thread As Thread
         Private _stopRequested As Boolean
 
-        Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs) Implements IWavePlayer.PlaybackStopped
-        Public ReadOnly Property PlaybackState As PlaybackState Implements IWavePlayer.PlaybackState
-        Public Property Volume As Single = 1.0F Implements IWavePlayer.Volume
-
-        Public ReadOnly Property OutputWaveFormat As WaveFormat Implements IWavePlayer.OutputWaveFormat
-            Get
-                Return _provider?.WaveFormat
-            End Get
-        End Property
+        Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs)
 
         Public Sub New(device As MMDevice, shareMode As AudioClientShareMode, useEventSync As Boolean, latency As Integer)
             _latencyMs = Math.Max(1, latency)
         End Sub
 
-        Public Sub Init(waveProvider As IWaveProvider) Implements IWavePlayer.Init
+        Public Sub Init(waveProvider As IWaveProvider)
             _provider = waveProvider
         End Sub
 
-        Public Sub Play() Implements IWavePlayer.Play
+        Public Sub Play()
             If _provider Is Nothing Then Throw New InvalidOperationException("Must call Init first")
-            If _PlaybackState = PlaybackState.Playing Then Return
-            _PlaybackState = PlaybackState.Playing
             If _thread IsNot Nothing Then Return
             _stopRequested = False
             Dim context = SynchronizationContext.Current
@@ -151,11 +141,7 @@ Namespace NAudio.Wave
             _thread.Start()
         End Sub
 
-        Public Sub Pause() Implements IWavePlayer.Pause
-            If _PlaybackState = PlaybackState.Playing Then _PlaybackState = PlaybackState.Paused
-        End Sub
-
-        Public Sub [Stop]() Implements IWavePlayer.Stop
+        Public Sub [Stop]()
             _stopRequested = True
         End Sub
 
@@ -172,7 +158,7 @@ Namespace NAudio.Wave
                     Thread.Sleep(Math.Min(_latencyMs, 10))
                     Dim frames = CInt(CLng(clock.Elapsed.TotalSeconds * format.SampleRate) - framesPlayed)
                     framesPlayed += frames
-                    If _PlaybackState <> PlaybackState.Playing OrElse frames <= 0 Then Continue While
+                    If frames <= 0 Then Continue While
                     Dim buffer(frames * format.BlockAlign - 1) As Byte
                     Dim read = _provider.Read(buffer, 0, buffer.Length)
                     If read <= 0 Then Exit While
@@ -183,7 +169,6 @@ Namespace NAudio.Wave
             Finally
                 writer?.Dispose()
             End Try
-            _PlaybackState = PlaybackState.Stopped
             _thread = Nothing
             Dim args As New StoppedEventArgs(failure)
             If context Is Nothing Then

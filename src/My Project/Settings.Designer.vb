@@ -846,7 +846,7 @@ Namespace My
             End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("https://api.github.com/repos/example-dev/MiriLor/releases/latest")>
+        <Global.System.Configuration.UserScopedSetting(), Global.System.Configuration.DefaultSettingValue("")>
         Public Property LatestReleaseUrl() As String
             Get
                 Return CType(Me("LatestReleaseUrl"), String)
