@@ -202,11 +202,9 @@ Partial Public Class Form1
             End If
 
             If shouldStartInTray Then
-                ' A tray start skips the announcement in this block. ShowInTaskbar recreates the
-                ' window, so it comes before the minimize: a window recreated minimized never
-                ' reports being mapped under Mono, and Load waits for it.
-                Me.ShowInTaskbar = False
-                Me.WindowState = FormWindowState.Minimized
+                ' A tray start skips the announcement in this block. The hidden window needs no
+                ' ShowInTaskbar = False (it recreates the window, which under Mono raises Load again)
+                ' nor a minimize (the hide then leaves an empty frame under a window manager).
                 Me.Visible = False
                 ' Load runs while the form is being shown, which undoes Visible = False: the
                 ' hide is queued until the form is up.

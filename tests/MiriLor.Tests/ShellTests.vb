@@ -167,9 +167,12 @@ Public Class ShellTests
 
         settings.StartInTrayOnManualStartup = True
         ClearSpeech()
+        Dim loads = Function() File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MiriLor.log")).Count(Function(l) l.Contains("DORRALIX Recorder avviato"))
+        Dim before = loads()
         Dim hidden = NewForm()
         Pump(500)
         Assert.False(hidden.Visible)
+        Assert.Equal(before + 1, loads())
         Assert.Equal(0, SpokenCount("Say_Ready"))
         Finish(hidden)
     End Sub
