@@ -1,11 +1,8 @@
 Imports System.IO
 Imports System.Linq
 Imports System.Text.RegularExpressions
-Imports System.Windows.Forms
-Imports Xunit
 
-' Every key the program uses has a text, with the placeholders its callers pass, in each language;
-' and a language change reaches an open form through LanguageManager.
+' Every key the program uses has a text, with the placeholders its callers pass, in each language.
 Public Class LocalizationKeysTests
 
     Private Shared ReadOnly Languages As String() = {"it", "en", "es", "pt"}
@@ -41,44 +38,6 @@ Public Class LocalizationKeysTests
             Next
         Next
         Assert.True(problems.Count = 0, String.Join(Environment.NewLine, problems))
-    End Sub
-
-    <Fact>
-    Public Sub ChangeLanguageRetranslatesTaggedControlsOfAnOpenForm()
-        Dim it = ReadTexts("it"), en = ReadTexts("en")
-        Dim form As New Form()
-        Dim label As New Label() With {.Text = "?", .Tag = "Btn_Ricarica"}
-        Dim box As New TextBox() With {.Text = "C:\Rec", .Tag = "Txt_DestFolder"}
-        Dim button As New Button() With {.Text = "...", .Tag = "Menu_ButtonText", .ContextMenuStrip = New ContextMenuStrip()}
-        button.ContextMenuStrip.Items.Add(New ToolStripMenuItem("?") With {.Tag = "Menu_Exit"})
-        Dim group As New GroupBox() With {.Tag = "Grp_Salvataggio"}
-        group.Controls.Add(label)
-        form.Controls.AddRange(New Control() {group, box, button})
-        Dim handler As LanguageManager.LanguageChangedEventHandler = Sub() Localization.ApplyToForm(form, True)
-        AddHandler LanguageManager.LanguageChanged, handler
-        Try
-            form.Show()
-            LanguageManager.ChangeLanguage("it")
-            Assert.Equal(it("Btn_Ricarica"), label.Text)
-            Assert.Equal(it("Grp_Salvataggio"), group.Text)
-            Assert.Equal(it("Menu_Exit"), button.ContextMenuStrip.Items(0).Text)
-
-            LanguageManager.ChangeLanguage("en")
-            Assert.Equal(en("Btn_Ricarica"), label.Text)
-            Assert.Equal(en("Menu_ButtonText"), button.Text)
-            Assert.Equal(en("Menu_Exit"), button.ContextMenuStrip.Items(0).Text)
-            Assert.NotEqual(it("Btn_Ricarica"), label.Text)
-            Assert.Equal("C:\Rec", box.Text)           ' an input keeps the user's value
-            Assert.Equal(en("Msg_ErrStartRec").Replace("{0}", "x"), Localization.T("Msg_ErrStartRec", "x"))
-
-            LanguageManager.ChangeLanguage("de")       ' unsupported: English
-            Assert.Equal(en("Btn_Ricarica"), label.Text)
-            Assert.Equal("No_Such_Key", Localization.T("No_Such_Key"))
-        Finally
-            RemoveHandler LanguageManager.LanguageChanged, handler
-            form.Close()
-            Localization.SetLanguage("auto")
-        End Try
     End Sub
 
     ' Key -> the numbers of values its callers pass (a Tag or a bare call passes none).
@@ -142,14 +101,5 @@ Public Class LocalizationKeysTests
         Return IO.File.ReadAllLines(file).
             Where(Function(l) l.Trim() <> "" AndAlso Not l.TrimStart().StartsWith("#") AndAlso l.IndexOf("="c) > 0).
             ToDictionary(Function(l) l.Substring(0, l.IndexOf("="c)).Trim(), Function(l) l.Substring(l.IndexOf("="c) + 1).Replace("\n", Environment.NewLine))
-    End Function
-
-    Private Shared Function RepoRoot() As String
-        Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While dir IsNot Nothing AndAlso Not IO.File.Exists(Path.Combine(dir.FullName, "src", "MiriLor.vbproj"))
-            dir = dir.Parent
-        End While
-        Assert.NotNull(dir)
-        Return dir.FullName
     End Function
 End Class

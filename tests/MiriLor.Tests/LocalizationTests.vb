@@ -1,10 +1,47 @@
 Public Class LocalizationTests
+    Inherits ProgramTest
+
+    ''' <summary>Settings window, General tab: a language chosen and applied reaches the open windows and the next start.</summary>
+    <Fact>
+    Public Sub LanguageAppliedInSettingsWindowRetranslatesOpenWindowsAndIsSaved()
+        settings.UILanguage = "it"
+        settings.Save()
+        Dim form = NewForm()
+        Dim confirm = Localization.T("Msg_ConfirmChangeLanguage")
+        Dim label As String = Nothing
+        Dim boxes As New List(Of String)
+        Answering(Sub() Field(Of ToolStripMenuItem)(form, "miPrefs").PerformClick(),
+                  Sub(f)
+                      If IsBox(f) Then
+                          boxes.Add(BoxText(f))
+                          f.DialogResult = DialogResult.Yes
+                      Else
+                          f.BeginInvoke(Sub()
+                                            Field(Of ComboBox)(f, "cboUILang").SelectedIndex = 2
+                                            Field(Of Button)(f, "btnApplyLang").PerformClick()
+                                            label = Field(Of Label)(f, "lblUILang").Text
+                                            f.Close()
+                                        End Sub)
+                      End If
+                  End Sub)
+
+        Assert.Equal({confirm, Localization.T("Msg_LanguageApplied", "English")}, boxes.ToArray())
+        Assert.Equal("en", New MiriLor.My.MySettings().UILanguage)
+        Assert.Equal(Localization.T("Settings_Lbl_UILanguage"), label)
+        Assert.Equal(Localization.T("Btn_StartTestRec"), Field(Of Button)(form, "btnTestRec").Text)
+        Assert.Equal(Localization.T("Menu_Exit"), Field(Of ToolStripMenuItem)(form, "miExit").Text)
+        Assert.NotEqual(confirm, Localization.T("Msg_ConfirmChangeLanguage"))
+    End Sub
 
     <Fact>
-    Public Sub TextIsFormattedOnlyWithArgumentsAndMissingKeyComesBack()
+    Public Sub TextIsFormattedOnlyWithArgumentsMissingKeyComesBackAndUnsupportedLanguageIsEnglish()
         Localization.SetLanguage("en")
         Dim template = Localization.T("Say_GainBg")
         Assert.Contains("{0}", template)
+        Localization.SetLanguage("it")
+        Assert.NotEqual(template, Localization.T("Say_GainBg"))
+        Localization.SetLanguage("de")
+        Assert.Equal(template, Localization.T("Say_GainBg"))
         Dim formatted = Localization.T("Say_GainBg", 75)
         Assert.Contains("75", formatted)
         Assert.DoesNotContain("{0}", formatted)

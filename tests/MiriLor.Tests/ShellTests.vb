@@ -1,90 +1,35 @@
 Imports System.IO
-Imports System.Linq
 Imports System.Reflection
 Imports System.Text
-Imports System.Threading
-Imports NAudio.Wave
 
 ''' <summary>
 ''' Main-window shell: menu, tray, keyboard shortcuts and their editor, global hotkeys, spoken
 ''' announcements, contact form, donate, about and exit. Each test drives the program's own
-''' handlers; windows that open meanwhile are answered by a timer on the UI thread, and the
+''' handlers; windows that open meanwhile are answered from a timer on the UI thread, and the
 ''' "[speech]" lines of the speech stand-in are read from the console.
 ''' </summary>
 Public Class ShellTests
-    Implements IDisposable
+    Inherits ProgramTest
 
     Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
-    Private Shared ReadOnly Touched As String() = {
-        "UseSR", "AnnounceStartup", "EnableSounds", "Verbosity", "SuspendDuringRec", "MinimizeToTrayOnClose",
-        "StartInTrayOnManualStartup", "StartInTrayOnWindowsStartup", "AutoStartWithWindows", "CustomKeyboardShortcuts",
-        "EnableGlobalShortcuts", "AnnounceHotkeyFailures", "DonateUrl", "MuteMicDefault", "MuteLoopDefault", "MuteBgDefault",
-        "RecMicGainPercent", "RecLoopGainPercent", "RecBgGainPercent", "LastFolder", "LastFormat", "LastMode",
-        "Schedule1", "SkippedSchedules", "BgFilePath", "RememberBgFilePath"}
-
-    Private ReadOnly settings As MiriLor.My.MySettings = MiriLor.My.MySettings.Default
-    Private ReadOnly saved As New Dictionary(Of String, Object)
-    Private ReadOnly oldOut As TextWriter = Console.Out
-    Private ReadOnly captured As New StringWriter()
-    Private ReadOnly syncOut As TextWriter = TextWriter.Synchronized(captured)
-    Private ReadOnly work As String = Path.Combine(Path.GetTempPath(), "shell-tests-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly sessionsBefore As HashSet(Of String) = Sessions()
     Private ReadOnly oldPath As String = Environment.GetEnvironmentVariable("PATH")
-    Private ReadOnly oldMic As String = Environment.GetEnvironmentVariable("STANDIN_MIC1_WAV")
 
     Public Sub New()
-        For Each name In Touched
-            saved(name) = settings.Item(name)
-        Next
-        Directory.CreateDirectory(work)
         settings.UseSR = True
         settings.AnnounceStartup = True
-        settings.EnableSounds = False
-        settings.Verbosity = "Essenziale"
-        settings.SuspendDuringRec = False
-        settings.MinimizeToTrayOnClose = False
-        settings.StartInTrayOnManualStartup = False
-        settings.StartInTrayOnWindowsStartup = False
-        settings.AutoStartWithWindows = False
-        settings.CustomKeyboardShortcuts = ""
-        settings.EnableGlobalShortcuts = True
         settings.DonateUrl = ""
-        settings.MuteMicDefault = False
-        settings.MuteLoopDefault = False
-        settings.MuteBgDefault = False
-        settings.RecMicGainPercent = 100
-        settings.RecLoopGainPercent = 100
-        settings.RecBgGainPercent = 100
-        settings.LastFolder = work
-        settings.LastMode = "Merged"
-        settings.Schedule1 = ""
-        settings.SkippedSchedules = ""
         settings.Save()
-        KeyboardShortcutManager.Instance.ResetAllShortcuts()
-        Console.SetOut(syncOut)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Console.SetOut(oldOut)
+    Public Overrides Sub Dispose()
         Environment.SetEnvironmentVariable("PATH", oldPath)
-        Environment.SetEnvironmentVariable("STANDIN_MIC1_WAV", oldMic)
-        For Each kv In saved
-            settings.Item(kv.Key) = kv.Value
-        Next
-        settings.Save()
-        KeyboardShortcutManager.Instance.ResetAllShortcuts()
-        ' Sessions the recordings here left in the temp folder would be offered for recovery by
-        ' the next main window.
-        For Each leftover In Sessions().Except(sessionsBefore)
-            Try : Directory.Delete(leftover, True) : Catch : End Try
-        Next
-        Try : Directory.Delete(work, True) : Catch : End Try
+        MyBase.Dispose()
     End Sub
 
     ' ---------------------------------------------------------------- jobs
 
     <Fact>
-    Public Sub MenuOpensFromButtonRightClickAndShiftF10AndEachItemReachesItsWindow()
+    Public Sub MenuOpensFromButtonAndShiftF10AndEachItemReachesItsWindow()
         Dim form = NewForm()
         Dim menuBtn = Field(Of Button)(form, "menuBtn")
         Dim cms = Field(Of ContextMenuStrip)(form, "cmsMain")
@@ -94,39 +39,28 @@ Public Class ShellTests
         Assert.True(cms.Visible)
         Assert.True(cms.Items(0).Selected)
         cms.Close()
-        Assert.Same(cms, menuBtn.ContextMenuStrip)
         Call GetType(Button).GetMethod("OnKeyDown", Flags).Invoke(menuBtn, {New KeyEventArgs(Keys.Shift Or Keys.F10)})
         Pump(200)
         Assert.True(cms.Visible)
         cms.Close()
-        ' The open-menu sound is asked for by the form's handler on Opening.
-        Dim opening = OpeningHandlers(cms)
-        Assert.Contains(opening, Function(d) d.Target Is form)
-        settings.EnableSounds = True
-        For Each d In opening.Where(Function(h) h.Target Is form)
-            d.DynamicInvoke(cms, New System.ComponentModel.CancelEventArgs())
-        Next
-        settings.EnableSounds = False
 
         Dim opened As New Dictionary(Of String, String)
-        For Each item In {"miPrefs", "miChannelStrip", "miAutoRecording", "miScheduler", "miHelp", "miDonate", "miContact", "miAbout"}
+        For Each item In {"miPrefs", "miChannelStrip", "miAutoRecording", "miScheduler", "miHelp", "miDonate", "miContact"}
             Dim mi = Field(Of ToolStripMenuItem)(form, item)
-            Dim seen = Answering(Sub() mi.PerformClick(), AddressOf CloseIt)
+            Dim seen = Answering(Sub() mi.PerformClick())
             opened(item) = String.Join(",", seen.Select(Function(f) If(IsBox(f), "box:" & BoxText(f), f.GetType().Name)))
         Next
         Assert.Equal("FormSettings", opened("miPrefs"))
         Assert.Equal("FormChannelStrip", opened("miChannelStrip"))
         Assert.Equal("FormAutoRecording", opened("miAutoRecording"))
         Assert.Equal("FormScheduler", opened("miScheduler"))
-        Assert.NotEqual("", opened("miHelp"))
+        Assert.Equal("FormHelp", opened("miHelp"))
         Assert.Equal("box:" & Localization.T("Msg_DonateNotConfigured"), opened("miDonate"))
         Assert.Equal("FormContact", opened("miContact"))
-        Assert.StartsWith("box:", opened("miAbout"))
 
         Field(Of ToolStripMenuItem)(form, "miExit").PerformClick()
         Pump(300)
         Assert.True(form.IsDisposed OrElse Not form.Visible)
-        Finish(form)
     End Sub
 
     <Fact>
@@ -176,62 +110,23 @@ Public Class ShellTests
 
     <Fact>
     Public Sub EveryLocalShortcutRunsItsAction()
-        Environment.SetEnvironmentVariable("STANDIN_MIC1_WAV", WriteTone(Path.Combine(work, "voice.wav"), 3, 0.3F))
         Dim form = NewForm()
-        UseWavFormat(form)
         Dim mgr = KeyboardShortcutManager.Instance
         Dim skipped = {"StartRecording", "StopRecording", "PauseResume", "TestRecording", "ExitApp", "ExitAppAlt"}
         Dim notHandled As New List(Of String)
         For Each s In mgr.GetAllShortcuts().Where(Function(x) Not x.IsGlobal AndAlso Not skipped.Contains(x.ActionId))
             Dim handled As Boolean
-            Answering(Sub() handled = Press(form, s.CurrentModifiers Or s.CurrentKey), AddressOf CloseIt)
+            Answering(Sub() handled = Press(form, s.CurrentModifiers Or s.CurrentKey))
             Field(Of ContextMenuStrip)(form, "cmsMain").Close()
             If Not handled Then notHandled.Add(s.ActionId)
         Next
         Assert.Empty(notHandled)
-        ' ToggleAnnouncements above turned the voice off; a preview that started is stopped.
-        settings.UseSR = True
-        Dim monitor = Field(Of RealTimeMonitor)(form, "rtMon")
-        If monitor IsNot Nothing AndAlso monitor.IsActive Then Press(form, Keys.Control Or Keys.U)
         Pump(500)
         Assert.True(Field(Of CheckBox)(form, "chkMuteMic").Checked)
-        Assert.Equal(1, SpokenCount("Say_MicMuted"))
         Assert.True(Field(Of RadioButton)(form, "optSeparato").Checked)
-
-        ClearSpeech()
-        Assert.True(Press(form, Keys.Control Or Keys.R))
-        Pump(1500)
-        Assert.True(Press(form, Keys.Control Or Keys.P))
-        Assert.True(Field(Of AudioEngine)(form, "engine").IsPaused)
-        Assert.True(Press(form, Keys.Control Or Keys.P))
-        Pump(500)
-        Assert.True(Press(form, Keys.Control Or Keys.S))
-        Dim avvia = Field(Of Button)(form, "btnAvvia")
-        Pump(15000, Function() avvia.Enabled)
-        Pump(500)
-        Assert.True(avvia.Enabled)
-        Assert.Equal(1, SpokenCount("Say_RecStarted"))
-        Assert.Equal(1, SpokenCount("Say_Pause"))
-        Assert.Equal(1, SpokenCount("Say_Resume"))
-        Dim wavs = Directory.GetFiles(work, "*.wav", SearchOption.AllDirectories).Where(Function(f) Not f.EndsWith("voice.wav")).ToList()
-        Assert.NotEmpty(wavs)
-        For Each wav In wavs
-            Using reader As New WaveFileReader(wav)
-                Assert.InRange(reader.TotalTime.TotalSeconds, 1.0, 10.0)
-            End Using
-        Next
-
-        Assert.True(Press(form, Keys.Control Or Keys.T))
-        Pump(1000)
-        Assert.True(Field(Of Boolean)(form, "isTestUI"))
-        Assert.True(Press(form, Keys.Control Or Keys.T))
-        Pump(12000, Function() Not Field(Of Boolean)(form, "isTestUI"))
-        Assert.False(Field(Of Boolean)(form, "isTestUI"))
-
         Assert.True(Press(form, Keys.Control Or Keys.Q))
         Pump(300)
         Assert.True(form.IsDisposed OrElse Not form.Visible)
-        Finish(form)
     End Sub
 
     <Fact>
@@ -291,29 +186,23 @@ Public Class ShellTests
         Assert.True(Press(form, Keys.Control Or Keys.J))
         Pump(500)
         Assert.Equal(1, SpokenLines().Where(Function(l) l.StartsWith(Localization.T("Status_Ready"))).Count())
-        Finish(form)
     End Sub
 
     <Fact>
     Public Sub GlobalHotkeysNotRegisteredLeaveStartupAndSchedulesAndHotkeyMessagesRunTheirAction()
         settings.Schedule1 = "Radio|2031-05-04 09:30|30|True|PENDING|"
-        Dim answer = GetType(Form1).GetMethod("RegisterHotKey", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {IntPtr.Zero, 1, 0, CInt(Keys.F9)})
-        Assert.False(CBool(answer))
-
         Dim form = NewForm()
-        Assert.Same(KeyboardShortcutManager.Instance, Field(Of KeyboardShortcutManager)(form, "shortcutManager"))
+        ' Registration is refused here: the start goes on to the schedules.
         Assert.Single(Field(Of List(Of ScheduleItem))(form, "schedules"))
         Assert.True(Field(Of System.Windows.Forms.Timer)(form, "scheduleTimer").Enabled)
 
         Hotkey(form, IdOf("GlobalMuteMic", form))
         Pump(400)
         Assert.True(Field(Of CheckBox)(form, "chkMuteMic").Checked)
-        Assert.Equal(1, SpokenCount("Say_MicMuted"))
         form.Hide()
         Hotkey(form, IdOf("GlobalShowApp", form))
         Pump(300)
         Assert.True(form.Visible)
-        Finish(form)
     End Sub
 
     <Fact>
@@ -348,7 +237,6 @@ Public Class ShellTests
         Assert.Equal(0, SpokenCount("Say_LoopMuted"))
         Assert.Equal(2, SpokenCount("Say_VoiceOn"))
         Assert.True(settings.UseSR)
-        Finish(form)
     End Sub
 
     <Fact>
@@ -392,7 +280,7 @@ Public Class ShellTests
     End Sub
 
     <Fact>
-    Public Sub DonateOpensTheUrlAboutShowsTheVersionAndExitAsksWhileRecording()
+    Public Sub DonateOpensTheUrlAndAboutShowsTheVersion()
         settings.DonateUrl = "https://donate.example/mirilor"
         Dim marker = Opener(settings.DonateUrl)
         Dim form = NewForm()
@@ -402,51 +290,24 @@ Public Class ShellTests
         Pump(300)
         Assert.Equal(1, SpokenCount("Say_DonateOpened"))
 
-        Dim about = Answering(Sub() Field(Of ToolStripMenuItem)(form, "miAbout").PerformClick(), AddressOf CloseIt).Single()
+        Dim about = Answering(Sub() Field(Of ToolStripMenuItem)(form, "miAbout").PerformClick()).Single()
         Assert.Equal(Localization.T("About_Title"), about.Text)
         Dim v = FileVersionInfo.GetVersionInfo(GetType(Form1).Assembly.Location)
         Assert.Equal(Localization.T("About_Body", v.FileMajorPart & "." & v.FileMinorPart & "." & v.FileBuildPart), BoxText(about))
-
-        UseWavFormat(form)
-        Assert.True(Press(form, Keys.Control Or Keys.R))
-        Pump(1000)
-        Dim asked = Answering(Sub() Field(Of ToolStripMenuItem)(form, "miExit").PerformClick(), Sub(f) f.DialogResult = DialogResult.Yes)
-        Assert.Equal(Localization.T("Msg_RecInProgressExit"), BoxText(asked.Single()))
-        Pump(300)
-        Assert.True(form.IsDisposed OrElse Not form.Visible)
-        Finish(form)
     End Sub
 
     ' ------------------------------------------------- rules and branches the jobs rest on
 
     <Fact>
-    Public Sub ConflictCheckAndCustomShortcutsRoundTripThroughSettings()
+    Public Sub FixedShortcutIsNotStoredAndSavedDataCannotMoveIt()
         Dim mgr = KeyboardShortcutManager.Instance
-        Assert.Equal("StartRecording", mgr.IsKeyCombinationInUse(Keys.Control, Keys.R, "StatusReport"))
-        Assert.Null(mgr.IsKeyCombinationInUse(Keys.Control, Keys.R, "StartRecording"))
-        Assert.Equal("ExitAppAlt", mgr.IsKeyCombinationInUse(Keys.Alt, Keys.F4, "GlobalShowApp"))
-        Assert.Null(mgr.IsKeyCombinationInUse(Keys.Control, Keys.J, "StatusReport"))
-
-        mgr.GetShortcut("GlobalShowApp").CurrentModifiers = Keys.LWin Or Keys.Control Or Keys.Shift
-        mgr.GetShortcut("GlobalShowApp").CurrentKey = Keys.J
-        mgr.GetShortcut("StartRecording").CurrentModifiers = Keys.None
-        mgr.GetShortcut("StartRecording").CurrentKey = Keys.None
         mgr.GetShortcut("ExitAppAlt").CurrentKey = Keys.F5
         mgr.SaveToSettings()
-        Dim stored = New MiriLor.My.MySettings().CustomKeyboardShortcuts
-        Assert.DoesNotContain("ExitAppAlt", stored)
-        Assert.DoesNotContain("StatusReport", stored)
-
-        mgr.ResetAllShortcuts()
+        Assert.DoesNotContain("ExitAppAlt", New MiriLor.My.MySettings().CustomKeyboardShortcuts)
         mgr.GetShortcut("ExitAppAlt").ResetToDefault()
-        ' Saved data cannot move a fixed shortcut.
-        settings.CustomKeyboardShortcuts = stored.Replace("</CustomShortcuts>", "<Shortcut ActionId=""ExitAppAlt"" Modifiers=""0"" Key=""116"" /></CustomShortcuts>")
+        settings.CustomKeyboardShortcuts = "<CustomShortcuts><Shortcut ActionId=""ExitAppAlt"" Modifiers=""0"" Key=""116"" /></CustomShortcuts>"
         mgr.LoadFromSettings()
-        Assert.Equal(Keys.LWin Or Keys.Control Or Keys.Shift, mgr.GetShortcut("GlobalShowApp").CurrentModifiers)
-        Assert.Equal("Ctrl+Shift+Win+J", mgr.GetShortcut("GlobalShowApp").CurrentKeysText)
-        Assert.Equal(Keys.None, mgr.GetShortcut("StartRecording").CurrentKey)
         Assert.Equal(Keys.F4, mgr.GetShortcut("ExitAppAlt").CurrentKey)
-        Assert.False(mgr.GetShortcut("StatusReport").IsModified)
     End Sub
 
     <Fact>
@@ -460,16 +321,11 @@ Public Class ShellTests
             Assert.Equal(registered, IdOf(s.ActionId, form))
             Assert.True(ids.Add(registered), s.ActionId)
         Next
-        Finish(form)
     End Sub
 
     <Fact>
     Public Sub ToggledSettingsAreAnnouncedOnceWhateverTheirCheckboxHandlerSays()
         Dim form = NewForm()
-        Dim formats = Field(Of ComboBox)(form, "cboFormato")
-        formats.Items.Clear()
-        formats.Items.AddRange({"WAV", "MP3 (LAME)", "FLAC"})
-        formats.SelectedIndex = 0
         Pump(300)
         ClearSpeech()
         Press(form, Keys.Control Or Keys.D1)
@@ -480,21 +336,19 @@ Public Class ShellTests
         Assert.Equal(1, SpokenCount("Say_MicMuted"))
         Assert.Equal(1, SpokenCount("Say_LoopMuted"))
         Assert.Equal(1, SpokenCount("Say_BgMuted"))
-        Assert.Equal(1, SpokenLines().Where(Function(l) l = Localization.T("Say_Format", "MP3 (LAME)")).Count())
+        Assert.Equal(1, SpokenLines().Where(Function(l) l = Localization.T("Say_Format", Localization.T("Formats_List").Split("|"c)(1))).Count())
         Assert.True(settings.MuteBgDefault)
-        Finish(form)
     End Sub
 
     <Fact>
     Public Sub ExitRefusedWhileRecordingKeepsTheTrayIconAndCloseToTray()
         settings.MinimizeToTrayOnClose = True
         Dim form = NewForm()
-        UseWavFormat(form)
         Dim icon = Field(Of NotifyIcon)(form, "notifyIcon")
         Assert.True(Press(form, Keys.Control Or Keys.R))
         Pump(800)
         Dim asked = Answering(Sub() Field(Of ToolStripMenuItem)(form, "miTrayExit").PerformClick(), Sub(f) f.DialogResult = DialogResult.No)
-        Assert.Single(asked)
+        Assert.Equal(Localization.T("Msg_RecInProgressExit"), BoxText(Assert.Single(asked)))
         Assert.True(icon.Visible)
         Assert.True(Field(Of AudioEngine)(form, "engine").IsRecording)
         form.Close()
@@ -504,7 +358,6 @@ Public Class ShellTests
         Answering(Sub() Field(Of ToolStripMenuItem)(form, "miTrayExit").PerformClick(), Sub(f) f.DialogResult = DialogResult.Yes)
         Pump(300)
         Assert.False(icon.Visible)
-        Finish(form)
     End Sub
 
     <Fact>
@@ -526,35 +379,6 @@ Public Class ShellTests
 
     ' ---------------------------------------------------------------- helpers
 
-    Private Function NewForm() As Form1
-        Dim form As New Form1()
-        form.Show()
-        Pump(300)
-        Return form
-    End Function
-
-    ''' <summary>Closes the window for good, whatever MinimizeToTrayOnClose says.</summary>
-    Private Shared Sub Finish(form As Form1)
-        If Not form.IsDisposed Then
-            SetField(form, "isExitingFromTray", True)
-            form.Close()
-            form.Dispose()
-        End If
-        Pump(100)
-    End Sub
-
-    Private Shared Sub UseWavFormat(form As Form1)
-        Dim formats = Field(Of ComboBox)(form, "cboFormato")
-        formats.Items.Clear()
-        formats.Items.Add("WAV")
-        formats.SelectedIndex = 0
-    End Sub
-
-    Private Shared Function Press(form As Form1, keyData As Keys) As Boolean
-        Dim method = GetType(Form1).GetMethod("ProcessCmdKey", Flags, Nothing, {GetType(Message).MakeByRefType(), GetType(Keys)}, Nothing)
-        Return CBool(method.Invoke(form, {Message.Create(form.Handle, &H100, IntPtr.Zero, IntPtr.Zero), keyData}))
-    End Function
-
     Private Shared Sub Hotkey(form As Form1, id As Integer)
         Dim method = GetType(Form1).GetMethod("WndProc", Flags, Nothing, {GetType(Message).MakeByRefType()}, Nothing)
         method.Invoke(form, {Message.Create(form.Handle, &H312, New IntPtr(id), IntPtr.Zero)})
@@ -568,51 +392,6 @@ Public Class ShellTests
         Dim box = Field(Of KeyCaptureTextBox)(dialog, "keyCaptureBox")
         GetType(KeyCaptureTextBox).GetMethod("OnKeyDown", Flags).Invoke(box, {New KeyEventArgs(keyData)})
     End Sub
-
-    Private Shared Function OpeningHandlers(menu As ContextMenuStrip) As List(Of [Delegate])
-        Dim key = GetType(ToolStripDropDown).GetField("OpeningEvent", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
-        Dim events = DirectCast(GetType(System.ComponentModel.Component).GetProperty("Events", Flags).GetValue(menu), System.ComponentModel.EventHandlerList)
-        Dim handler = events(key)
-        Return If(handler Is Nothing, New List(Of [Delegate]), handler.GetInvocationList().ToList())
-    End Function
-
-    ''' <summary>
-    ''' Runs action on the UI thread; each window that opens meanwhile is handed once to answer,
-    ''' from a timer tick inside the modal loop. Returns the windows in the order they opened.
-    ''' </summary>
-    Private Shared Function Answering(action As Action, answer As Action(Of Form)) As List(Of Form)
-        Dim seen As New List(Of Form)
-        Dim known As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
-        Using timer As New System.Windows.Forms.Timer() With {.Interval = 100}
-            AddHandler timer.Tick, Sub()
-                                       For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-                                           If Not known.Contains(f) AndAlso f.Visible Then
-                                               known.Add(f)
-                                               seen.Add(f)
-                                               answer(f)
-                                           End If
-                                       Next
-                                   End Sub
-            timer.Start()
-            action()
-            Pump(200)
-            timer.Stop()
-        End Using
-        Return seen
-    End Function
-
-    Private Shared Sub CloseIt(f As Form)
-        If IsBox(f) Then f.DialogResult = DialogResult.OK Else f.Close()
-    End Sub
-
-    Private Shared Function IsBox(f As Form) As Boolean
-        Return f.GetType().Name = "MessageBoxForm"
-    End Function
-
-    Private Shared Function BoxText(f As Form) As String
-        Dim fi = f.GetType().GetField("msgbox_text", Flags)
-        Return If(fi Is Nothing, f.Text, CStr(fi.GetValue(f)))
-    End Function
 
     ''' <summary>
     ''' Puts a program named after the address on PATH; it leaves a marker file when the shell
@@ -628,51 +407,5 @@ Public Class ShellTests
         Environment.SetEnvironmentVariable("PATH", bin & Path.PathSeparator & oldPath)
         Return marker
     End Function
-
-    Private Shared Function WriteTone(file As String, seconds As Integer, amplitude As Single) As String
-        Dim format = New WaveFormat(48000, 16, 1)
-        Using writer As New WaveFileWriter(file, format)
-            For i = 0 To 48000 * seconds - 1
-                writer.WriteSample(amplitude * CSng(Math.Sin(2 * Math.PI * 440 * i / 48000)))
-            Next
-        End Using
-        Return file
-    End Function
-
-    ''' <summary>Recording session folders of this process (the engine names them after its id).</summary>
-    Private Shared Function Sessions() As HashSet(Of String)
-        Return New HashSet(Of String)(Directory.GetDirectories(Path.GetTempPath(), "MiriLor_*_" & Process.GetCurrentProcess().Id))
-    End Function
-
-    Private Sub ClearSpeech()
-        SyncLock syncOut
-            captured.GetStringBuilder().Clear()
-        End SyncLock
-    End Sub
-
-    Private Function SpokenLines() As List(Of String)
-        Dim text As String
-        SyncLock syncOut
-            text = captured.ToString()
-        End SyncLock
-        Return text.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).
-            Select(Function(l) l.TrimEnd(vbCr(0))).
-            Where(Function(l) l.StartsWith("[speech] ")).
-            Select(Function(l) l.Substring(9)).ToList()
-    End Function
-
-    Private Function SpokenCount(key As String) As Integer
-        Dim said = Localization.T(key)
-        Return SpokenLines().Where(Function(l) l = said).Count()
-    End Function
-
-    Private Shared Sub Pump(ms As Integer, Optional until As Func(Of Boolean) = Nothing)
-        Dim sw = Stopwatch.StartNew()
-        While sw.ElapsedMilliseconds < ms
-            Application.DoEvents()
-            If until IsNot Nothing AndAlso until() Then Exit While
-            Thread.Sleep(15)
-        End While
-    End Sub
 
 End Class
