@@ -6,7 +6,7 @@ Imports NAudio.Wave
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>Reflection on the program's private members, and the helpers the test classes share.</summary>
-Friend Module Reflect
+Friend Module Helpers
 
     Private Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or
                                                      Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Static
