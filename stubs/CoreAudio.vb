@@ -26,7 +26,6 @@ Namespace NAudio.CoreAudioApi
         Public ReadOnly Property ID As String
         Public ReadOnly Property FriendlyName As String
         Public ReadOnly Property DataFlow As DataFlow
-        Public ReadOnly Property State As DeviceState = DeviceState.Active
         ''' <summary>Environment variable naming the WAV file this endpoint captures.</summary>
         Friend ReadOnly Property SourceVariable As String
 
@@ -47,7 +46,7 @@ Namespace NAudio.CoreAudioApi
             New MMDevice("{0.0.0.00000000}.{standin-speakers}", "Speakers (stand-in)", DataFlow.Render, "STANDIN_LOOPBACK_WAV")}
 
         Public Function EnumerateAudioEndPoints(flow As DataFlow, stateMask As DeviceState) As List(Of MMDevice)
-            Return Devices.Where(Function(d) d.DataFlow = flow AndAlso (d.State And stateMask) <> 0).ToList()
+            Return Devices.Where(Function(d) d.DataFlow = flow).ToList()
         End Function
 
         Public Function GetDefaultAudioEndpoint(flow As DataFlow, role As Role) As MMDevice
