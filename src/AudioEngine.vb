@@ -425,6 +425,8 @@ Public Class AudioEngine
             If onLog IsNot Nothing Then onLog.Invoke("Nota: il dispositivo selezionato non espone loopback; uso il predefinito.")
             loopCapture = New WasapiLoopbackCapture()
         Catch ex As Exception
+            ' What the start has opened so far is released, so a later start is not refused.
+            ForceStop()
             Throw New AudioDeviceException($"Impossibile inizializzare la cattura loopback: {ex.Message}", "Loopback", renderDevice.ID, ex)
         End Try
 
@@ -561,8 +563,11 @@ Public Class AudioEngine
         Catch ex As Exception
             ' Cleanup microfoni aggiuntivi se errore
             CleanupAdditionalMicrophones()
-            ' Extra mics are released before the rethrow. The error reaches the caller as an
+            ' The main captures, writers and session folder go too, and auto-start stops waiting,
+            ' so a later start is not refused. The error reaches the caller as an
             ' AudioDeviceException.
+            ForceStop()
+            isWaitingForTrigger = False
             Throw New AudioDeviceException($"Errore avvio catture multi-mic: {ex.Message}", "MultiMic", "", ex)
         End Try
     End Sub
@@ -1452,32 +1457,48 @@ Public Class AudioEngine
             ' ignora, lasciamo i default del motore
         End Try
 
-        ' --- Capture MIC ---
-        testMicCap = New WasapiCapture(micDevice, False, micBufferMs)
-        ' The writer uses the device's native format, so the test files need the same conversion
-        ' as recordings.
-        testMicWriter = New WaveFileWriter(testTempMicPath, testMicCap.WaveFormat)
-        AddHandler testMicCap.DataAvailable, AddressOf TestMic_DataAvailable
-
-        ' --- Capture LOOP (loopback) ---
         Try
-            testLoopCap = New WasapiLoopbackCapture(renderDevice)
-        Catch ex As MissingMethodException
-            If onTestLog IsNot Nothing Then onTestLog.Invoke("Nota: uso il loopback del dispositivo di uscita predefinito.")
-            testLoopCap = New WasapiLoopbackCapture()
-        Catch ex As NotSupportedException
-            If onTestLog IsNot Nothing Then onTestLog.Invoke("Nota: il dispositivo selezionato non espone loopback; uso il predefinito.")
-            testLoopCap = New WasapiLoopbackCapture()
-        Catch ex As Exception
-            Throw New AudioDeviceException($"Impossibile inizializzare la cattura loopback per il test: {ex.Message}", "Loopback", renderDevice.ID, ex)
+            ' --- Capture MIC ---
+            testMicCap = New WasapiCapture(micDevice, False, micBufferMs)
+            ' The writer uses the device's native format, so the test files need the same
+            ' conversion as recordings.
+            testMicWriter = New WaveFileWriter(testTempMicPath, testMicCap.WaveFormat)
+            AddHandler testMicCap.DataAvailable, AddressOf TestMic_DataAvailable
+
+            ' --- Capture LOOP (loopback) ---
+            Try
+                testLoopCap = New WasapiLoopbackCapture(renderDevice)
+            Catch ex As MissingMethodException
+                If onTestLog IsNot Nothing Then onTestLog.Invoke("Nota: uso il loopback del dispositivo di uscita predefinito.")
+                testLoopCap = New WasapiLoopbackCapture()
+            Catch ex As NotSupportedException
+                If onTestLog IsNot Nothing Then onTestLog.Invoke("Nota: il dispositivo selezionato non espone loopback; uso il predefinito.")
+                testLoopCap = New WasapiLoopbackCapture()
+            Catch ex As Exception
+                Throw New AudioDeviceException($"Impossibile inizializzare la cattura loopback per il test: {ex.Message}", "Loopback", renderDevice.ID, ex)
+            End Try
+
+            testLoopWriter = New WaveFileWriter(testTempLoopPath, testLoopCap.WaveFormat)
+            AddHandler testLoopCap.DataAvailable, AddressOf TestLoop_DataAvailable
+
+            ' Avvio
+            testMicCap.StartRecording()
+            testLoopCap.StartRecording()
+        Catch
+            ' A capture that cannot be opened or started releases what the test holds, so a later
+            ' test can start.
+            Try : testMicCap?.Dispose() : Catch : End Try
+            testMicCap = Nothing
+            Try : testLoopCap?.Dispose() : Catch : End Try
+            testLoopCap = Nothing
+            Try : testMicWriter?.Dispose() : Catch : End Try
+            testMicWriter = Nothing
+            Try : testLoopWriter?.Dispose() : Catch : End Try
+            testLoopWriter = Nothing
+            SafeDeleteDirNoRetry(testTempDir)
+            testActive = False
+            Throw
         End Try
-
-        testLoopWriter = New WaveFileWriter(testTempLoopPath, testLoopCap.WaveFormat)
-        AddHandler testLoopCap.DataAvailable, AddressOf TestLoop_DataAvailable
-
-        ' Avvio
-        testMicCap.StartRecording()
-        testLoopCap.StartRecording()
         onTestLog?.Invoke($"Test: cattura avviata ({durationSec}s). Temporanei in: {testTempDir}")
 
         ' Aggiorna manifest con sample rates
@@ -2613,9 +2634,12 @@ Public Class AudioEngine
 
             ' Sorgente di controllo combinando tutte le catture microfono + loop
             Dim sources As New List(Of ISampleProvider)
+            ' The readers under the sources, closed with them at the end.
+            Dim readers As New List(Of WaveFileReader)
 
             ' Aggiungi primary mic
             Dim primaryReader As New WaveFileReader(micPath)
+            readers.Add(primaryReader)
             sources.Add(ToFloat48kStereoProvider(primaryReader, micInputMode))
 
             ' Aggiungi tutte le catture dei microfoni aggiuntivi
@@ -2623,6 +2647,7 @@ Public Class AudioEngine
                 If File.Exists(addMicPath) Then
                     Try
                         Dim addMicReader As New WaveFileReader(addMicPath)
+                        readers.Add(addMicReader)
                         Dim addMicProvider = ToFloat48kStereoProvider(addMicReader, micInputMode)
                         sources.Add(addMicProvider)
                     Catch
@@ -2633,6 +2658,7 @@ Public Class AudioEngine
 
             ' Aggiungi loop
             Dim loopReader As New WaveFileReader(loopPath)
+            readers.Add(loopReader)
             sources.Add(ToFloat48kStereoProvider(loopReader, Nothing))
 
             ' Combina tutti con mixing
@@ -2670,8 +2696,9 @@ Public Class AudioEngine
                 End If
             End Using
 
-            ' Only sources that implement IDisposable are disposed. Errors are ignored.
-            For Each src In sources
+            ' Sources that implement IDisposable are disposed, then the readers under them. Errors
+            ' are ignored.
+            For Each src In sources.Cast(Of Object)().Concat(readers)
                 Try
                     If TypeOf src Is IDisposable Then
                         DirectCast(src, IDisposable).Dispose()
@@ -2823,6 +2850,8 @@ Public Class AudioEngine
                         ' Lista per raccogliere TUTTI i microfoni (process + duck)
                         Dim allMicProcSources As New List(Of ISampleProvider)
                         Dim allMicDuckSources As New List(Of ISampleProvider)
+                        ' The extra mics' readers, closed once the file is written.
+                        Dim addMicReaders As New List(Of WaveFileReader)
 
                         ' Aggiungi il mic principale
                         allMicProcSources.Add(micProcWithFx)
@@ -2840,6 +2869,7 @@ Public Class AudioEngine
                                         ' main mic: one for the mix with FX, one for the ducking
                                         ' control.
                                         Dim addMicReaderDuck As New WaveFileReader(addMicPath)
+                                        addMicReaders.AddRange({addMicReaderProc, addMicReaderDuck})
 
                                         ' Processo con FX
                                         Dim addMicProvProc As ISampleProvider = ToFloat48kStereoProvider(addMicReaderProc, micInputMode)
@@ -2921,6 +2951,9 @@ Public Class AudioEngine
                             Dim wv = ToWave16(finalTruncated)
                             EncodeToCompressed(wv, outFile, fmt, kbps, logCb)
                         End If
+                        For Each r In addMicReaders
+                            r.Dispose()
+                        Next
 
                         ' 100% - Export unificato completato
                         If progressCb IsNot Nothing Then progressCb(100)

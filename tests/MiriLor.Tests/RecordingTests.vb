@@ -42,6 +42,7 @@ Public Class RecordingTests
 
         Dim files = Record(form, 1.2)
 
+        Assert.Empty(OpenSessionFiles())
         Dim expected = {("Sep_MIC.wav", 440, 0.5), ("Sep_MIC2.wav", 1320, 0.25), ("Sep_LOOP.wav", 880, 0.25), ("Sep_BG.wav", 220, 0.4)}
         Assert.Equal(expected.Select(Function(x) x.Item1).OrderBy(Function(x) x), files.Select(AddressOf Path.GetFileName).OrderBy(Function(x) x))
         For Each e In expected
@@ -193,8 +194,36 @@ Public Class RecordingTests
         Assert.Equal(SecondMic, saved.MultiMicConfig1)
 
         Dim outFile = Assert.Single(Record(form, 1.2))
+        Assert.Empty(OpenSessionFiles())
         Assert.InRange(Level(outFile, 440), 0.4, 0.6)
         Assert.InRange(Level(outFile, 1320), 0.2, 0.3)
+    End Sub
+
+    ''' <summary>
+    ''' A loopback that cannot start (its file missing) fails Start and the test with its own
+    ''' error; once it is back, the test and a recording both run.
+    ''' </summary>
+    <Fact>
+    Public Sub CaptureThatFailsToStartLeavesRecordingAndTestFreeToStartAgain()
+        Sources(mic1:=440, loopHz:=880)
+        Dim goodLoop = Environment.GetEnvironmentVariable("STANDIN_LOOPBACK_WAV")
+        Environment.SetEnvironmentVariable("STANDIN_LOOPBACK_WAV", Path.Combine(work, "missing.wav"))
+        Dim form = NewForm()
+        Dim boxes = Answering(Sub()
+                                  Field(Of Button)(form, "btnAvvia").PerformClick()
+                                  Press(form, Keys.Control Or Keys.T)
+                              End Sub).Select(AddressOf BoxText).ToList()
+        Assert.Equal(2, boxes.Count)
+        Assert.All(boxes, Sub(t) Assert.Contains("missing.wav", t))
+
+        Environment.SetEnvironmentVariable("STANDIN_LOOPBACK_WAV", goodLoop)
+        Assert.Empty(Answering(Sub()
+                                   Assert.True(Press(form, Keys.Control Or Keys.T))
+                                   Pump(500)
+                                   Press(form, Keys.Control Or Keys.T)
+                                   Assert.True(Pump(15000, Function() Not Field(Of Boolean)(form, "isTestUI")))
+                               End Sub).Select(AddressOf BoxText))
+        Assert.InRange(Level(Assert.Single(Record(form, 1)), 880), 0.4, 0.6)
     End Sub
 
     ''' <summary>Ctrl+T starts the test; pressed again after a second it stops it and plays back what it took.</summary>
@@ -293,6 +322,14 @@ Public Class RecordingTests
         Environment.SetEnvironmentVariable("STANDIN_LOOPBACK_WAV", If(loopHz > 0, WriteTone(Path.Combine(work, "loop.wav"), 3, 0.5, {loopHz, loopHz}, 44100), Nothing))
         Environment.SetEnvironmentVariable("STANDIN_MIC2_WAV", If(mic2 > 0, WriteTone(Path.Combine(work, "mic2.wav"), 3, 0.5, {mic2, mic2}), Nothing))
     End Sub
+
+    ''' <summary>Files in recording session folders that this process still holds open (Linux /proc).</summary>
+    Private Shared Function OpenSessionFiles() As String()
+        Dim psi As New ProcessStartInfo("ls", $"-l /proc/{Process.GetCurrentProcess().Id}/fd") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using p = Process.Start(psi)
+            Return p.StandardOutput.ReadToEnd().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(l) l.Contains("/MiriLor_")).ToArray()
+        End Using
+    End Function
 
     Private Shared Function Ffmpeg(args As String) As String
         Dim psi As New ProcessStartInfo(FFmpegManager.GetFFmpegPath(), args) With {.UseShellExecute = False, .RedirectStandardError = True}
