@@ -755,8 +755,8 @@ Public Class AudioEngine
                 Return
             End If
 
-            ' Don't write during pause (streaming approach)
-            If _isPaused Then
+            ' Don't write during pause (streaming approach) or while auto-start waits
+            If _isPaused OrElse isWaitingForTrigger Then
                 Return
             End If
 
@@ -834,6 +834,10 @@ Public Class AudioEngine
 
                 ' Alimenta il preroll buffer solo in attesa o in pausa automatica
                 If preRollBuffer IsNot Nothing Then
+                    ' The pre-roll holds the mic as the file gets it: at the rec gain, and silence
+                    ' while muted. The detector above has already read the plain input.
+                    Buffer.BlockCopy(ApplyGainToBuffer(e.Buffer, e.BytesRecorded, micCapture.WaveFormat, recMicGain, micScratch), 0, floatSamples, 0, e.BytesRecorded)
+                    If micMuted Then Array.Clear(floatSamples, 0, sampleCount)
                     ' The pre-roll is fed only while waiting or auto-paused. During active
                     ' recording nothing is buffered, so a flush holds only the audio just before
                     ' the trigger.
@@ -911,6 +915,18 @@ Public Class AudioEngine
     End Sub
 
     ' ====== Auto-rec/silence auto-stop handlers ======
+    ''' <summary>
+    ''' Writes silence as long as the mic pre-roll just flushed (bytes in the mic format) into the
+    ''' loop and extra mic files, so every track stays in step with the mic.
+    ''' </summary>
+    Private Sub PadTracksForPreRoll(bytes As Integer)
+        For Each w In additionalMicWriters.Concat({loopWriter}).Where(Function(x) x IsNot Nothing)
+            Dim n = CInt(CLng(bytes) * w.WaveFormat.AverageBytesPerSecond \ micWriter.WaveFormat.AverageBytesPerSecond)
+            n -= n Mod w.WaveFormat.BlockAlign
+            w.Write(New Byte(n - 1) {}, 0, n)
+        Next
+    End Sub
+
     Private Sub OnAutoRecTriggerActivated()
         ' Two paths. In waiting mode it opens the writers, flushes the pre-roll and starts
         ' writing. While auto-paused it flushes the pre-roll and resumes. In any other state it
@@ -955,6 +971,7 @@ Public Class AudioEngine
                             Dim prerollBytes = New Byte(prerollSamples.Length * 4 - 1) {}
                             Buffer.BlockCopy(prerollSamples, 0, prerollBytes, 0, prerollBytes.Length)
                             micWriter.Write(prerollBytes, 0, prerollBytes.Length)
+                            PadTracksForPreRoll(prerollBytes.Length)
                             Logger.Info($"Auto-rec: Pre-roll flushed ({prerollSamples.Length} samples)", "AutoRec")
                         End If
                         ' The buffer is cleared after the flush so an old segment's audio is never
@@ -986,6 +1003,7 @@ Public Class AudioEngine
                             Dim prerollBytes = New Byte(prerollSamples.Length * 4 - 1) {}
                             Buffer.BlockCopy(prerollSamples, 0, prerollBytes, 0, prerollBytes.Length)
                             micWriter.Write(prerollBytes, 0, prerollBytes.Length)
+                            PadTracksForPreRoll(prerollBytes.Length)
                             ' The duration assumes the pre-roll's fixed 48 kHz stereo layout. For
                             ' example, 96000 samples gives 1.000 s.
                             Dim prerollDurationSec = prerollSamples.Length / 48000.0 / 2  ' 48kHz stereo
@@ -1147,9 +1165,6 @@ Public Class AudioEngine
                                 ' Torna a waiting mode (resetta detector e flag)
                                 isWaitingForTrigger = True
                                 autoRecTriggerActivated = False
-                                ' stopping is cleared before the restart so the next trigger
-                                ' release can start another segment export.
-                                stopping = False
 
                                 ' Svuota il preroll buffer così non contiene il trigger rantio
                                 ' (altrimenti al prossimo request il buffer include il pre-roll col vecchio segmento)
@@ -1194,6 +1209,10 @@ Public Class AudioEngine
                                 If autoRecConfig IsNot Nothing AndAlso autoRecConfig.EnableAnnouncements Then
                                     onSpeak?.Invoke(Localization.T("Say_AutoReadyNextSegment"))
                                 End If
+                                ' stopping is cleared once the next segment is ready, so the next
+                                ' trigger release can start another segment export and a stop
+                                ' that waited for this one finds the restarted captures.
+                                stopping = False
                             Catch ex As Exception
                                 Logger.Error($"Errore esportazione segmento: {ex.Message}", "AutoRec")
                                 onLog?.Invoke($"ERRORE esportazione segmento: {ex.Message}")
@@ -1983,9 +2002,17 @@ Public Class AudioEngine
             Return
         End If
 
-        ' The callbacks passed in are already stored above, even when this call returns because a
-        ' stop is in progress.
-        If stopping Then Return
+        ' The callbacks passed in are already stored above. While a stop or an auto-start segment
+        ' export is in progress, a pool thread waits for it to end and then makes this call again.
+        If stopping Then
+            ThreadPool.QueueUserWorkItem(Sub(a)
+                                             While stopping
+                                                 Thread.Sleep(50)
+                                             End While
+                                             StopRecording(logCb, onReady, onDone, onProgress)
+                                         End Sub)
+            Return
+        End If
 
         ' Ferma timer inattività al momento dello stop
         StopInactivityTimer()
@@ -2003,7 +2030,7 @@ Public Class AudioEngine
             softTailMs = 0
         End Try
 
-        ' stopping is set before the thread starts, so a second StopRecording call returns at the
+        ' stopping is set before the thread starts, so a second StopRecording call waits at the
         ' stopping check.
         stopping = True
 

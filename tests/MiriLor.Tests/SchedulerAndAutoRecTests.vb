@@ -262,6 +262,8 @@ Public Class SchedulerAndAutoRecTests
     <Fact>
     Public Sub AutoStartExportsEachSoundWithItsPreRollAndWaitsAgain()
         Burst(1.0, 1.0, 1.5)
+        ' The system sound plays an 880 Hz tone at the same time: the loop track keeps in step.
+        Environment.SetEnvironmentVariable("STANDIN_LOOPBACK_WAV", WriteTone(Path.Combine(work, "loop.wav"), 3.5, 0.5, {880, 880}, fromS:=1.0, toS:=2.0))
         UseAutoRec("AutoStart")
         Dim form = NewForm()
         Click(form, "BtnAvvia_Click")
@@ -274,7 +276,28 @@ Public Class SchedulerAndAutoRecTests
             Assert.InRange(Duration(f), 1.6, 2.6)
             Assert.InRange(Peak(f), 0.3, 1.0)
             Assert.InRange(Peak(f, 0, 0.3), 0.0, 0.01)
+            Assert.InRange(Level(f, 880, 0.6, 1.2), 0.2, 0.6)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' The mic muted while waiting: the sound still starts a segment, but none of it (pre-roll
+    ''' included) reaches the file. Stop pressed during that segment's export ends the recording
+    ''' once the export is done.
+    ''' </summary>
+    <Fact>
+    Public Sub MutedMicLeavesNoPreRollAndStopDuringSegmentExportEndsTheRecording()
+        Burst(1.0, 1.0, 1.5)
+        UseAutoRec("AutoStart")
+        Dim form = NewForm()
+        Dim engine = Field(Of AudioEngine)(form, "engine")
+        Click(form, "BtnAvvia_Click")
+        Field(Of CheckBox)(form, "chkMuteMic").Checked = True
+
+        Assert.True(Pump(10000, Function() Field(Of Boolean)(engine, "stopping")))
+        Click(form, "BtnStop_Click")
+        Assert.True(Pump(15000, Function() Field(Of Button)(form, "btnAvvia").Enabled AndAlso Not engine.IsRecording))
+        Assert.InRange(Peak(Assert.Single(Finished())), 0.0, 0.01)
     End Sub
 
     ' ===== 5. Auto-pause =====
