@@ -41,7 +41,8 @@ Public Class FxLimiter
     End Sub
 
     ''' <summary>
-    ''' A 3 ms lookahead at 48000 Hz is 144 frames, or 288 samples for stereo. A rebuild clears the
+    ''' A 3 ms lookahead at 48000 Hz is 144 frames, or 288 samples for stereo; the buffer holds one
+    ''' frame more, so the frame read back is the one written 144 frames earlier. A rebuild clears the
     ''' buffer and resets gain to unity, so every settings update restarts the limiter.
     ''' </summary>
     Private Sub RebuildBuffer()
@@ -49,7 +50,7 @@ Public Class FxLimiter
         If laSize = 0 Then
             laBuf = Array.Empty(Of Single)()
         Else
-            ReDim laBuf(laSize * _ch - 1)
+            ReDim laBuf((laSize + 1) * _ch - 1)
         End If
         laWrite = 0
         curGain = 1.0F
@@ -88,7 +89,7 @@ Public Class FxLimiter
         End If
 
         Dim n As Integer = frames * _ch
-        Dim wr As Integer = laWrite
+        Dim wr As Integer = (laWrite + _ch) Mod laBuf.Length
         Dim idx As Integer = 0
 
         While idx < n
@@ -111,11 +112,11 @@ Public Class FxLimiter
             For c As Integer = 0 To _ch - 1
                 laBuf(laWrite) = buffer(idx + c)
                 laWrite += 1
-                ' The index wraps at laSize × channels, the interleaved buffer length.
+                ' The index wraps at (laSize + 1) × channels, the interleaved buffer length.
                 If laWrite >= laBuf.Length Then laWrite = 0
             Next
 
-            ' Read samples at wr (pre-write position) and apply gain
+            ' Read samples at wr (the oldest frame, laSize frames back) and apply gain
             For c As Integer = 0 To _ch - 1
                 Dim s As Single = laBuf(wr)
                 buffer(idx + c) = s * curGain

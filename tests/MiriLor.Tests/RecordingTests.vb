@@ -176,6 +176,27 @@ Public Class RecordingTests
         Assert.True(Peak(outFile) < 0.27, "master limiter")
     End Sub
 
+    ''' <summary>A 20 ms full-scale burst on a half-scale level: the limiter's 3 ms lookahead lowers the gain before it arrives.</summary>
+    <Fact>
+    Public Sub LimiterLookaheadLowersTheGainAheadOfATransient()
+        Dim mic = Path.Combine(work, "burst.wav")
+        Using w As New NAudio.Wave.WaveFileWriter(mic, NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(48000, 2))
+            For i = 0 To 47999
+                Dim v = If(i >= 24000 AndAlso i < 24960, 1.0F, 0.5F)
+                w.WriteSample(v) : w.WriteSample(v)
+            Next
+        End Using
+        Environment.SetEnvironmentVariable("STANDIN_MIC1_WAV", mic)
+
+        Dim ch, rate As Integer
+        Dim x = Samples(Assert.Single(Record(NewForm(), 1.2)), ch, rate)
+
+        Dim burst = Enumerable.Range(0, x.Length \ ch).First(Function(i) x(i * ch) > 0.7F)
+        Assert.InRange(x((burst - 200) * ch), 0.49F, 0.51F)
+        Assert.InRange(x((burst - 100) * ch), 0.43F, 0.46F)
+        Assert.True(x.Skip(burst * ch).Take(1000).Max() < 0.9F, "limiter")
+    End Sub
+
     ''' <summary>The "+" beside the microphone: the second one checked at gain 50, OK; the next recording holds it.</summary>
     <Fact>
     Public Sub MicrophoneCheckedInMultiMicWindowIsSavedAndMixedIntoTheNextRecording()
