@@ -27,6 +27,7 @@ Friend Class LoopingSampleProvider
         Implements ISampleProvider.Read
 
         Dim total As Integer = 0
+        Dim fresh As Boolean = False
         While count > 0
             If current Is Nothing Then Exit While
             ' A read of 0 means the current instance has finished. It is then replaced, or reading
@@ -34,11 +35,16 @@ Friend Class LoopingSampleProvider
             Dim r = current.Read(buffer, offset, count)
             If r > 0 Then
                 total += r : offset += r : count -= r
+                fresh = False
             Else
                 ' Without looping, the partial total is returned. Later reads keep asking the
                 ' finished instance.
                 If Not looping Then Exit While
+                ' An instance just made that reads nothing (an empty clip) would be replaced
+                ' forever: the stream ends as when the factory returns Nothing.
+                If fresh Then current = Nothing : Exit While
                 current = factory.Invoke() ' nuova istanza
+                fresh = True
                 ' If the factory returns Nothing, the stream ends. current stays Nothing, so later
                 ' reads return 0.
                 If current Is Nothing Then Exit While

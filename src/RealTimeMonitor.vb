@@ -32,6 +32,9 @@ Public Class RealTimeMonitor
     Private levelTimer As Threading.Timer
     Private lastMicLevel As Single = -90.0F
     Private lastLoopLevel As Single = -90.0F
+    ' Copie per il VU: il meter legge da qui, non dai buffer della preview
+    Private micLevelBuffer As BufferedWaveProvider
+    Private loopLevelBuffer As BufferedWaveProvider
 
     Private micDuckingBuffer As BufferedWaveProvider
     Private micDuckingFloat As ISampleProvider
@@ -42,6 +45,8 @@ Public Class RealTimeMonitor
     Private loopCapture As WasapiLoopbackCapture
     Private loopBuffer As BufferedWaveProvider
     Private loopFloat As ISampleProvider
+    Private loopDuckingBuffer As BufferedWaveProvider
+    Private loopDuckingFloat As ISampleProvider
     Public loopVolume As VolumeSampleProvider
 
     ' Toggleable loopback from Monitor (runtime only, no persistence)
@@ -206,7 +211,8 @@ Public Class RealTimeMonitor
         StartAudioChain()
         ' Set before loading the background because ActivateBackgroundInMixer returns at once
         ' while the monitor is inactive. If starting the main mic or the output throws, the
-        ' exception leaves StartMonitor before this line and the monitor stays inactive.
+        ' chain is released and the exception leaves StartMonitor before this line, so the
+        ' monitor stays inactive.
         _isActive = True
 
         ' 8) Carica background
@@ -443,11 +449,11 @@ Public Class RealTimeMonitor
             Dim loopLevel As Single? = Nothing
 
             ' Calcola livelli sui canali principali
-            If micBuffer IsNot Nothing AndAlso micBuffer.BufferedBytes > 0 Then
-                micLevel = CalculateRmsLevel(micBuffer)
+            If micLevelBuffer IsNot Nothing AndAlso micLevelBuffer.BufferedBytes > 0 Then
+                micLevel = CalculateRmsLevel(micLevelBuffer)
             End If
-            If loopBuffer IsNot Nothing AndAlso loopBuffer.BufferedBytes > 0 Then
-                loopLevel = CalculateRmsLevel(loopBuffer)
+            If loopLevelBuffer IsNot Nothing AndAlso loopLevelBuffer.BufferedBytes > 0 Then
+                loopLevel = CalculateRmsLevel(loopLevelBuffer)
             End If
 
             ' Invoca la callback direttamente dal thread del timer
@@ -547,6 +553,9 @@ Public Class RealTimeMonitor
             .BufferDuration = TimeSpan.FromMilliseconds(50)
         }
 
+        ' Buffer del VU: tiene i 4 KB che il meter legge, il resto si scarta
+        micLevelBuffer = New BufferedWaveProvider(micCapture.WaveFormat) With {.DiscardOnBufferOverflow = True, .BufferLength = 4096}
+
         AddHandler micCapture.DataAvailable, AddressOf OnMicrophoneDataAvailable
 
         ' Normalizza a 48k float stereo
@@ -569,8 +578,9 @@ Public Class RealTimeMonitor
         ' 50 ms buffer is full. The catch drops that block instead of failing the capture thread.
         ' If the first call throws, the ducking copy of that block is skipped too.
         Try
-            ' Passa gli stessi dati al buffer normale e a quello del ducking
+            ' Passa gli stessi dati al buffer normale, a quello del VU e a quello del ducking
             micBuffer.AddSamples(args.Buffer, 0, args.BytesRecorded)
+            micLevelBuffer.AddSamples(args.Buffer, 0, args.BytesRecorded)
             ' The ducking sidechain gets its own copy of the same bytes. The preview path and the
             ' sidechain each pull from their own buffer, so neither takes samples away from the
             ' other.
@@ -700,15 +710,25 @@ Public Class RealTimeMonitor
                 .ReadFully = True,
                 .BufferDuration = TimeSpan.FromMilliseconds(135)
             }
+            ' Copia dedicata al ducking, come per il mic, e buffer del VU
+            loopDuckingBuffer = New BufferedWaveProvider(loopCapture.WaveFormat) With {
+                .DiscardOnBufferOverflow = False,
+                .ReadFully = True,
+                .BufferDuration = TimeSpan.FromMilliseconds(135)
+            }
+            loopLevelBuffer = New BufferedWaveProvider(loopCapture.WaveFormat) With {.DiscardOnBufferOverflow = True, .BufferLength = 4096}
             AddHandler loopCapture.DataAvailable, Sub(s, a)
                                                       Try
                                                           loopBuffer.AddSamples(a.Buffer, 0, a.BytesRecorded)
+                                                          loopLevelBuffer.AddSamples(a.Buffer, 0, a.BytesRecorded)
+                                                          loopDuckingBuffer.AddSamples(a.Buffer, 0, a.BytesRecorded)
                                                       Catch ex As InvalidOperationException
                                                       End Try
                                                   End Sub
 
             ' Loopback stereo, passa senza FX
             loopFloat = NormalizeToFloat48kStereo(loopBuffer, "Stereo")
+            loopDuckingFloat = NormalizeToFloat48kStereo(loopDuckingBuffer, "Stereo")
             loopVolume = New VolumeSampleProvider(loopFloat)
             loopVolume.Volume = Math.Max(0.0F, Math.Min(2.0F, My.Settings.RecLoopGainPercent / 100.0F))
         Catch ex As Exception
@@ -785,9 +805,12 @@ Public Class RealTimeMonitor
                 ' Each lap reopens the file with a fresh reader and resampler and reapplies the
                 ' same offset captured in offMs.
                 bgFloat = New LoopingSampleProvider(Function()
-                                                        Dim loopReader As New MediaFoundationReader(bgFilePath)
+                                                        ' The finished lap's reader and resampler are closed; the last is closed at dispose.
+                                                        bgResampler?.Dispose() : bgReader?.Dispose()
+                                                        bgReader = New MediaFoundationReader(bgFilePath)
                                                         Dim targetFmt = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
-                                                        Dim loopSource As ISampleProvider = New WaveToSampleProvider(New MediaFoundationResampler(loopReader, targetFmt) With {.ResamplerQuality = 15})
+                                                        bgResampler = New MediaFoundationResampler(bgReader, targetFmt) With {.ResamplerQuality = 15}
+                                                        Dim loopSource As ISampleProvider = New WaveToSampleProvider(bgResampler)
                                                         If offMs > 0 Then loopSource = New BgOffsetProvider(loopSource, offMs)
                                                         Return loopSource
                                                     End Function, True)
@@ -834,8 +857,8 @@ Public Class RealTimeMonitor
         ' A failed settings read includes loopback, unlike the False initialiser.
         Try : includeLoop = My.Settings.DuckingIncludeLoopback : Catch : includeLoop = True : End Try
 
-        If includeLoop AndAlso loopFloat IsNot Nothing Then
-            mixList.Add(loopFloat)
+        If includeLoop AndAlso loopDuckingFloat IsNot Nothing Then
+            mixList.Add(loopDuckingFloat)
         End If
 
         If mixList.Count = 0 Then Return Nothing
@@ -914,6 +937,8 @@ Public Class RealTimeMonitor
         Try
             micCapture.StartRecording()
         Catch
+            ' StopMonitor skips an inactive monitor: a failed start releases the chain here
+            DisposeAllComponents()
             Throw
         End Try
 
@@ -937,6 +962,7 @@ Public Class RealTimeMonitor
         Try
             outDevice.Play()
         Catch
+            DisposeAllComponents()
             Throw
         End Try
     End Sub
@@ -1007,6 +1033,8 @@ Public Class RealTimeMonitor
         micBuffer = Nothing : micFloat = Nothing : micFx = Nothing : micVolume = Nothing
         ' Pulisci buffers ducking
         micDuckingBuffer = Nothing : micDuckingFloat = Nothing
+        loopDuckingBuffer = Nothing : loopDuckingFloat = Nothing
+        micLevelBuffer = Nothing : loopLevelBuffer = Nothing
         loopBuffer = Nothing : loopFloat = Nothing : loopVolume = Nothing
         loopBuffer = Nothing : loopFloat = Nothing : loopVolume = Nothing
         bgFloat = Nothing : bgVolume = Nothing

@@ -216,6 +216,62 @@ Public Class MonitorAndSettingsTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub PreviewMeterShowsLoopbackLevelWithoutTakingItsSamples()
+        settings.EnableLoopbackInMonitor = True
+        Environment.SetEnvironmentVariable("STANDIN_LOOPBACK_WAV", Tone("system.wav", 660))
+        Dim form = NewForm()
+        Dim shown = ""
+        Preview(form, Sub()
+                          Pump(1500)
+                          shown = Field(Of Label)(form, "lblLoopLevel").Text
+                      End Sub)
+
+        Assert.Matches("\(-15[.,]\d dBFS\)", shown)
+        Assert.True(Gaps(speakers, 0) < 0.01, "dropouts in the loopback")
+    End Sub
+
+    ''' <summary>Ducking on the loopback: the background (left only) ducks, the loopback (alone on the right) plays whole.</summary>
+    <Fact>
+    Public Sub BackgroundDuckedUnderLoopbackLeavesLoopbackWhole()
+        settings.EnableLoopbackInMonitor = True
+        settings.DuckingEnabled = True
+        settings.DuckingIncludeLoopback = True
+        Environment.SetEnvironmentVariable("STANDIN_LOOPBACK_WAV", Tone("system.wav", 660))
+        Dim form = NewForm()
+        settings.BgFilePath = Tone("bg.wav", 880, 0)
+
+        Preview(form, Sub() Pump(1500))
+
+        Assert.True(Level(speakers, 880, 0.6, 1.4) < 0.1, "ducking")
+        Assert.True(Gaps(speakers, 1) < 0.01, "dropouts in the loopback")
+    End Sub
+
+    <Fact>
+    Public Sub LoopedEmptyBackgroundLeavesPreviewPlaying()
+        settings.BgLoop = True
+        Environment.SetEnvironmentVariable("STANDIN_MIC1_WAV", Tone("mic.wav", 440))
+        Dim form = NewForm()
+        settings.BgFilePath = WriteTone(Path.Combine(work, "empty.wav"), 0, 0.25, {880})
+
+        Preview(form, Sub() Pump(1000))
+
+        Assert.InRange(Level(speakers, 440, 0.5, 0.9), 0.1, 1.0)
+    End Sub
+
+    <Fact>
+    Public Sub FailedPreviewStartLeavesNoMonitorBehind()
+        Environment.SetEnvironmentVariable("STANDIN_MIC1_WAV", Path.Combine(work, "missing.wav"))
+        Dim form = NewForm()
+        Dim handlers = Function() If(DirectCast(GetType(FxLiveBus).GetField("FxSettingsChangedEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), [Delegate])?.GetInvocationList().Length, 0)
+        Dim before = handlers()
+
+        Dim box = Assert.Single(Answering(Sub() Press(form, Keys.Control Or Keys.U)))
+
+        Assert.Contains("missing.wav", BoxText(box))
+        Assert.Equal(before, handlers())
+    End Sub
+
     ' ---------------------------------------------------------------- rules under the jobs
 
     <Fact>
@@ -250,6 +306,14 @@ Public Class MonitorAndSettingsTests
                                    Press(form, Keys.Control Or Keys.U)
                                End Sub).Select(AddressOf BoxText))
     End Sub
+
+    ''' <summary>Share of the 1 ms blocks from 0.5 to 1.4 s that are silent in one channel.</summary>
+    Private Shared Function Gaps(file As String, channel As Integer) As Double
+        Dim ch, rate As Integer
+        Dim all = Samples(file, ch, rate)
+        Dim blocks = Enumerable.Range(500, 900).Select(Function(b) Enumerable.Range(b * rate \ 1000, rate \ 1000).Max(Function(i) Math.Abs(all(i * ch + channel))))
+        Return blocks.Count(Function(m) m < 0.01) / blocks.Count()
+    End Function
 
     ''' <summary>3 s of 16-bit 48 kHz, one sine (amplitude 0.25) per channel.</summary>
     Private Function Tone(name As String, ParamArray hz() As Double) As String
