@@ -2003,13 +2003,15 @@ Public Class AudioEngine
         End If
 
         ' The callbacks passed in are already stored above. While a stop or an auto-start segment
-        ' export is in progress, a pool thread waits for it to end and then makes this call again.
+        ' export is in progress, a pool thread waits for it to end and then, if still recording, makes
+        ' this call again.
         If stopping Then
             ThreadPool.QueueUserWorkItem(Sub(a)
                                              While stopping
                                                  Thread.Sleep(50)
                                              End While
-                                             StopRecording(logCb, onReady, onDone, onProgress)
+                                             ' A stop that has ended the recording meanwhile leaves nothing to do.
+                                             If IsRecording Then StopRecording(logCb, onReady, onDone, onProgress)
                                          End Sub)
             Return
         End If
