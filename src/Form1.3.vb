@@ -474,7 +474,9 @@ Partial Public Class Form1
                 ' Salva le modifiche
                 SaveSchedulesToSettings()
 
-                ' Timer per fermare la registrazione dopo la durata specificata
+                ' Timer per fermare la registrazione dopo la durata specificata: solo questa,
+                ' riconosciuta dall'ora di avvio che BtnAvvia_Click ha appena segnato
+                Dim startedAt As Date = recordingStartTime
                 Dim stopTimer As New Timer()
                 ' Interval is in milliseconds, so 90 minutes gives 90 * 60 * 1000 = 5,400,000. The
                 ' Integer product overflows above 35791 minutes, and 0 or less is rejected by
@@ -483,17 +485,16 @@ Partial Public Class Form1
                 stopTimer.Interval = schedule.DurationMinutes * 60 * 1000
                 AddHandler stopTimer.Tick,
                     Sub(s, e3)
-                        ' Se il timer è disposed (es. fermo manuale), esce subito
+                        ' Se il timer è già fermo o disposed, esce subito
                         If stopTimer Is Nothing OrElse stopTimer.Enabled = False Then Return
                         If btnStop Is Nothing OrElse Not btnStop.IsHandleCreated Then Return
 
-                        ' NON fermare se è esattamente il minuto successivo (es. 11:00 quando scade alle 11:00)
-                        If btnStop.Enabled AndAlso DateTime.Now.Minute <> schedule.DurationMinutes + 1 Then
+                        ' NON fermare un'altra registrazione (es. avviata dopo un fermo manuale di questa)
+                        If btnStop.Enabled AndAlso recordingStartTime = startedAt Then
                             BtnStop_Click(btnStop, EventArgs.Empty)
+                            ' Resetta il flag di registrazione automatica quando si ferma
+                            isAutomaticRecording = False
                         End If
-
-                        ' Resetta il flag di registrazione automatica quando si ferma
-                        isAutomaticRecording = False
 
                         ' Stopping on the first tick makes this a one-shot timer.
                         stopTimer.Stop()

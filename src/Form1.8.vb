@@ -120,7 +120,7 @@ Partial Public Class Form1
                                 ' The old monitor is replaced by a new instance, so gains and mute
                                 ' states are applied again so that it matches the UI.
                                 rtMon = New RealTimeMonitor()
-                                rtMon.StartMonitor(selMic, selOut, My.Settings.BgFilePath, My.Settings.PreviewLatencyMs, Nothing)
+                                rtMon.StartMonitor(selMic, selOut, My.Settings.BgFilePath, My.Settings.PreviewLatencyMs, multiMicConfig)
                                 RefreshRealTimeMonitorGains()
                                 ' Re-apply mute states for the live monitor after re-creating the monitor
                                 Try

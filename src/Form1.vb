@@ -543,7 +543,7 @@ Partial Public Class Form1
 											   rtMon.StopMonitor()
 
 											   rtMon = New RealTimeMonitor()
-											   rtMon.StartMonitor(sourceMic, monitorOut, bgPath, My.Settings.PreviewLatencyMs, Nothing)
+											   rtMon.StartMonitor(sourceMic, monitorOut, bgPath, My.Settings.PreviewLatencyMs, multiMicConfig)
 											   rtMon.RefreshGainsFromSettings()
 
 											   ' Ripristina stato mute

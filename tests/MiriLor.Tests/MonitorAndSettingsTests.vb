@@ -36,6 +36,18 @@ Public Class MonitorAndSettingsTests
             Assert.InRange(Level(speakers, hz, 0.6, 1.4), 0.05, 1.0)
         Next
         Assert.True(Level(speakers, 880, 0.0, 0.4) < 0.03, "the background starts after its offset")
+
+        ' Menu -> settings during the preview: the loopback option restarts it, extra mic and all.
+        Assert.True(Press(form, Keys.Control Or Keys.U))
+        Answering(Sub() Field(Of ToolStripMenuItem)(form, "miPrefs").PerformClick(),
+                  Sub(f)
+                      Field(Of CheckBox)(f, "chkIncludeLoop").Checked = False
+                      f.Close()
+                  End Sub)
+        Pump(1500)
+        Press(form, Keys.Control Or Keys.U)
+        Assert.True(Level(speakers, 660, 0.6, 1.4) < 0.03, "restarted without the loopback")
+        Assert.InRange(Level(speakers, 1000, 0.6, 1.4), 0.05, 1.0)
     End Sub
 
     <Fact>

@@ -131,22 +131,45 @@ Public Class SchedulerAndAutoRecTests
         Burst(0, 2, 0)
         Dim form = NewForm()
         Dim schedules = Field(Of List(Of ScheduleItem))(form, "schedules")
-        Dim item As New ScheduleItem With {.Name = "Single", .StartTime = Date.Now.AddSeconds(2), .DurationMinutes = 1}
+        ' A start inside a minute other than hh:59, so that its stop falls in the next minute.
+        Dim at = Date.Now.AddSeconds(2)
+        While at.Second < 5 OrElse at.Second > 50 OrElse at.Minute = 59
+            at = at.AddSeconds(1)
+        End While
+        Dim item As New ScheduleItem With {.Name = "Single", .StartTime = at, .DurationMinutes = 1}
         schedules.Add(item)
 
         ' Form1's own schedule timer starts it at its time; a single one is then removed.
-        Assert.True(Pump(8000, Function() Field(Of Boolean)(form, "isRecordingUI")))
+        Assert.True(Pump(70000, Function() Field(Of Boolean)(form, "isRecordingUI")))
         Dim started = Date.Now
         Assert.DoesNotContain(item, schedules)
         Assert.Equal("", settings.Schedule1)
-        ' The stop tick skips the minute DurationMinutes + 1 of the hour (left as found);
-        ' the tick reads the item again, so keep that minute out of reach.
-        item.DurationMinutes = 100
+        ' The stop falls in the minute DurationMinutes + 1 of the hour, as a one-minute schedule
+        ' at hh:01 does (the stop tick reads the item again).
+        item.DurationMinutes = at.AddMinutes(1).Minute - 1
 
         Assert.True(Pump(80000, Function() Finished().Length = 1))
         Assert.InRange(Duration(Finished()(0)), 58.0, 62.0)
         Assert.InRange(Peak(Finished()(0)), 0.3, 1.0)
         Assert.InRange((Date.Now - started).TotalSeconds, 59.0, 75.0)
+    End Sub
+
+    <Fact>
+    Public Sub ScheduledStopLeavesTheManualRecordingStartedAfterTheUserStoppedTheScheduledOne()
+        Burst(0, 2, 0)
+        Dim form = NewForm()
+        Field(Of Timer)(form, "scheduleTimer").Stop()
+        Dim engine = Field(Of AudioEngine)(form, "engine")
+        Dim clock = Stopwatch.StartNew()
+        Run(form, "TriggerScheduledRecording", New ScheduleItem With {.Name = "Single", .StartTime = Date.Now, .DurationMinutes = 1})
+        Assert.True(engine.IsRecording)
+
+        ' The user stops it and starts a recording of their own before its minute is over.
+        Click(form, "BtnStop_Click")
+        Assert.True(Pump(10000, Function() Not Field(Of Boolean)(form, "isRecordingUI")))
+        Click(form, "BtnAvvia_Click")
+        Pump(CInt(63000 - clock.ElapsedMilliseconds))
+        Assert.True(engine.IsRecording)
     End Sub
 
     <Fact>
