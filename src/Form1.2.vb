@@ -293,32 +293,15 @@ Partial Public Class Form1
         AddHandler numRecBgGain.ValueChanged, AddressOf NumRecBgGain_Changed
 
         ' Live preview subscription
-        AddHandler FxLiveBus.PreviewGainsChanged,
-            Sub()
-                Try
-                    If Me.IsHandleCreated AndAlso Not Me.IsDisposed Then
-                        ' The event can be raised off the UI thread, so control updates are
-                        ' marshalled with BeginInvoke. BeginInvoke throws when no window handle
-                        ' exists, hence the IsHandleCreated check. The empty Catch absorbs a form
-                        ' disposed between that check and the call.
-                        Me.BeginInvoke(Sub()
-                                           If Not IsInitializing Then
-                                               ' Clamp values to control ranges before assignment
-                                               numRecMicGain.Value = Math.Max(numRecMicGain.Minimum, Math.Min(numRecMicGain.Maximum, CDec(My.Settings.RecMicGainPercent)))
-                                               numRecLoopGain.Value = Math.Max(numRecLoopGain.Minimum, Math.Min(numRecLoopGain.Maximum, CDec(My.Settings.RecLoopGainPercent)))
-                                               numRecBgGain.Value = Math.Max(numRecBgGain.Minimum, Math.Min(numRecBgGain.Maximum, CDec(My.Settings.RecBgGainPercent)))
-                                           End If
-                                       End Sub)
-                    End If
-                Catch
-                End Try
-            End Sub
-
         ' Kept in a field because RemoveHandler only detaches the same delegate instance that was
         ' added, which an inline lambda cannot provide.
         previewGainsHandler = Sub()
                                   Try
                                       If Me.IsHandleCreated AndAlso Not Me.IsDisposed Then
+                                          ' The event can be raised off the UI thread, so control updates are
+                                          ' marshalled with BeginInvoke. BeginInvoke throws when no window handle
+                                          ' exists, hence the IsHandleCreated check. The empty Catch absorbs a form
+                                          ' disposed between that check and the call.
                                           Me.BeginInvoke(Sub()
                                                              If Not IsInitializing Then
                                                                  ' Clamp values to control ranges before assignment
@@ -439,8 +422,8 @@ Partial Public Class Form1
             Dim uri As String = manualPath
             If Not String.IsNullOrEmpty(sectionId) Then
                 ' The section id is appended as a URL fragment so the page can open at that
-                ' anchor.
-                uri &= "#" & sectionId
+                ' anchor; it goes on the file's URL, since a path with a fragment names no file.
+                uri = New Uri(manualPath).AbsoluteUri & "#" & sectionId
             End If
 
             ' UseShellExecute opens the page with the default handler for the file. A missing

@@ -151,7 +151,9 @@ Partial Public Class Form1
             End If
 
             ' 1. Controlla il tempo di avvio dell'app (se troppo recente, è probabilmente auto-start)
-            Dim processStartup As TimeSpan = TimeSpan.FromMilliseconds(Environment.TickCount)
+            ' TickCount counts milliseconds since boot in 32 bits: read unsigned, it does not turn
+            ' negative after 24.9 days.
+            Dim processStartup As TimeSpan = TimeSpan.FromMilliseconds(Environment.TickCount And &HFFFFFFFFL)
             Logger.Info($"Sistema avviato da {processStartup.TotalMinutes:F1} minuti", "AutoStartDetection")
 
             ' Se il sistema è stato avviato solo di recente (< 15 minuti) E il flag è abilitato,
@@ -336,8 +338,8 @@ Partial Public Class Form1
                     btnConfigMultiMic.Text = $"+ ({count})"
                     btnConfigMultiMic.AccessibleName = String.Format(Localization.T("Btn_ConfigMultiMic_Active"), count)
 
-                    ' Aggiorna il tooltip
-                    Dim tooltip As New ToolTip()
+                    ' Aggiorna il tooltip (sempre lo stesso componente del form)
+                    Dim tooltip As ToolTip = multiMicToolTip
                     Dim statusText = String.Format(Localization.T("Lbl_MultiMicActive"), count)
                     tooltip.SetToolTip(lblMultiMicIndicator, statusText)
                     tooltip.SetToolTip(btnConfigMultiMic, statusText)
@@ -364,8 +366,8 @@ Partial Public Class Form1
         btnConfigMultiMic.Text = "+"
         btnConfigMultiMic.AccessibleName = Localization.T("Btn_ConfigMultiMic")
 
-        ' Aggiorna il tooltip
-        Dim tooltip As New ToolTip()
+        ' Aggiorna il tooltip (sempre lo stesso componente del form)
+        Dim tooltip As ToolTip = multiMicToolTip
         tooltip.SetToolTip(lblMultiMicIndicator, Localization.T("Lbl_MultiMicInactive"))
         tooltip.SetToolTip(btnConfigMultiMic, Localization.T("Btn_ConfigMultiMic"))
     End Sub
@@ -533,8 +535,9 @@ Partial Public Class Form1
                 My.Settings.LastFolder = txtCartella.Text
                 My.Settings.Save()
 
-                ' throttle scrittura
-                AddHandler txtCartella.Validated, Sub(s, a) SaveFolderIfValid()
+                ' throttle scrittura: un solo handler, anche dopo più scelte di cartella
+                RemoveHandler txtCartella.Validated, folderValidatedHandler
+                AddHandler txtCartella.Validated, folderValidatedHandler
             End If
         End Using
 

@@ -421,6 +421,7 @@ Partial Public Class Form1
         End If
 
         ' Stop realtime monitor before exiting
+        Dim previewWasActive As Boolean = rtMon IsNot Nothing AndAlso rtMon.IsActive
         Try
             If rtMon IsNot Nothing AndAlso rtMon.IsActive Then
                 rtMon.StopMonitor()
@@ -436,18 +437,18 @@ Partial Public Class Form1
         End Try
 
         ' The monitor is stopped and the folder saved before this prompt. Answering No keeps the
-        ' form open, but the preview monitor stays stopped.
+        ' form open and starts the preview monitor again if it was running.
         If engine IsNot Nothing AndAlso engine.IsRecording Then
             If MessageBox.Show(Me, Localization.T("Msg_RecInProgressExit"), Localization.T("App_Title"),
                                MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No Then
                 ' The exit was refused, so a later close goes back to the tray again.
                 isExitingFromTray = False
+                If previewWasActive Then TogglePreviewUI()
                 e.Cancel = True
                 Exit Sub
             End If
-            ' This handler removal, the engine teardown, the schedule timer stop and the schedule
-            ' save run only when a recording is in progress at close.
-            RemoveHandler FxLiveBus.PreviewGainsChanged, previewGainsHandler
+            ' The engine teardown, the schedule timer stop and the schedule save run only when a
+            ' recording is in progress at close.
             Try
                 engine.ForceStop()
             Catch
@@ -475,6 +476,8 @@ Partial Public Class Form1
             Catch
             End Try
         End If
+        ' With or without a recording, the closing form leaves the shared bus.
+        RemoveHandler FxLiveBus.PreviewGainsChanged, previewGainsHandler
         Try
             UnregisterGlobalHotkeys()
         Catch

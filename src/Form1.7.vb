@@ -547,6 +547,7 @@ Partial Public Class Form1
                 cboOut.SelectedIndex = If(defIdx >= 0, defIdx, 0)
             End If
         Catch ex As Exception
+            Logger.Error("Errore caricamento dispositivi: " & ex.Message, "Main")
         Finally
             EndInit()
         End Try

@@ -275,6 +275,8 @@ Partial Public Class Form1
 	Private btnConfigMultiMic As Button
 	Private lblMultiMicIndicator As Label
 	Private multiMicConfig As MultiMicConfiguration
+	' Un solo tooltip per l'indicatore e il bottone multi-mic, aggiornato a ogni cambio
+	Private ReadOnly multiMicToolTip As New ToolTip()
 	Private lblInputMode As Label
 	Private cboInputMode As ComboBox
 	Private lblOut As Label
@@ -289,6 +291,8 @@ Partial Public Class Form1
 	Private lblCartella As Label
 	Private txtCartella As TextBox
 	Private btnSfoglia As Button
+	' In un campo perché RemoveHandler stacchi lo stesso delegato aggiunto da BtnSfoglia_Click
+	Private ReadOnly folderValidatedHandler As EventHandler = Sub(s, a) SaveFolderIfValid()
 	Private btnRicarica As Button
 	Private btnAvvia As Button
 	Private btnPausa As Button
