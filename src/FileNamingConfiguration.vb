@@ -43,10 +43,11 @@ Public Class FileNamingConfiguration
                 My.Settings.FileNamingCustomValues = ""
             End If
 
-            ' Errors are logged and not rethrown, so the caller is not told the save failed.
+            ' Errors are logged and rethrown, so the caller learns that the save failed.
             My.Settings.Save()
         Catch ex As Exception
             Logger.Error($"Errore salvataggio configurazione nomenclatura: {ex.Message}", "FileNaming")
+            Throw
         End Try
     End Sub
 
@@ -70,7 +71,9 @@ Public Class FileNamingConfiguration
             Dim customValues = New Dictionary(Of String, String)()
 
             If Not String.IsNullOrEmpty(customValuesString) Then
-                For Each item In customValuesString.Split(";"c)
+                ' Split only at a ";" that starts the next "id:" item, so a value holding ";"
+                ' (the ":" is replaced in custom names) is kept whole.
+                For Each item In RegularExpressions.Regex.Split(customValuesString, ";(?=[^;:]+:)")
                     If item.Contains(":") Then
                         ' Split at the first colon only, so a value containing ':' is kept whole;
                         ' items without a colon are ignored.

@@ -514,6 +514,10 @@ Public Class FormAutoRecording
         ' ===== IMPOSTA TAB ORDER LOGICO =====
         ' Ordine: Modalità → Detection → Advanced → Test → Pulsanti
 
+        ' GRUPPI: added as Mode, Detection, Test, Advanced, so Advanced is put before Test here
+        grpAdvanced.TabIndex = 2
+        grpTest.TabIndex = 3
+
         ' GRUPPO MODALITÀ (TabIndex 0-1)
         cboMode.TabIndex = 0
         ' TabIndex orders a control only among siblings in the same parent. These numbers

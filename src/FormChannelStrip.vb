@@ -715,6 +715,8 @@ Public Class FormChannelStrip
 
         My.Settings.Save()
         NotifyFxChanged()
+        ' The mic switch may have changed under the guard, so its enable state is applied here.
+        UpdateControlsState()
     End Sub
 
     ''' <summary>
@@ -803,7 +805,7 @@ Public Class FormChannelStrip
         chkCompEnable.Checked = True : numCompThreshold.Value = -16 : numCompRatio.Value = 6 : numCompAttack.Value = 5 : numCompRelease.Value = 100 : numCompMakeup.Value = 6
 
         ' Master
-        chkLimiterEnable.Checked = True : numLimiterThreshold.Value = -0.5D : numLimiterLookahead.Value = 5
+        chkLimiterEnable.Checked = True : numLimiterThreshold.Value = -1 : numLimiterLookahead.Value = 5
     End Sub
 
     Private Sub LoadMusicPreset()

@@ -252,8 +252,9 @@ Partial Public Class FormContact
             ' Ripristina stato in caso di errore
             btnSend.Text = Localization.T("Contact_Btn_Send")
             ' On failure the form stays open with its text intact, and Send is restored so the
-            ' user can retry.
+            ' user can retry; the reason is shown.
             btnSend.Enabled = True
+            MessageBox.Show(Me, Localization.T("Contact_Msg_OpenError", ex.Message), Localization.T("Contact_Title"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 

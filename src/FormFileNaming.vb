@@ -181,8 +181,7 @@ Public Class FormFileNaming
             .Width = 80,
             .Height = 35,
             .Tag = "FileNaming_Btn_OK",
-            .TabIndex = 10,
-            .DialogResult = DialogResult.OK
+            .TabIndex = 10
         }
 
         btnCancel = New Button() With {
@@ -739,8 +738,14 @@ Public Class FormFileNaming
     End Sub
 
     Private Sub BtnOK_Click(sender As Object, e As EventArgs)
-        ' Saving comes before DialogResult and Close; if SaveToSettings throws, neither line runs.
-        SaveToSettings()
+        ' Saving comes before DialogResult and Close; if SaveToSettings throws, neither line runs
+        ' and the error is shown with the dialog still open.
+        Try
+            SaveToSettings()
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, Localization.T("FileNaming_Title"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return
+        End Try
         DialogResult = DialogResult.OK
         Close()
     End Sub
@@ -839,8 +844,8 @@ Public Class FormFileNaming
             FileNamingConfiguration.SaveConfiguration(selectedTokens)
 
         Catch ex As Exception
-            ' A failure is rethrown as a plain Exception carrying the original message, so it
-            ' propagates out of BtnOK_Click.
+            ' A failure is rethrown as a plain Exception carrying the original message, which
+            ' BtnOK_Click shows.
             Throw New Exception("Errore nel salvataggio della configurazione: " & ex.Message)
         End Try
     End Sub

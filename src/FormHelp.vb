@@ -532,6 +532,8 @@ Public Class FormHelp
 
     Public Shared Sub ShowHelp(owner As IWin32Window, Optional startId As String = Nothing)
         Using dlg As New FormHelp()
+            ' After FormHelp_Load has listed the topics, the requested one is selected.
+            If startId IsNot Nothing Then AddHandler dlg.Load, Sub() If dlg.mapById.ContainsKey(startId) Then dlg.lstTopics.SelectedItem = dlg.mapById(startId)
             dlg.ShowDialog(owner)
         End Using
     End Sub

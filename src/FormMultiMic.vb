@@ -193,6 +193,7 @@ Public Class FormMultiMic
 
                 If checkedCount >= 5 Then
                     e.NewValue = CheckState.Unchecked
+                    micConfig.IsEnabled = False
                     MessageBox.Show(Me, Localization.T("MultiMic_Msg_MaxMicsReached"), Localization.T("MultiMic_Title"), MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     If SpeakAction IsNot Nothing Then SpeakAction.Invoke(Localization.T("Say_MaxMicsReached"))
                     Return

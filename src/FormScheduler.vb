@@ -361,7 +361,7 @@ Partial Public Class FormScheduler
                 Dim existingStartTime = existing.StartTime.TimeOfDay
                 Dim existingEndTime = existingStartTime.Add(TimeSpan.FromMinutes(existing.DurationMinutes))
                 Dim newStartTime = newStart.TimeOfDay
-                Dim newEndTime = newEnd.TimeOfDay
+                Dim newEndTime = newStartTime.Add(newEnd - newStart)
 
                 Return (newStartTime < existingEndTime AndAlso newEndTime > existingStartTime)
             End If
@@ -382,7 +382,7 @@ Partial Public Class FormScheduler
                 Dim existingStartTime = existing.StartTime.TimeOfDay
                 Dim existingEndTime = existingStartTime.Add(TimeSpan.FromMinutes(existing.DurationMinutes))
                 Dim newStartTime = newStart.TimeOfDay
-                Dim newEndTime = newEnd.TimeOfDay
+                Dim newEndTime = newStartTime.Add(newEnd - newStart)
 
                 Return (newStartTime < existingEndTime AndAlso newEndTime > existingStartTime)
 
@@ -394,7 +394,7 @@ Partial Public Class FormScheduler
                         Dim existingStartTime = existing.StartTime.TimeOfDay
                         Dim existingEndTime = existingStartTime.Add(TimeSpan.FromMinutes(existing.DurationMinutes))
                         Dim newStartTime = newStart.TimeOfDay
-                        Dim newEndTime = newEnd.TimeOfDay
+                        Dim newEndTime = newStartTime.Add(newEnd - newStart)
 
                         If newStartTime < existingEndTime AndAlso newEndTime > existingStartTime Then
                             Return True

@@ -1560,8 +1560,8 @@ objShell.Run Chr(34) & """ & exePath & """ & Chr(34) & "" /autostart"", 0, False
 
 Set objShell = Nothing"
 
-            ' Scrivi il file VBS
-            File.WriteAllText(shortcutPath, vbsCode, System.Text.Encoding.ASCII)
+            ' Scrivi il file VBS in UTF-16 con BOM, che Windows Script Host legge con ogni carattere del percorso
+            File.WriteAllText(shortcutPath, vbsCode, System.Text.Encoding.Unicode)
 
             Logger.Info("File launcher VBS creato con successo", "AutoStart")
 

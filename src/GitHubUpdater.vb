@@ -87,7 +87,7 @@ Public Class GitHubUpdater
             Else
                 ' BMP chars: esclude control chars eccetto newline/CR
                 Select Case AscW(c)
-                    Case 32 To 126, 128 To 255, 10, 13  ' printable + newline + CR
+                    Case 32 To 126, 128 To 65535, 10, 13  ' printable + newline + CR
                         cleaned.Append(c)
                 End Select
                 i += 1

@@ -193,7 +193,8 @@ Public Class KeyboardShortcutManager
             My.Settings.CustomKeyboardShortcuts = xmlDoc.OuterXml
             My.Settings.Save()
         Catch ex As Exception
-            ' Silently continue if saving fails
+            ' A failed save reaches the caller, so it does not look saved
+            Throw
         End Try
     End Sub
 

@@ -82,7 +82,7 @@ Public Class PortableSettingsProvider
                         ' key keeps its last value.
                         Dim parts = line.Split({"="c}, 2)
                         If parts.Length = 2 Then
-                            _settings(parts(0)) = parts(1)
+                            _settings(parts(0)) = parts(1).Replace("%0A", vbLf).Replace("%0D", vbCr).Replace("%25", "%")
                         End If
                     End If
                 Next
@@ -96,11 +96,14 @@ Public Class PortableSettingsProvider
         Try
             Dim lines As New List(Of String)
             For Each kvp In _settings
-                lines.Add($"{kvp.Key}={kvp.Value}")
+                ' "%", CR and LF are written as %25, %0D and %0A, so a value with line breaks stays
+                ' on its own line; LoadSettings turns them back.
+                lines.Add($"{kvp.Key}={kvp.Value.Replace("%", "%25").Replace(vbCr, "%0D").Replace(vbLf, "%0A")}")
             Next
             File.WriteAllLines(_settingsPath, lines)
         Catch
-            ' Ignora errori di scrittura (es. permessi di scrittura)
+            ' Gli errori di scrittura (es. permessi di scrittura) arrivano al chiamante di Save
+            Throw
         End Try
     End Sub
 

@@ -51,6 +51,7 @@ Public Class MonitorAndSettingsTests
                               ' Presets -> Podcast, then the gate threshold raised to 0 dBFS shuts the mic.
                               Field(Of ContextMenuStrip)(strip, "cmsPresets").Items(1).PerformClick()
                               Pump(400)
+                              Assert.True(Field(Of NumericUpDown)(strip, "numGateThreshold").Enabled, "effects usable once the preset turns the mic on")
                               Field(Of NumericUpDown)(strip, "numGateThreshold").Value = 0
                               gatedAt = clock.Elapsed.TotalSeconds
                               Pump(1000)
@@ -184,6 +185,26 @@ Public Class MonitorAndSettingsTests
             Assert.Equal("custom_name:Intervista_Rossi", settings.FileNamingCustomValues)
             Assert.Equal(expected & ".wav", Path.GetFileName(Assert.Single(Record(NewForm(), 1))))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub NamingWindowOkStaysOpenAndSaysSoWhenTheSettingsCannotBeWritten()
+        ' A folder in the place of user.config: the settings cannot be written.
+        Dim config = Path.Combine(Application.StartupPath, "user.config")
+        File.Move(config, config & ".bak")
+        Directory.CreateDirectory(config)
+        Try
+            Using f As New FormFileNaming()
+                f.Show()
+                Dim box = Assert.Single(Answering(Sub() Field(Of Button)(f, "btnOK").PerformClick()))
+                Assert.StartsWith("Errore nel salvataggio", BoxText(box))
+                Assert.True(f.Visible)
+                Assert.Equal(DialogResult.None, f.DialogResult)
+            End Using
+        Finally
+            Directory.Delete(config)
+            File.Move(config & ".bak", config)
+        End Try
     End Sub
 
     <Fact>

@@ -124,6 +124,32 @@ Public Class SchedulerAndAutoRecTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SchedulerRefusesAnItemRunningPastMidnightIntoAnother()
+        Dim day = Date.Today.AddDays(2)
+        Dim list As New List(Of ScheduleItem) From {New ScheduleItem With {.Name = "Night", .StartTime = day.AddHours(23.5),
+            .DurationMinutes = 20, .IsEnabled = True, .IsRecurring = True, .RecurrenceDays = New List(Of DayOfWeek) From {day.DayOfWeek}}}
+        Using dlg As New FormScheduler(list)
+            dlg.Show()
+            Application.DoEvents()
+            Click(dlg, "BtnNew_Click")
+            Field(Of TextBox)(dlg, "txtName").Text = "Late"
+            Field(Of DateTimePicker)(dlg, "dtpStartDate").Value = day
+            Field(Of ComboBox)(dlg, "cboHour").SelectedIndex = 22
+            Field(Of ComboBox)(dlg, "cboMinute").SelectedIndex = 30
+            Field(Of ComboBox)(dlg, "cboSecond").SelectedIndex = 0
+            Field(Of NumericUpDown)(dlg, "numDuration").Value = 120
+            ' 22:30 to 00:30, once and then weekly on the same day, covers the weekly 23:30 slot.
+            Dim boxes = Answering(Sub() Click(dlg, "BtnSave_Click"))
+            Assert.Single(list)
+            Field(Of RadioButton)(dlg, "optRecurring").Checked = True
+            Field(Of CheckedListBox)(dlg, "clbDays").SetItemChecked((CInt(day.DayOfWeek) + 6) Mod 7, True)
+            boxes.AddRange(Answering(Sub() Click(dlg, "BtnSave_Click")))
+            Assert.Single(list)
+            Assert.All(boxes, Sub(b) Assert.Contains("Night", BoxText(b)))
+        End Using
+    End Sub
+
     ' ===== 2. Scheduled recording =====
 
     <Fact>
