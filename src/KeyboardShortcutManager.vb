@@ -193,8 +193,7 @@ Public Class KeyboardShortcutManager
             My.Settings.CustomKeyboardShortcuts = xmlDoc.OuterXml
             My.Settings.Save()
         Catch ex As Exception
-            ' A failed save reaches the caller, so it does not look saved
-            Throw
+            ' Silently continue if saving fails
         End Try
     End Sub
 

@@ -101,9 +101,10 @@ Public Class PortableSettingsProvider
                 lines.Add($"{kvp.Key}={kvp.Value.Replace("%", "%25").Replace(vbCr, "%0D").Replace(vbLf, "%0A")}")
             Next
             File.WriteAllLines(_settingsPath, lines)
-        Catch
-            ' Gli errori di scrittura (es. permessi di scrittura) arrivano al chiamante di Save
-            Throw
+        Catch ex As Exception
+            ' Gli errori di scrittura (es. permessi di scrittura) sono registrati e mostrati all'utente
+            Logger.Error($"Errore salvataggio impostazioni: {ex.Message}", "Settings")
+            MessageBox.Show(Localization.T("Msg_ErrSaveSettings", ex.Message), Localization.T("App_Title"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 

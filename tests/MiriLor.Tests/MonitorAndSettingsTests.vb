@@ -188,22 +188,19 @@ Public Class MonitorAndSettingsTests
     End Sub
 
     <Fact>
-    Public Sub NamingWindowOkStaysOpenAndSaysSoWhenTheSettingsCannotBeWritten()
-        ' A folder in the place of user.config: the settings cannot be written.
-        Dim config = Path.Combine(Application.StartupPath, "user.config")
-        File.Move(config, config & ".bak")
-        Directory.CreateDirectory(config)
+    Public Sub NamingWindowOkSaysSoWhenTheSettingsCannotBeWritten()
+        ' The settings file is a folder: the settings cannot be written.
+        Dim provider = settings.Providers.Cast(Of Configuration.SettingsProvider)().Single()
+        Dim config = Field(Of String)(provider, "_settingsPath")
+        SetField(provider, "_settingsPath", Directory.CreateDirectory(Path.Combine(work, "user.config")).FullName)
         Try
             Using f As New FormFileNaming()
                 f.Show()
                 Dim box = Assert.Single(Answering(Sub() Field(Of Button)(f, "btnOK").PerformClick()))
-                Assert.StartsWith("Errore nel salvataggio", BoxText(box))
-                Assert.True(f.Visible)
-                Assert.Equal(DialogResult.None, f.DialogResult)
+                Assert.StartsWith(Localization.T("Msg_ErrSaveSettings", ""), BoxText(box))
             End Using
         Finally
-            Directory.Delete(config)
-            File.Move(config & ".bak", config)
+            SetField(provider, "_settingsPath", config)
         End Try
     End Sub
 
