@@ -371,8 +371,7 @@ Public Class ShellTests
             Field(Of TextBox)(frm, "txtMessage").Text = "Ciao"
             Field(Of CheckBox)(frm, "chkPrivacy").Checked = True
             Dim send = Field(Of Button)(frm, "btnSend")
-            send.PerformClick()
-            Pump(200)
+            Answering(Sub() send.PerformClick())
             Assert.True(frm.Visible)
             Assert.NotEqual(DialogResult.OK, frm.DialogResult)
             Assert.True(send.Enabled)
