@@ -63,6 +63,7 @@ Public Class MonitorAndSettingsTests
                               ' Presets -> Podcast, then the gate threshold raised to 0 dBFS shuts the mic.
                               Field(Of ContextMenuStrip)(strip, "cmsPresets").Items(1).PerformClick()
                               Pump(400)
+                              Assert.True(Field(Of NumericUpDown)(strip, "numGateThreshold").Enabled, "effects usable once the preset turns the mic on")
                               Field(Of NumericUpDown)(strip, "numGateThreshold").Value = 0
                               gatedAt = clock.Elapsed.TotalSeconds
                               Pump(1000)
@@ -196,6 +197,23 @@ Public Class MonitorAndSettingsTests
             Assert.Equal("custom_name:Intervista_Rossi", settings.FileNamingCustomValues)
             Assert.Equal(expected & ".wav", Path.GetFileName(Assert.Single(Record(NewForm(), 1))))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub NamingWindowOkSaysSoWhenTheSettingsCannotBeWritten()
+        ' The settings file is a folder: the settings cannot be written.
+        Dim provider = settings.Providers.Cast(Of Configuration.SettingsProvider)().Single()
+        Dim config = Field(Of String)(provider, "_settingsPath")
+        SetField(provider, "_settingsPath", Directory.CreateDirectory(Path.Combine(work, "user.config")).FullName)
+        Try
+            Using f As New FormFileNaming()
+                f.Show()
+                Dim box = Assert.Single(Answering(Sub() Field(Of Button)(f, "btnOK").PerformClick()))
+                Assert.StartsWith(Localization.T("Msg_ErrSaveSettings", ""), BoxText(box))
+            End Using
+        Finally
+            SetField(provider, "_settingsPath", config)
+        End Try
     End Sub
 
     <Fact>
