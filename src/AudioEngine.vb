@@ -835,9 +835,12 @@ Public Class AudioEngine
                 ' Alimenta il preroll buffer solo in attesa o in pausa automatica
                 If preRollBuffer IsNot Nothing Then
                     ' The pre-roll holds the mic as the file gets it: at the rec gain, and silence
-                    ' while muted. The detector above has already read the plain input.
-                    Buffer.BlockCopy(ApplyGainToBuffer(e.Buffer, e.BytesRecorded, micCapture.WaveFormat, recMicGain, micScratch), 0, floatSamples, 0, e.BytesRecorded)
-                    If micMuted Then Array.Clear(floatSamples, 0, sampleCount)
+                    ' while muted, computed only when it is fed. The detector above has already read
+                    ' the plain input.
+                    If isWaitingForTrigger OrElse _isPaused Then
+                        Buffer.BlockCopy(ApplyGainToBuffer(e.Buffer, e.BytesRecorded, micCapture.WaveFormat, recMicGain, micScratch), 0, floatSamples, 0, e.BytesRecorded)
+                        If micMuted Then Array.Clear(floatSamples, 0, sampleCount)
+                    End If
                     ' The pre-roll is fed only while waiting or auto-paused. During active
                     ' recording nothing is buffered, so a flush holds only the audio just before
                     ' the trigger.
