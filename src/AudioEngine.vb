@@ -1678,7 +1678,7 @@ Public Class AudioEngine
     End Function
 
     ' -----------------------------
-    ' ApplyPreviewVolumes (CORRETTO su hazard)
+    ' ApplyPreviewVolumes
     ' -----------------------------
     Private Sub ApplyPreviewVolumes(Optional monOutIdUsed As String = Nothing)
         ' Non agire se preview non attivo
