@@ -1953,7 +1953,7 @@ Public Class AudioEngine
                 Dim peak As Double = 0.0
                 For i = c To sampleCount - 1 Step ch
                     Dim f As Single = BitConverter.ToSingle(buf, i * 4)
-                    Dim a As Double = Math.Abs(CDbl(f))
+                    Dim a As Double = Math.Abs(f)
                     If a > peak Then peak = a
                 Next
                 If peak > peakLin Then peakLin = peak
@@ -3440,7 +3440,7 @@ Public Class AudioEngine
         ' 16-bit stereo is 441000 frames, 10 s, or 960000 output samples.
         Dim frames As Long = reader.Length \ inFmt.BlockAlign    ' dati totali in lunghezza frame
         Dim inSampleRate As Double = inFmt.SampleRate
-        Dim outDur As Double = CDbl(frames) / inSampleRate
+        Dim outDur As Double = frames / inSampleRate
 
         Dim outSamples As Long = CLng(outDur * 48000 * 2)
         If outSamples < 0 Then outSamples = 0
