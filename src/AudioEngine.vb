@@ -1135,9 +1135,8 @@ Public Class AudioEngine
                                 Next
 
                                 ' Crea nuovi file temporanei per prossima registrazione
-                                Dim nowTs = DateTime.Now
                                 ' Timestamp con millisecondi per unicità garantita (rimuoviamo : che è invalido per i filename)
-                                Dim uniqueTsMs = nowTs.ToString("yyyyMMdd_HHmmss_fff")
+                                Dim uniqueTsMs = DateTime.Now.ToString("yyyyMMdd_HHmmss_fff")
                                 ' A millisecond timestamp keeps each segment's files distinct
                                 ' inside the reused temp directory. StopRecording later exports
                                 ' from these new fields.
@@ -1852,11 +1851,10 @@ Public Class AudioEngine
         ' Muted input is reported at -90 dB, so a muted channel always counts as silent.
         Dim isSilentNow As Boolean = (db <= SilenceThresholdDb)
         If isMic Then
-            Dim goalMs = SilenceDurationMs
             ' The counter grows by the nominal buffer length, not the measured length. For
             ' example, 2000 ms needs 40 silent 50 ms buffers.
             micSilenceMs = If(isSilentNow, micSilenceMs + micBufferMs, 0)
-            If micSilenceMs >= goalMs AndAlso Not micSilent Then
+            If micSilenceMs >= SilenceDurationMs AndAlso Not micSilent Then
                 micSilent = True
                 onLog?.Invoke("Silenzio prolungato microfono.")
             End If
@@ -1866,9 +1864,8 @@ Public Class AudioEngine
                 onLog?.Invoke("Fine silenzio microfono.")
             End If
         Else
-            Dim goalMs = SilenceDurationMs
             loopSilenceMs = If(isSilentNow, loopSilenceMs + loopBufferMs, 0)
-            If loopSilenceMs >= goalMs AndAlso Not loopSilent Then
+            If loopSilenceMs >= SilenceDurationMs AndAlso Not loopSilent Then
                 loopSilent = True
                 onLog?.Invoke("Silenzio prolungato loopback.")
             End If
@@ -1982,9 +1979,8 @@ Public Class AudioEngine
         Dim db = 20.0 * Math.Log10(peakLin)
 
         ' CLAMP in [-90 .. 0] così non sfori mai i bound della ProgressBar
-        Dim clamped As Double = Math.Max(-90.0, Math.Min(0.0, db))
         ' The result is clamped to -90..0 because the meter range is fixed to that span.
-        Return CSng(clamped)
+        Return CSng(Math.Max(-90.0, Math.Min(0.0, db)))
 
     End Function
 
@@ -3032,7 +3028,6 @@ Public Class AudioEngine
             Dim pcmSize = rawData.Length - dataStart
 
             ' Scrivi il file corretto con NAudio
-            Dim format = New WaveFormat(sampleRate, 32, channels)
             Using writer = New WaveFileWriter(outputPath, WaveFormat.CreateIeeeFloatWaveFormat(sampleRate, channels))
                 writer.Write(rawData, dataStart, pcmSize)
             End Using
@@ -3418,13 +3413,9 @@ Public Class AudioEngine
 
         ' A totalSamples of 0 or less leaves the BG uncut, so its end depends only on the file and
         ' the loop setting.
-        Dim totalSamp As Long = totalSamples
 
         ' Taglia alla lunghezza finale
-        Dim truncated As ISampleProvider =
-            If(totalSamp > 0, New TruncatingSampleProvider(duck, totalSamp), duck)
-
-        Return truncated
+        Return If(totalSamples > 0, New TruncatingSampleProvider(duck, totalSamples), duck)
     End Function
 
     ''' <summary>
