@@ -2438,7 +2438,7 @@ Public Class AudioEngine
                 Dim loopProv As ISampleProvider = ToFloat48kStereoProvider(readerLoop, "Stereo")
 
                 ' Applica fade LOOP (IN all'inizio, OUT alla fine)
-                Dim loopWithFx As ISampleProvider = ApplyFadesIfAny(loopProv, loopLenSamples)
+                Dim loopWithFades As ISampleProvider = ApplyFadesIfAny(loopProv, loopLenSamples)
 
                 If My.Settings.FadeInEnabled OrElse My.Settings.FadeOutEnabled Then
                     If logCb IsNot Nothing Then
@@ -2447,9 +2447,9 @@ Public Class AudioEngine
                 End If
 
                 If fmt.Equals("WAV", StringComparison.OrdinalIgnoreCase) Then
-                    WriteWav16(outLoop, loopWithFx)
+                    WriteWav16(outLoop, loopWithFades)
                 Else
-                    Dim wvLoop = ToWave16(loopWithFx)
+                    Dim wvLoop = ToWave16(loopWithFades)
                     EncodeToCompressed(wvLoop, outLoop, fmt, kbps, logCb)
                 End If
             End Using
@@ -2460,8 +2460,8 @@ Public Class AudioEngine
         outputs.Add(outLoop)
 
         ' --- scrivi BG + ducking reale (se presente) ---
-        Dim outBg As String = My.Settings.BgFilePath
-        If Not String.IsNullOrWhiteSpace(outBg) AndAlso File.Exists(outBg) Then
+        Dim bgPath As String = My.Settings.BgFilePath
+        If Not String.IsNullOrWhiteSpace(bgPath) AndAlso File.Exists(bgPath) Then
             Dim outFileBg = GetUniqueFilePath(Path.Combine(outDir, $"{baseName}_BG{ext}"))
 
             ' Calcola lunghezza target usando le durate delle tracce mic/loop
@@ -2632,7 +2632,7 @@ Public Class AudioEngine
             Dim loopLenSamples As Long = CLng(durLoop.TotalSeconds * 48000.0 * 2.0)
 
             Dim loopProv As ISampleProvider = ToFloat48kStereoProvider(readerLoop, "Stereo") ' LOOP fisso stereo
-            Dim loopWithFx As ISampleProvider = ApplyFadesIfAny(loopProv, loopLenSamples)
+            Dim loopWithFades As ISampleProvider = ApplyFadesIfAny(loopProv, loopLenSamples)
 
             If My.Settings.FadeInEnabled OrElse My.Settings.FadeOutEnabled Then
                 If logCb IsNot Nothing Then
@@ -2641,9 +2641,9 @@ Public Class AudioEngine
             End If
 
             If fmt.Equals("WAV", StringComparison.OrdinalIgnoreCase) Then
-                WriteWav16(outLoop, loopWithFx)
+                WriteWav16(outLoop, loopWithFades)
             Else
-                Dim wvLoop = ToWave16(loopWithFx)
+                Dim wvLoop = ToWave16(loopWithFades)
                 EncodeToCompressed(wvLoop, outLoop, fmt, kbps, logCb)
             End If
 
@@ -2655,8 +2655,8 @@ Public Class AudioEngine
         If progressCb IsNot Nothing Then progressCb(75)
 
         ' --- Scrivi BG + ducking reale (se presente) ---
-        Dim outBg As String = My.Settings.BgFilePath
-        If Not String.IsNullOrWhiteSpace(outBg) AndAlso File.Exists(outBg) Then
+        Dim bgPath As String = My.Settings.BgFilePath
+        If Not String.IsNullOrWhiteSpace(bgPath) AndAlso File.Exists(bgPath) Then
             Dim outBgFile = GetUniqueFilePath(Path.Combine(outDir, $"{baseName}_BG{ext}"))
             Dim maxLenSamples As Long
 
@@ -3080,11 +3080,11 @@ Public Class AudioEngine
                                 Using readerMixLoop As New WaveFileReader(msLoopMix)
                                     Using readerProcLoop As New WaveFileReader(msLoopProc)
                                         Dim micMixProv As ISampleProvider = ToFloat48kStereoProvider(readerMixMic, micInputMode)
-                                        Dim micProcMix As ISampleProvider = ToFloat48kStereoProvider(readerProcMic, micInputMode)
+                                        Dim micProcProv As ISampleProvider = ToFloat48kStereoProvider(readerProcMic, micInputMode)
                                         Dim loopMixProv As ISampleProvider = ToFloat48kStereoProvider(readerMixLoop)
                                         Dim loopProcProv As ISampleProvider = ToFloat48kStereoProvider(readerProcLoop)
                                         EnsureFxConfigured48k2()
-                                        Dim micProcWithFx As ISampleProvider = New MicFxWrapper(micProcMix, fx)
+                                        Dim micProcWithFx As ISampleProvider = New MicFxWrapper(micProcProv, fx)
                                         Dim lenDur As TimeSpan = If(readerMixMic.TotalTime > readerMixLoop.TotalTime, readerMixMic.TotalTime, readerMixLoop.TotalTime)
                                         ' For example, a 10 s mic and an 8 s loop give 960000
                                         ' samples.
