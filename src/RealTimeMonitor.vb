@@ -1030,12 +1030,10 @@ Public Class RealTimeMonitor
 
         ' Pulisci riferimenti (VOLUMES/float)
         micBuffer = Nothing : micFloat = Nothing : micFx = Nothing : micVolume = Nothing
-        micBuffer = Nothing : micFloat = Nothing : micFx = Nothing : micVolume = Nothing
         ' Pulisci buffers ducking
         micDuckingBuffer = Nothing : micDuckingFloat = Nothing
         loopDuckingBuffer = Nothing : loopDuckingFloat = Nothing
         micLevelBuffer = Nothing : loopLevelBuffer = Nothing
-        loopBuffer = Nothing : loopFloat = Nothing : loopVolume = Nothing
         loopBuffer = Nothing : loopFloat = Nothing : loopVolume = Nothing
         bgFloat = Nothing : bgVolume = Nothing
         bgSwitchProvider = Nothing
