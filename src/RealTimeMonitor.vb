@@ -218,7 +218,7 @@ Public Class RealTimeMonitor
         ' 8) Carica background
         If Not String.IsNullOrEmpty(bgFilePath) AndAlso IO.File.Exists(bgFilePath) Then
             Me.bgFilePath = bgFilePath
-            LoadBackgroundAsync()
+            LoadBackground()
         Else
             ' Nessun BG all'avvio → niente auto-mute del mic
             Me.bgFilePath = Nothing
@@ -782,7 +782,7 @@ Public Class RealTimeMonitor
     ''' Runs on the calling thread, so StartMonitor returns only after the file is opened. On
     ''' failure all background fields are reset and no source is attached to the switch provider.
     ''' </summary>
-    Private Sub LoadBackgroundAsync()
+    Private Sub LoadBackground()
         ' Carica il background e lo collega al mixer
         Try
             bgReader = New MediaFoundationReader(bgFilePath)
