@@ -786,8 +786,8 @@ Public Class RealTimeMonitor
         ' Carica il background e lo collega al mixer
         Try
             bgReader = New MediaFoundationReader(bgFilePath)
-            Dim bgFormat2 = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
-            bgResampler = New MediaFoundationResampler(bgReader, bgFormat2) With {.ResamplerQuality = 15}
+            Dim bgFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
+            bgResampler = New MediaFoundationResampler(bgReader, bgFormat) With {.ResamplerQuality = 15}
             bgFloat = New WaveToSampleProvider(bgResampler)
 
             ' Applica offset se configurato
