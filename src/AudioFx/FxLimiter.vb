@@ -89,7 +89,7 @@ Public Class FxLimiter
         End If
 
         Dim n As Integer = frames * _ch
-        Dim wr As Integer = (laWrite + _ch) Mod laBuf.Length
+        Dim laRead As Integer = (laWrite + _ch) Mod laBuf.Length
         Dim idx As Integer = 0
 
         While idx < n
@@ -116,12 +116,12 @@ Public Class FxLimiter
                 If laWrite >= laBuf.Length Then laWrite = 0
             Next
 
-            ' Read samples at wr (the oldest frame, laSize frames back) and apply gain
+            ' Read samples at laRead (the oldest frame, laSize frames back) and apply gain
             For c As Integer = 0 To _ch - 1
-                Dim s As Single = laBuf(wr)
+                Dim s As Single = laBuf(laRead)
                 buffer(idx + c) = s * curGain
-                wr += 1
-                If wr >= laBuf.Length Then wr = 0
+                laRead += 1
+                If laRead >= laBuf.Length Then laRead = 0
             Next
 
             ' Release per frame
