@@ -218,7 +218,7 @@ Public Class RealTimeMonitor
         ' 8) Carica background
         If Not String.IsNullOrEmpty(bgFilePath) AndAlso IO.File.Exists(bgFilePath) Then
             Me.bgFilePath = bgFilePath
-            LoadBackgroundAsync()
+            LoadBackground()
         Else
             ' Nessun BG all'avvio → niente auto-mute del mic
             Me.bgFilePath = Nothing
@@ -782,12 +782,12 @@ Public Class RealTimeMonitor
     ''' Runs on the calling thread, so StartMonitor returns only after the file is opened. On
     ''' failure all background fields are reset and no source is attached to the switch provider.
     ''' </summary>
-    Private Sub LoadBackgroundAsync()
+    Private Sub LoadBackground()
         ' Carica il background e lo collega al mixer
         Try
             bgReader = New MediaFoundationReader(bgFilePath)
-            Dim bgFormat2 = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
-            bgResampler = New MediaFoundationResampler(bgReader, bgFormat2) With {.ResamplerQuality = 15}
+            Dim bgFormat = WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)
+            bgResampler = New MediaFoundationResampler(bgReader, bgFormat) With {.ResamplerQuality = 15}
             bgFloat = New WaveToSampleProvider(bgResampler)
 
             ' Applica offset se configurato
@@ -1030,12 +1030,10 @@ Public Class RealTimeMonitor
 
         ' Pulisci riferimenti (VOLUMES/float)
         micBuffer = Nothing : micFloat = Nothing : micFx = Nothing : micVolume = Nothing
-        micBuffer = Nothing : micFloat = Nothing : micFx = Nothing : micVolume = Nothing
         ' Pulisci buffers ducking
         micDuckingBuffer = Nothing : micDuckingFloat = Nothing
         loopDuckingBuffer = Nothing : loopDuckingFloat = Nothing
         micLevelBuffer = Nothing : loopLevelBuffer = Nothing
-        loopBuffer = Nothing : loopFloat = Nothing : loopVolume = Nothing
         loopBuffer = Nothing : loopFloat = Nothing : loopVolume = Nothing
         bgFloat = Nothing : bgVolume = Nothing
         bgSwitchProvider = Nothing
