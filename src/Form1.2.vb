@@ -1,11 +1,9 @@
-Imports NAudio.Wasapi
 Imports NAudio.Wave
 Imports NAudio.CoreAudioApi
 Imports NAudio.Wave.SampleProviders
 Imports System.Threading
 Imports System.Windows.Forms
 Imports System.Collections.Generic
-Imports ScreenReaderApi
 Imports System.Globalization
 
 Partial Public Class Form1
