@@ -143,7 +143,7 @@ Partial Public Class Form1
 		End Try
 	End Function
 
-	' Testo localizzato (usato senza prefisso in Form1.7.vb)
+	' Testo localizzato (usato senza prefisso in un'altra parte di Form1)
 	Private Shared Function T(key As String, ParamArray args() As Object) As String
 		Return Localization.T(key, args)
 	End Function
