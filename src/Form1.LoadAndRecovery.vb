@@ -38,7 +38,7 @@ Partial Public Class Form1
 
         BeginInit()
         Try
-            ' NUOVO: Inizializza sistema lingua
+            ' Inizializza sistema lingua
             Dim savedLang As String = If(String.IsNullOrWhiteSpace(My.Settings.UILanguage), "auto", My.Settings.UILanguage)
             ' Every branch here reassigns savedLang, so the value set above is only a starting
             ' point. An empty setting ends up as the OS UI language's two-letter code, e.g.
@@ -168,7 +168,7 @@ Partial Public Class Form1
             ' Devices must be listed before the saved selections can be matched by id.
             CaricaDispositivi()
 
-            ' 2) ripristina solo la selezione
+            ' ripristina solo la selezione
             If cboMic.Items.Count > 0 AndAlso Not String.IsNullOrEmpty(My.Settings.LastMicId) Then
                 SelectDeviceById(cboMic, My.Settings.LastMicId)
             End If
@@ -329,7 +329,7 @@ Partial Public Class Form1
         ' ===== CONTROLLO AUTO-STARTUP E AGGIORNA PATH SE NECESSARIO =====
         'Controlla che il flag indipendente dalla GUI
         CheckAndUpdateAutoStartPath()
-        ' NUOVO: Wire comportamento combo default (prima della personalizzazione label)
+        ' Wire comportamento combo default (prima della personalizzazione label)
         ComboDefaults.WireDefaultComboBehavior(Me)
     End Sub
 
@@ -425,7 +425,7 @@ Partial Public Class Form1
             SafeSpeak("Avvio recupero registrazione")
 
 
-            ' ===== STEP 1: VERIFICA E RIPARA FILE AUDIO =====
+            ' ===== VERIFICA E RIPARA FILE AUDIO =====
             Dim micPathValidated As String = session.TempMicPath
             Dim loopPathValidated As String = session.TempLoopPath
 
@@ -504,14 +504,14 @@ Partial Public Class Form1
 
             Logger.Info($"File validati: mic={micPathValidated}, loop={loopPathValidated}", "Recovery")
 
-            ' ===== STEP 2: VERIFICA CARTELLA DESTINAZIONE =====
+            ' ===== VERIFICA CARTELLA DESTINAZIONE =====
             If Not System.IO.Directory.Exists(session.DestinationFolder) Then
                 Logger.Warning($"Cartella destinazione non esiste, la creo: {session.DestinationFolder}", "Recovery")
                 ' A missing destination is recreated rather than failing the export.
                 System.IO.Directory.CreateDirectory(session.DestinationFolder)
             End If
 
-            ' ===== STEP 3: DETERMINA MODALITÀ EXPORT =====
+            ' ===== DETERMINA MODALITÀ EXPORT =====
             Dim exportMode As SaveMode
 
             ' Only the exact, case-sensitive "Merged" selects merged export. Anything else,
@@ -524,7 +524,7 @@ Partial Public Class Form1
 
             Logger.Info($"Modalità export: {exportMode}", "Recovery")
 
-            ' ===== STEP 4: APPLICA GAIN DALLA SESSIONE RECUPERATA =====
+            ' ===== APPLICA GAIN DALLA SESSIONE RECUPERATA =====
             ' Salva gain attuali
             Dim originalMicGain As Integer = My.Settings.RecMicGainPercent
             ' The current gains are saved so the Finally below can restore them on success and
@@ -556,7 +556,7 @@ Partial Public Class Form1
                     modeField.SetValue(engine, session.MicInputMode)
                 End If
 
-                ' ===== STEP 5: RIPRISTINA MICROFONI AGGIUNTIVI =====
+                ' ===== RIPRISTINA MICROFONI AGGIUNTIVI =====
                 If session.AdditionalMicConfigs IsNot Nothing AndAlso session.AdditionalMicConfigs.Count > 0 Then
                     Logger.Info($"Recovery: ripristino {session.AdditionalMicConfigs.Count} microfoni aggiuntivi con compensazione latenza", "Recovery")
 
@@ -614,7 +614,7 @@ Partial Public Class Form1
                     End If
                 End If
 
-                ' ===== STEP 6: ESEGUI EXPORT =====
+                ' ===== ESEGUI EXPORT =====
                 Dim exportedFiles As System.Collections.Generic.List(Of String) = Nothing
 
                 Logger.Info("Inizio export...", "Recovery")
@@ -646,7 +646,7 @@ Partial Public Class Form1
                 )
                 End If
 
-                ' ===== STEP 7: VERIFICA RISULTATO =====
+                ' ===== VERIFICA RISULTATO =====
                 If exportedFiles Is Nothing OrElse exportedFiles.Count = 0 Then
                     ' An empty result counts as failure. The outer Catch reports it, the
                     ' Finally restores the gains, and the cleanup below is never reached, so
@@ -656,7 +656,7 @@ Partial Public Class Form1
 
                 Logger.Info($"Export completato: {exportedFiles.Count} file creati", "Recovery")
 
-                ' ===== STEP 8: RILASCIA FILE HANDLES PRIMA DELLA PULIZIA =====
+                ' ===== RILASCIA FILE HANDLES PRIMA DELLA PULIZIA =====
                 ' Rilascia handle del motore audio (include mic aggiuntivi)
                 Try
                     ' The list is cleared after export so no repaired or temp path stays
@@ -683,7 +683,7 @@ Partial Public Class Form1
                     ' Ignora errori GC
                 End Try
 
-                ' ===== STEP 8: SUCCESSO =====
+                ' ===== SUCCESSO =====
                 SafeSpeak(Localization.T("Say_RecoverySuccess"))
 
                 ' This is modal on the UI thread, so temp files are deleted only after the
@@ -697,7 +697,7 @@ Partial Public Class Form1
             MessageBoxIcon.Information
         )
 
-                ' ===== STEP 9: CLEANUP COMPLETO =====
+                ' ===== CLEANUP COMPLETO =====
                 ' Rimuovi file temporanei e cartella recovery
                 Logger.Info("Pulizia file temporanei...", "Recovery")
                 ' Cleanup runs only on the success path and only after the user closes the

@@ -13,7 +13,7 @@ Partial Public Class Form1
 	Inherits Form
 	Implements ILanguageAware
 	' =========================
-	' 1) SUPPORTI E ENUM
+	' SUPPORTI E ENUM
 	' =========================
 
 	Private scheduleTimer As System.Windows.Forms.Timer
