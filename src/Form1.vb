@@ -422,10 +422,10 @@ Partial Public Class Form1
 			Exit Sub
 		End If
 		prevFormatoIndex = cboFormato.SelectedIndex
-		Dim ProvaFormato As String = ExtractFormatToken(cboFormato.SelectedItem.ToString())
+		Dim formatToken As String = ExtractFormatToken(cboFormato.SelectedItem.ToString())
 		' The format is stored as a bare token, not as the display text, because PopolaFormati
 		' matches it back by prefix.
-		My.Settings.LastFormat = ProvaFormato
+		My.Settings.LastFormat = formatToken
 		My.Settings.Save()
 		PopolaBitratePer(cboFormato.SelectedItem.ToString())
 		SafeSpeak(Localization.T("Say_Format", cboFormato.SelectedItem.ToString()))
