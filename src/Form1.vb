@@ -13,7 +13,7 @@ Partial Public Class Form1
 	Inherits Form
 	Implements ILanguageAware
 	' =========================
-	' 1) SUPPORTI E ENUM
+	' SUPPORTI E ENUM
 	' =========================
 
 	Private scheduleTimer As System.Windows.Forms.Timer
@@ -143,7 +143,7 @@ Partial Public Class Form1
 		End Try
 	End Function
 
-	' Testo localizzato (usato senza prefisso in Form1.7.vb)
+	' Testo localizzato (usato senza prefisso in un'altra parte di Form1)
 	Private Shared Function T(key As String, ParamArray args() As Object) As String
 		Return Localization.T(key, args)
 	End Function
@@ -422,10 +422,10 @@ Partial Public Class Form1
 			Exit Sub
 		End If
 		prevFormatoIndex = cboFormato.SelectedIndex
-		Dim ProvaFormato As String = ExtractFormatToken(cboFormato.SelectedItem.ToString())
+		Dim formatToken As String = ExtractFormatToken(cboFormato.SelectedItem.ToString())
 		' The format is stored as a bare token, not as the display text, because PopolaFormati
 		' matches it back by prefix.
-		My.Settings.LastFormat = ProvaFormato
+		My.Settings.LastFormat = formatToken
 		My.Settings.Save()
 		PopolaBitratePer(cboFormato.SelectedItem.ToString())
 		SafeSpeak(Localization.T("Say_Format", cboFormato.SelectedItem.ToString()))
