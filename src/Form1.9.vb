@@ -46,7 +46,6 @@ Partial Public Class Form1
     ''' without reaching MyBase.WndProc, so only other messages get default handling.
     ''' </summary>
     Protected Overrides Sub WndProc(ByRef m As Message)
-        Const WM_HOTKEY As Integer = &H312
         If m.Msg = WM_HOTKEY Then
             Dim id As Integer = m.WParam.ToInt32()
 
@@ -131,22 +130,19 @@ Partial Public Class Form1
                 Next
             End If
 
-            ' This is reached only when no user-defined global shortcut claimed the id. These
-            ' numbers must stay equal to the HK_ constants used at registration.
+            ' This is reached only when no user-defined global shortcut claimed the id.
             Select Case id
-                Case 1001 ' START
+                Case HK_START
                     If btnAvvia.Enabled Then BtnAvvia_Click(btnAvvia, EventArgs.Empty) Else SafeSpeak(Localization.T("Say_RecAlreadyStarted"))
-                Case 1002 ' STOP
+                Case HK_STOP
                     If btnStop.Enabled Then BtnStop_Click(btnStop, EventArgs.Empty) Else SafeSpeak(Localization.T("Say_NoRec"))
-                Case 1003 ' PAUSA/RIPRESA EVOLUTA
+                Case HK_PAUSE
                     If btnPausa.Enabled Then TogglePauseUI() Else SafeSpeak(Localization.T("Say_CannotPause"))
-                Case 1022
-                    ' HK_SHOW_APP
+                Case HK_SHOW_APP
                     ShowMainWindow()
-                Case 1023
-                    ' HK_TEST_REC
+                Case HK_GLOBAL_TEST
                     If btnTestRec.Enabled Then BtnTestRec_Click(btnTestRec, EventArgs.Empty) Else SafeSpeak(Localization.T("Say_TestRecUnavailable"))
-                Case 1004 ' PREASCOLTO
+                Case HK_PREVIEW
                     TogglePreviewUI()
             End Select
             Return
@@ -171,25 +167,23 @@ Partial Public Class Form1
             Return
         End If
 
-        ' The modifier value 7 is MOD_ALT 1 + MOD_CONTROL 2 + MOD_SHIFT 4, so F9 to F12 all need
-        ' Ctrl+Alt+Shift.
         Logger.Info($"Registrazione hotkey con handle valido: {Me.Handle}", "Hotkeys")
 
         ' Ctrl+Alt+Shift
-        Dim startOk As Boolean = TryRegisterHotkey(HK_START, 7, Keys.F9)
+        Dim startOk As Boolean = TryRegisterHotkey(HK_START, MOD_CONTROL Or MOD_ALT Or MOD_SHIFT, Keys.F9)
         ' A failure is spoken only when AnnounceHotkeyFailures is on. The app keeps running
         ' without that hotkey.
         If Not startOk AndAlso My.Settings.AnnounceHotkeyFailures Then SafeSpeak(Localization.T("Say_HK_RegisterFail_Start"))
         Log("Hotkey Avvia: " & If(startOk, "ok", "fail"))
 
-        Dim stopOk As Boolean = TryRegisterHotkey(HK_STOP, 7, Keys.F10)
+        Dim stopOk As Boolean = TryRegisterHotkey(HK_STOP, MOD_CONTROL Or MOD_ALT Or MOD_SHIFT, Keys.F10)
         If Not stopOk AndAlso My.Settings.AnnounceHotkeyFailures Then SafeSpeak(Localization.T("Say_HK_RegisterFail_Stop"))
         Log("Hotkey Stop: " & If(stopOk, "ok", "fail"))
 
-        Dim pauseOk As Boolean = TryRegisterHotkey(HK_PAUSE, 7, Keys.F11)
+        Dim pauseOk As Boolean = TryRegisterHotkey(HK_PAUSE, MOD_CONTROL Or MOD_ALT Or MOD_SHIFT, Keys.F11)
         If Not pauseOk AndAlso My.Settings.AnnounceHotkeyFailures Then SafeSpeak(Localization.T("Say_HK_RegisterFail_Pause"))
 
-        Dim prevOk As Boolean = TryRegisterHotkey(HK_PREVIEW, 7, Keys.F12)
+        Dim prevOk As Boolean = TryRegisterHotkey(HK_PREVIEW, MOD_CONTROL Or MOD_ALT Or MOD_SHIFT, Keys.F12)
         If Not prevOk AndAlso My.Settings.AnnounceHotkeyFailures Then SafeSpeak(Localization.T("Say_HK_RegisterFail_Preview"))
         Log("Hotkey Preascolto: " & If(prevOk, "ok", "fail"))
     End Sub
