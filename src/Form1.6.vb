@@ -221,7 +221,7 @@ Partial Public Class Form1
                 engine.StartTestCapture(
                         devMic,
                         devOut,
-                        DEBOUNCE_SEC,
+                        10,
                         AddressOf HandleEngineLog,
                         Sub(path)
                             ' Sposta l'intera gestione sulla UI thread per maggiore sicurezza
