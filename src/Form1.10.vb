@@ -28,7 +28,7 @@ Partial Public Class Form1
 
 End Class
 
-' === FRIENDLY CONTEXT MENU (v1.3 - Keyboard Accessibility Enhancement) ===
+' === FRIENDLY CONTEXT MENU (keyboard accessibility) ===
 Public Class FriendlyContextMenuStrip
     Inherits ContextMenuStrip
 
@@ -108,7 +108,7 @@ Public Class ScheduleItem
     Public Property DurationMinutes As Integer
     Public Property IsEnabled As Boolean
 
-    ' NUOVE PROPRIETà PER RICORRENZA
+    ' PROPRIETà PER RICORRENZA
     Public Property IsRecurring As Boolean = False            ' Se abilitata la ripetizione
     Public Property RecurrenceDays As New List(Of DayOfWeek)  ' Giorni della settimana selezionati
     Public Property EndDate As Date? = Nothing                ' Data di termine della ricorrenza

@@ -101,7 +101,7 @@ Partial Public Class Form1
                 ' Gestione silenziosa volutamente - file già eliminati o non esistenti
             End Try
 
-            ' Pulizia file PCM intermedi (nuovo sistema temp PCM)
+            ' Pulizia file PCM intermedi
             Try
                 ' Only indices 2 through 10 are probed by name. Files with other indices are
                 ' removed by the recursive folder delete in DeleteRecoverySession. One failure
@@ -134,8 +134,7 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' ✨ MIGLIORAMENTO: Rileva se l'app è stata avviata automaticamente da Windows
-    ''' Ora che controlla il flag di impostazione è molto più preciso
+    ''' Rileva se l'app è stata avviata automaticamente da Windows
     ''' Analizza il tempo di avvio, parametri della linea di comando e sessioni recenti
     ''' </summary>
     ''' <returns>True se l'app viene avviata automaticamente, False se avviata manualmente</returns>
@@ -144,7 +143,7 @@ Partial Public Class Form1
         ' command line, then recent system processes. Any unexpected exception counts as a manual
         ' start.
         Try
-            ' **MIGLIORAMENTO:** Se il flag non è abilitato, non è un auto-start!
+            ' Se il flag non è abilitato, non è un auto-start!
             If Not My.Settings.AutoStartWithWindows Then
                 ' With auto-start disabled in settings, none of the heuristics run.
                 Return False
@@ -471,7 +470,7 @@ Partial Public Class Form1
 
         If TypeOf cboOut.SelectedItem Is DeviceItem Then
             Dim di = CType(cboOut.SelectedItem, DeviceItem)
-            My.Settings.LastOutId = di.Id      ' <<< richiesta esplicita
+            My.Settings.LastOutId = di.Id
             My.Settings.Save()
         End If
     End Sub
@@ -494,7 +493,6 @@ Partial Public Class Form1
         My.Settings.LastMode = If(optUnito.Checked, "Merged", "Separate")
         My.Settings.Save()
     End Sub
-    ' ===== FINE modifiche =====
 
     ' Aggiorna lo snapshot "prev*" al modello attuale (da usare solo con selezione confermata)
     Private Sub SalvaStatoAttualeComePrecedente()

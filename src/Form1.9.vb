@@ -86,7 +86,6 @@ Partial Public Class Form1
                                     chkMuteLoop.Checked = Not chkMuteLoop.Checked
                                 Case "GlobalMuteBg"
                                     chkMuteBg.Checked = Not chkMuteBg.Checked
-                                ' ADDING NEW SHORTCUT HANDLERS
                                 Case "GlobalOpenSettings"
                                     Call OpenSettingsDialog()
                                 Case "GlobalOpenChannelStrip"
