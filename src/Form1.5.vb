@@ -338,10 +338,9 @@ Partial Public Class Form1
                     btnConfigMultiMic.AccessibleName = String.Format(Localization.T("Btn_ConfigMultiMic_Active"), count)
 
                     ' Aggiorna il tooltip (sempre lo stesso componente del form)
-                    Dim tooltip As ToolTip = multiMicToolTip
                     Dim statusText = String.Format(Localization.T("Lbl_MultiMicActive"), count)
-                    tooltip.SetToolTip(lblMultiMicIndicator, statusText)
-                    tooltip.SetToolTip(btnConfigMultiMic, statusText)
+                    multiMicToolTip.SetToolTip(lblMultiMicIndicator, statusText)
+                    multiMicToolTip.SetToolTip(btnConfigMultiMic, statusText)
                 Else
                     ' Attivo ma nessun microfono aggiuntivo abilitato
                     SetMultiMicIndicatorInactive()
@@ -366,9 +365,8 @@ Partial Public Class Form1
         btnConfigMultiMic.AccessibleName = Localization.T("Btn_ConfigMultiMic")
 
         ' Aggiorna il tooltip (sempre lo stesso componente del form)
-        Dim tooltip As ToolTip = multiMicToolTip
-        tooltip.SetToolTip(lblMultiMicIndicator, Localization.T("Lbl_MultiMicInactive"))
-        tooltip.SetToolTip(btnConfigMultiMic, Localization.T("Btn_ConfigMultiMic"))
+        multiMicToolTip.SetToolTip(lblMultiMicIndicator, Localization.T("Lbl_MultiMicInactive"))
+        multiMicToolTip.SetToolTip(btnConfigMultiMic, Localization.T("Btn_ConfigMultiMic"))
     End Sub
 
     ''' <summary>
@@ -381,10 +379,8 @@ Partial Public Class Form1
         Dim allMics As New List(Of MMDevice)
 
         ' Aggiungi il microfono principale
-        Dim mainMic As MMDevice
         If cboMic.SelectedItem IsNot Nothing Then
-            mainMic = CType(cboMic.SelectedItem, DeviceItem).Device
-            allMics.Add(mainMic)
+            allMics.Add(CType(cboMic.SelectedItem, DeviceItem).Device)
         End If
 
         ' Aggiungi microfoni aggiuntivi se multi-mic è abilitato

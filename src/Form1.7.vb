@@ -753,11 +753,6 @@ Partial Public Class Form1
             ' Aggiorna i gain secondo i valori delle manopole (nav preciso)
             RefreshRealTimeMonitorGains()
 
-            Try
-                Dim bgSetting As String = My.Settings.BgFilePath
-            Catch
-            End Try
-
             ' Applica mute correnti dalla UI
             Try
                 rtMon.SetMicMute(chkMuteMic.Checked)

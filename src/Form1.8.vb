@@ -178,8 +178,7 @@ Partial Public Class Form1
     ' Show Status Report
     Private Sub ShowStatusReport()
         ' Generate a spoken status string
-        Dim status = GetCurrentStatusMessage()
-        SafeSpeak(status)
+        SafeSpeak(GetCurrentStatusMessage())
     End Sub
 
     ' Shows the levels sent by the engine or the monitor; each call may carry one of the two.
