@@ -236,20 +236,20 @@ Partial Public Class Form1
                     ' The new state is derived from the engine, not the checkbox, so the checkbox
                     ' is forced to match the engine. The new state is also saved at once as the
                     ' startup default.
-                    Dim nv As Boolean = Not engine.IsMicMuted()
-                    engine.SetMicMute(nv)
-                    If chkMuteMic IsNot Nothing Then chkMuteMic.Checked = nv
-                    My.Settings.MuteMicDefault = nv
+                    Dim muted As Boolean = Not engine.IsMicMuted()
+                    engine.SetMicMute(muted)
+                    If chkMuteMic IsNot Nothing Then chkMuteMic.Checked = muted
+                    My.Settings.MuteMicDefault = muted
                     My.Settings.Save()
                 End If
                 Return True
 
             Case "MuteLoop"
                 If engine IsNot Nothing Then
-                    Dim nv As Boolean = Not engine.IsLoopMuted()
-                    engine.SetLoopMute(nv)
-                    If chkMuteLoop IsNot Nothing Then chkMuteLoop.Checked = nv
-                    My.Settings.MuteLoopDefault = nv
+                    Dim muted As Boolean = Not engine.IsLoopMuted()
+                    engine.SetLoopMute(muted)
+                    If chkMuteLoop IsNot Nothing Then chkMuteLoop.Checked = muted
+                    My.Settings.MuteLoopDefault = muted
                     My.Settings.Save()
                 End If
                 Return True

@@ -224,7 +224,7 @@ Partial Public Class Form1
 
             Dim tempCapture As WasapiCapture = Nothing
             Dim tempBuffer As BufferedWaveProvider = Nothing
-            Dim minLevel As Single = -90.0F
+            Dim levelDb As Single = -90.0F
             Dim hadData As Boolean = False
 
             Try
@@ -249,7 +249,7 @@ Partial Public Class Form1
 
                 If hadData AndAlso tempBuffer.BufferedBytes > 0 Then
                     ' Extract level similar to RealTimeMonitor
-                    minLevel = CalculateBufferLevel(tempBuffer)
+                    levelDb = CalculateBufferLevel(tempBuffer)
                 End If
 
                 ' Recording is stopped before disposal. The Finally still disposes the capture if
@@ -263,9 +263,9 @@ Partial Public Class Form1
             End Try
 
             ' Format the result like the normal monitor
-            If minLevel > -90.0F Then
+            If levelDb > -90.0F Then
                 Dim channel As String = Localization.T("Lbl_MicLevel")
-                Return String.Format(Localization.T("Lbl_LevelFmt"), channel, minLevel)
+                Return String.Format(Localization.T("Lbl_LevelFmt"), channel, levelDb)
             Else
                 Return Nothing
             End If
@@ -283,11 +283,11 @@ Partial Public Class Form1
     Private Function CalculateBufferLevel(buffer As BufferedWaveProvider) As Single
         Try
             ' Read available samples
-            Dim samplesToRead As Integer = Math.Min(buffer.BufferedBytes, 8192)
-            If samplesToRead < 4 Then Return -90.0F
+            Dim bytesToRead As Integer = Math.Min(buffer.BufferedBytes, 8192)
+            If bytesToRead < 4 Then Return -90.0F
 
-            Dim data(samplesToRead - 1) As Byte
-            Dim bytesRead = buffer.Read(data, 0, samplesToRead)
+            Dim data(bytesToRead - 1) As Byte
+            Dim bytesRead = buffer.Read(data, 0, bytesToRead)
             If bytesRead < 4 Then Return -90.0F
 
             Dim format = buffer.WaveFormat
