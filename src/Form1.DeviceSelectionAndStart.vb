@@ -101,7 +101,7 @@ Partial Public Class Form1
                 ' Gestione silenziosa volutamente - file già eliminati o non esistenti
             End Try
 
-            ' Pulizia file PCM intermedi (nuovo sistema temp PCM)
+            ' Pulizia file PCM intermedi
             Try
                 ' Only indices 2 through 10 are probed by name. Files with other indices are
                 ' removed by the recursive folder delete in DeleteRecoverySession. One failure
@@ -134,8 +134,7 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' ✨ MIGLIORAMENTO: Rileva se l'app è stata avviata automaticamente da Windows
-    ''' Ora che controlla il flag di impostazione è molto più preciso
+    ''' Rileva se l'app è stata avviata automaticamente da Windows
     ''' Analizza il tempo di avvio, parametri della linea di comando e sessioni recenti
     ''' </summary>
     ''' <returns>True se l'app viene avviata automaticamente, False se avviata manualmente</returns>
@@ -144,7 +143,7 @@ Partial Public Class Form1
         ' command line, then recent system processes. Any unexpected exception counts as a manual
         ' start.
         Try
-            ' **MIGLIORAMENTO:** Se il flag non è abilitato, non è un auto-start!
+            ' Se il flag non è abilitato, non è un auto-start!
             If Not My.Settings.AutoStartWithWindows Then
                 ' With auto-start disabled in settings, none of the heuristics run.
                 Return False
@@ -339,10 +338,9 @@ Partial Public Class Form1
                     btnConfigMultiMic.AccessibleName = String.Format(Localization.T("Btn_ConfigMultiMic_Active"), count)
 
                     ' Aggiorna il tooltip (sempre lo stesso componente del form)
-                    Dim tooltip As ToolTip = multiMicToolTip
                     Dim statusText = String.Format(Localization.T("Lbl_MultiMicActive"), count)
-                    tooltip.SetToolTip(lblMultiMicIndicator, statusText)
-                    tooltip.SetToolTip(btnConfigMultiMic, statusText)
+                    multiMicToolTip.SetToolTip(lblMultiMicIndicator, statusText)
+                    multiMicToolTip.SetToolTip(btnConfigMultiMic, statusText)
                 Else
                     ' Attivo ma nessun microfono aggiuntivo abilitato
                     SetMultiMicIndicatorInactive()
@@ -367,9 +365,8 @@ Partial Public Class Form1
         btnConfigMultiMic.AccessibleName = Localization.T("Btn_ConfigMultiMic")
 
         ' Aggiorna il tooltip (sempre lo stesso componente del form)
-        Dim tooltip As ToolTip = multiMicToolTip
-        tooltip.SetToolTip(lblMultiMicIndicator, Localization.T("Lbl_MultiMicInactive"))
-        tooltip.SetToolTip(btnConfigMultiMic, Localization.T("Btn_ConfigMultiMic"))
+        multiMicToolTip.SetToolTip(lblMultiMicIndicator, Localization.T("Lbl_MultiMicInactive"))
+        multiMicToolTip.SetToolTip(btnConfigMultiMic, Localization.T("Btn_ConfigMultiMic"))
     End Sub
 
     ''' <summary>
@@ -382,10 +379,8 @@ Partial Public Class Form1
         Dim allMics As New List(Of MMDevice)
 
         ' Aggiungi il microfono principale
-        Dim mainMic As MMDevice
         If cboMic.SelectedItem IsNot Nothing Then
-            mainMic = CType(cboMic.SelectedItem, DeviceItem).Device
-            allMics.Add(mainMic)
+            allMics.Add(CType(cboMic.SelectedItem, DeviceItem).Device)
         End If
 
         ' Aggiungi microfoni aggiuntivi se multi-mic è abilitato
@@ -471,7 +466,7 @@ Partial Public Class Form1
 
         If TypeOf cboOut.SelectedItem Is DeviceItem Then
             Dim di = CType(cboOut.SelectedItem, DeviceItem)
-            My.Settings.LastOutId = di.Id      ' <<< richiesta esplicita
+            My.Settings.LastOutId = di.Id
             My.Settings.Save()
         End If
     End Sub
@@ -494,7 +489,6 @@ Partial Public Class Form1
         My.Settings.LastMode = If(optUnito.Checked, "Merged", "Separate")
         My.Settings.Save()
     End Sub
-    ' ===== FINE modifiche =====
 
     ' Aggiorna lo snapshot "prev*" al modello attuale (da usare solo con selezione confermata)
     Private Sub SalvaStatoAttualeComePrecedente()
