@@ -188,7 +188,7 @@ Public Class FormAutoRecording
         trkStartThreshold = New AccessibleTrackBar With {
             .Left = 180,
             .Top = 58,
-            .Width = SLIDER_ANNOUNCE_THROTTLE_MS,
+            .Width = 300,
             .Height = 45,
             .Minimum = -60,
             .Maximum = -10,
@@ -229,7 +229,7 @@ Public Class FormAutoRecording
         trkStopThreshold = New AccessibleTrackBar With {
             .Left = 180,
             .Top = 93,
-            .Width = SLIDER_ANNOUNCE_THROTTLE_MS,
+            .Width = 300,
             .Height = 45,
             .Minimum = -60,
             .Maximum = -10,
