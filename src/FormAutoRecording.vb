@@ -52,7 +52,7 @@ Public Class FormAutoRecording
         Me.StartPosition = FormStartPosition.CenterParent
         Me.ShowInTaskbar = False
         Me.Font = New Font("Segoe UI", 9.0F)
-        Me.Tag = "FormAutoRec_Title"  ' ✅ Lingua dinamica
+        Me.Tag = "FormAutoRec_Title"  ' Lingua dinamica
 
         ' NO AcceptButton/CancelButton automatici (causano doppi trigger da Enter/Esc)
         Me.AcceptButton = Nothing
@@ -200,7 +200,7 @@ Public Class FormAutoRecording
             .AccessibleName = Localization.T("FormAutoRec_LblStartThreshold"),
             .AccessibleRole = AccessibleRole.Slider,
             .AccessibleDescription = "",
-            .RightToLeft = RightToLeft.Yes  ' ✅ Abilita accessibilità
+            .RightToLeft = RightToLeft.Yes  ' Abilita accessibilità
         }
 
 
@@ -241,7 +241,7 @@ Public Class FormAutoRecording
             .AccessibleName = Localization.T("FormAutoRec_LblStopThreshold"),
             .AccessibleRole = AccessibleRole.Slider,
             .AccessibleDescription = "",
-            .RightToLeft = RightToLeft.Yes  ' ✅ Abilita accessibilità
+            .RightToLeft = RightToLeft.Yes  ' Abilita accessibilità
         }
 
 
@@ -343,7 +343,7 @@ Public Class FormAutoRecording
             .Height = 20,
             .Text = Localization.T("FormAutoRec_TestIdle"),
             .TextAlign = ContentAlignment.MiddleLeft,
-            .Tag = "FormAutoRec_TestIdle",  ' ✅ Lingua dinamica
+            .Tag = "FormAutoRec_TestIdle",  ' Lingua dinamica
             .TabStop = False
         }
 
@@ -455,7 +455,7 @@ Public Class FormAutoRecording
             .Value = 10,
             .Increment = 1,
             .AccessibleName = Localization.T("FormAutoRec_LblInactivityTimeout") & ", min",
-            .Enabled = False  ' ✅ Inizialmente disabilitato
+            .Enabled = False  ' Inizialmente disabilitato
         }
 
         lblInactivityTimeoutUnit = New Label With {
