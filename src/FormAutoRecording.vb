@@ -756,7 +756,7 @@ Public Class FormAutoRecording
 
         ' Aggiorna anche AccessibleName per accessibilità
         If TypeOf trkStartThreshold Is AccessibleTrackBar Then
-            CType(trkStartThreshold, AccessibleTrackBar).CustomAccessibleName = Localization.T("FormAutoRec_LblStartThreshold") & " " & dbText
+            trkStartThreshold.CustomAccessibleName = Localization.T("FormAutoRec_LblStartThreshold") & " " & dbText
         End If
 
         ' ===== ANNUNCIO SINTESI VOCALE (CON THROTTLING) =====
@@ -781,7 +781,7 @@ Public Class FormAutoRecording
 
         ' Aggiorna anche AccessibleName per accessibilità
         If TypeOf trkStopThreshold Is AccessibleTrackBar Then
-            CType(trkStopThreshold, AccessibleTrackBar).CustomAccessibleName = Localization.T("FormAutoRec_LblStopThreshold") & " " & dbText
+            trkStopThreshold.CustomAccessibleName = Localization.T("FormAutoRec_LblStopThreshold") & " " & dbText
         End If
 
         ' ===== ANNUNCIO SINTESI VOCALE (CON THROTTLING) =====
