@@ -972,8 +972,7 @@ Public Class FormAutoRecording
             Dim deviceProperty As PropertyInfo = selectedItem.GetType().GetProperty("Device")
             If deviceProperty Is Nothing Then Return Nothing
 
-            Dim micDevice As MMDevice = TryCast(deviceProperty.GetValue(selectedItem), MMDevice)
-            Return micDevice
+            Return TryCast(deviceProperty.GetValue(selectedItem), MMDevice)
 
         Catch ex As Exception
             ' The caller treats Nothing as no mic selected and shows the warning.
