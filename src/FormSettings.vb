@@ -560,7 +560,7 @@ Public Class FormSettings
         chkDucking.Checked = My.Settings.DuckingEnabled
 
 
-        ' Nuovo: includi loopback nella rilevazione voce per il ducking (tab Sottofondo & Ducking)
+        ' Includi loopback nella rilevazione voce per il ducking (tab Sottofondo & Ducking)
         Try
             chkDuckingIncludeLoopback.Checked = My.Settings.DuckingIncludeLoopback
         Catch
@@ -620,7 +620,7 @@ Public Class FormSettings
         End If
 
 
-        ' === NUOVO: carica valore latenza preview ===
+        ' === carica valore latenza preview ===
         Try
             ' Prova a caricare dal settings, se non riesce usa un valore di default
             Dim savedLatency As Integer = My.Settings.PreviewLatencyMs
@@ -951,7 +951,7 @@ Public Class FormSettings
         AddHandler txtFile.Leave, AddressOf SavePath
         AddHandler txtFile.Validated, AddressOf SavePath
 
-        'Nuova Impostazione per Abilitare/Disabilitare "Ricorda percorso ultimo file di sottofondo"
+        'Impostazione per Abilitare/Disabilitare "Ricorda percorso ultimo file di sottofondo"
         AddHandler chkRememberBgPath.CheckedChanged,
           Sub()
               My.Settings.RememberBgFilePath = chkRememberBgPath.Checked
@@ -1027,7 +1027,7 @@ Public Class FormSettings
         'Tab Audio
         AddHandler chkIncludeLoop.CheckedChanged, AddressOf ChkIncludeLoop_CheckedChanged
 
-        ' Nuovo salvataggio immediato per mute automatico microfono
+        ' Salvataggio immediato per mute automatico microfono
         AddHandler chkAutoMuteMic.CheckedChanged,
             Sub()
                 My.Settings.AutoMuteMicWithBackground = chkAutoMuteMic.Checked
