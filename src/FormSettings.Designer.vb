@@ -70,7 +70,7 @@ Partial Class FormSettings
     Private btnApplyLatency As Button
 
     ''' <summary> TreeView associata al pannello tastiera </summary>
-    Private lvShortcuts As TreeView
+    Private tvShortcuts As TreeView
     Private btnEditShortcut As Button
     Private btnResetShortcut As Button
     Private btnResetAllShortcuts As Button

@@ -434,7 +434,7 @@ Public Class FormSettings
         lblShortcutsInfo.Tag = "Settings_Lbl_KeyboardInfo"
 
         ' Lista delle scorciatoie - sostituito ListView con TreeView per evitare problemi con ListView nativa
-        lvShortcuts = New TreeView() With {
+        tvShortcuts = New TreeView() With {
             .Left = 16, .Top = 48, .Width = 680, .Height = 280,
             .ShowLines = True, .ShowPlusMinus = True,
             .HotTracking = True, .FullRowSelect = True,
@@ -458,7 +458,7 @@ Public Class FormSettings
         }
         chkEnableGlobalShortcuts.Tag = "Settings_Chk_EnableGlobalShortcuts"
 
-        tabKeyboard.Controls.AddRange(New Control() {lblShortcutsInfo, lvShortcuts, btnEditShortcut, btnResetShortcut, btnResetAllShortcuts, chkEnableGlobalShortcuts})
+        tabKeyboard.Controls.AddRange(New Control() {lblShortcutsInfo, tvShortcuts, btnEditShortcut, btnResetShortcut, btnResetAllShortcuts, chkEnableGlobalShortcuts})
 #End Region
 
         ' chiudi: ancoraggio a destra-bottom (stesso profilo delle OK/Cancel standard)
@@ -711,19 +711,19 @@ Public Class FormSettings
 
     ''' <summary> Popola la TreeView delle scorciatoie con una struttura adatta agli screen reader</summary>
     Private Sub PopulateShortcutsList()
-        If lvShortcuts Is Nothing Then Return
+        If tvShortcuts Is Nothing Then Return
 
         Dim currentSelectionActionId As String = Nothing
         ' The selected ActionId is captured before Nodes.Clear because the rebuild creates new
         ' nodes, and selection is restored by ID rather than by node reference. A selected
         ' category node carries a String tag and is ignored.
-        If lvShortcuts.SelectedNode IsNot Nothing AndAlso TypeOf lvShortcuts.SelectedNode.Tag Is KeyboardShortcut Then
-            currentSelectionActionId = DirectCast(lvShortcuts.SelectedNode.Tag, KeyboardShortcut).ActionId
+        If tvShortcuts.SelectedNode IsNot Nothing AndAlso TypeOf tvShortcuts.SelectedNode.Tag Is KeyboardShortcut Then
+            currentSelectionActionId = DirectCast(tvShortcuts.SelectedNode.Tag, KeyboardShortcut).ActionId
         End If
 
-        lvShortcuts.BeginUpdate()
+        tvShortcuts.BeginUpdate()
         Try
-            lvShortcuts.Nodes.Clear()
+            tvShortcuts.Nodes.Clear()
 
             ' Fixed order of the top-level nodes. A category with no shortcuts gets no node at
             ' all, so Nodes(0) is the first non-empty category.
@@ -780,25 +780,25 @@ Public Class FormSettings
 
                         categoryNode.Nodes.Add(shortcutNode)
                     Next
-                    lvShortcuts.Nodes.Add(categoryNode)
+                    tvShortcuts.Nodes.Add(categoryNode)
                 End If
             Next
 
-            lvShortcuts.ExpandAll()
+            tvShortcuts.ExpandAll()
 
             ' Ripristina selezione quando possibile
             If Not String.IsNullOrEmpty(currentSelectionActionId) Then
                 ' If the previous ActionId no longer exists, nothing is selected. A successful
                 ' match also moves keyboard focus into the tree.
                 SelectShortcutByActionId(currentSelectionActionId)
-            ElseIf lvShortcuts.Nodes.Count > 0 AndAlso lvShortcuts.Nodes(0).Nodes.Count > 0 Then
-                lvShortcuts.SelectedNode = lvShortcuts.Nodes(0).Nodes(0)
+            ElseIf tvShortcuts.Nodes.Count > 0 AndAlso tvShortcuts.Nodes(0).Nodes.Count > 0 Then
+                tvShortcuts.SelectedNode = tvShortcuts.Nodes(0).Nodes(0)
             End If
 
         Finally
             ' EndUpdate sits in Finally so the TreeView does not stay frozen if a translation or
             ' the manager throws during the rebuild.
-            lvShortcuts.EndUpdate()
+            tvShortcuts.EndUpdate()
         End Try
     End Sub
 #End Region
@@ -1087,7 +1087,7 @@ Public Class FormSettings
               End Try
           End Sub
 
-        AddHandler lvShortcuts.DoubleClick, AddressOf LvShortcuts_DoubleClick
+        AddHandler tvShortcuts.DoubleClick, AddressOf TvShortcuts_DoubleClick
 
     End Sub
 
@@ -1100,14 +1100,14 @@ Public Class FormSettings
     Private Sub SelectShortcutByActionId(actionId As String)
         ' Searches only two levels (category, then shortcut), matches ActionId case-sensitively,
         ' and gives the tree focus on a match.
-        If String.IsNullOrEmpty(actionId) OrElse lvShortcuts Is Nothing Then Return
-        For Each catNode As TreeNode In lvShortcuts.Nodes
+        If String.IsNullOrEmpty(actionId) OrElse tvShortcuts Is Nothing Then Return
+        For Each catNode As TreeNode In tvShortcuts.Nodes
             For Each shortcutNode As TreeNode In catNode.Nodes
                 If TypeOf shortcutNode.Tag Is KeyboardShortcut AndAlso DirectCast(shortcutNode.Tag, KeyboardShortcut).ActionId = actionId Then
                     catNode.Expand()
-                    lvShortcuts.SelectedNode = shortcutNode
+                    tvShortcuts.SelectedNode = shortcutNode
                     shortcutNode.EnsureVisible()
-                    lvShortcuts.Focus()
+                    tvShortcuts.Focus()
                     Exit Sub
                 End If
             Next
@@ -1116,7 +1116,7 @@ Public Class FormSettings
 
     ''' <summary> Gestisce il click sul pulsante Modifica</summary>
     Private Sub BtnEditShortcut_Click(sender As Object, e As EventArgs)
-        Dim selectedNode As TreeNode = lvShortcuts.SelectedNode
+        Dim selectedNode As TreeNode = tvShortcuts.SelectedNode
         If selectedNode IsNot Nothing AndAlso selectedNode.Tag IsNot Nothing AndAlso TypeOf selectedNode.Tag Is KeyboardShortcut Then
             Dim shortcut As KeyboardShortcut = DirectCast(selectedNode.Tag, KeyboardShortcut)
             ' Double-click also lands here, so fixed shortcuts are refused in this method as well
@@ -1150,7 +1150,7 @@ Public Class FormSettings
 
     ''' <summary> Gestisce il click sul pulsante Reset</summary>
     Private Sub BtnResetShortcut_Click(sender As Object, e As EventArgs)
-        Dim selectedNode As TreeNode = lvShortcuts.SelectedNode
+        Dim selectedNode As TreeNode = tvShortcuts.SelectedNode
         If selectedNode IsNot Nothing AndAlso selectedNode.Tag IsNot Nothing AndAlso TypeOf selectedNode.Tag Is KeyboardShortcut Then
             Dim shortcut As KeyboardShortcut = DirectCast(selectedNode.Tag, KeyboardShortcut)
             If shortcut.IsCustomizable Then
@@ -1175,7 +1175,7 @@ Public Class FormSettings
 
     Private Sub BtnResetAllShortcuts_Click(sender As Object, e As EventArgs)
         Dim keepActionId As String = Nothing
-        Dim selectedNode As TreeNode = lvShortcuts.SelectedNode
+        Dim selectedNode As TreeNode = tvShortcuts.SelectedNode
         If selectedNode IsNot Nothing AndAlso TypeOf selectedNode.Tag Is KeyboardShortcut Then
             keepActionId = DirectCast(selectedNode.Tag, KeyboardShortcut).ActionId
         End If
@@ -1188,9 +1188,9 @@ Public Class FormSettings
                 SelectShortcutByActionId(keepActionId)
             Else
                 'Prova a selezionare il primo elemento disponibile
-                If lvShortcuts.Nodes.Count > 0 AndAlso lvShortcuts.Nodes(0).Nodes.Count > 0 Then
-                    lvShortcuts.SelectedNode = lvShortcuts.Nodes(0).Nodes(0)
-                    lvShortcuts.Focus()
+                If tvShortcuts.Nodes.Count > 0 AndAlso tvShortcuts.Nodes(0).Nodes.Count > 0 Then
+                    tvShortcuts.SelectedNode = tvShortcuts.Nodes(0).Nodes(0)
+                    tvShortcuts.Focus()
                 End If
             End If
             ' After a full reset, re-registration runs every time and its errors are ignored.
@@ -1203,7 +1203,7 @@ Public Class FormSettings
     End Sub
 
     ''' <summary> Gestisce il doppio-click per modificare una scorciatoia</summary>
-    Private Sub LvShortcuts_DoubleClick(sender As Object, e As EventArgs)
+    Private Sub TvShortcuts_DoubleClick(sender As Object, e As EventArgs)
         BtnEditShortcut_Click(sender, e)
     End Sub
 
