@@ -511,21 +511,21 @@ Public Class FormSettings
             chkMinimizeToTray.Checked = False
         End Try
 
-        'Carica impostazione avvio con Windows e sincronizza il registry
+        'Carica impostazione avvio con Windows e la sincronizza con la cartella Startup
         Try
-            Dim registryEnabled As Boolean = IsAutoStartEnabled()
+            Dim startupFolderEnabled As Boolean = IsAutoStartEnabled()
             Dim settingsEnabled As Boolean = My.Settings.AutoStartWithWindows
 
             ' The Startup folder is the source of truth. If the saved flag disagrees with what
             ' IsAutoStartEnabled finds (the .vbs launcher or the old .lnk), the flag is corrected
             ' and saved before the checkbox is set.
-            If registryEnabled <> settingsEnabled Then
-                My.Settings.AutoStartWithWindows = registryEnabled
+            If startupFolderEnabled <> settingsEnabled Then
+                My.Settings.AutoStartWithWindows = startupFolderEnabled
                 My.Settings.Save()
             End If
 
             ' Set before WireSaveHandlers runs, so this neither writes nor removes the launcher.
-            chkAutoStartWindows.Checked = registryEnabled
+            chkAutoStartWindows.Checked = startupFolderEnabled
 
         Catch
             chkAutoStartWindows.Checked = False
