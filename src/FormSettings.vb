@@ -1926,7 +1926,6 @@ Set objShell = Nothing"
 
         ' Aggiorna components dinamici
         UpdatePatternPreview() ' Preview nomi file
-        UpdatePatternPreview() ' Preview nomi file
         RefreshPreviewAfterLanguageChange()
         PopulateShortcutsList() ' TreeView tasti
         PopulateShortcutsList() ' TreeView tasti
