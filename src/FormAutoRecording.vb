@@ -657,9 +657,7 @@ Public Class FormAutoRecording
     ''' Salva valori da controlli UI to config
     ''' </summary>
     Private Sub SaveUIToConfig()
-        Dim selectedIndex As Integer = cboMode.SelectedIndex
-
-        Select Case selectedIndex
+        Select Case cboMode.SelectedIndex
             Case 0
                 config.CurrentMode = AutoRecordingConfiguration.Mode.Disabled
 
