@@ -52,7 +52,7 @@ Public Class FormAutoRecording
         Me.StartPosition = FormStartPosition.CenterParent
         Me.ShowInTaskbar = False
         Me.Font = New Font("Segoe UI", 9.0F)
-        Me.Tag = "FormAutoRec_Title"  ' ✅ Lingua dinamica
+        Me.Tag = "FormAutoRec_Title"  ' Lingua dinamica
 
         ' NO AcceptButton/CancelButton automatici (causano doppi trigger da Enter/Esc)
         Me.AcceptButton = Nothing
@@ -188,7 +188,7 @@ Public Class FormAutoRecording
         trkStartThreshold = New AccessibleTrackBar With {
             .Left = 180,
             .Top = 58,
-            .Width = SLIDER_ANNOUNCE_THROTTLE_MS,
+            .Width = 300,
             .Height = 45,
             .Minimum = -60,
             .Maximum = -10,
@@ -200,7 +200,7 @@ Public Class FormAutoRecording
             .AccessibleName = Localization.T("FormAutoRec_LblStartThreshold"),
             .AccessibleRole = AccessibleRole.Slider,
             .AccessibleDescription = "",
-            .RightToLeft = RightToLeft.Yes  ' ✅ Abilita accessibilità
+            .RightToLeft = RightToLeft.Yes  ' Abilita accessibilità
         }
 
 
@@ -229,7 +229,7 @@ Public Class FormAutoRecording
         trkStopThreshold = New AccessibleTrackBar With {
             .Left = 180,
             .Top = 93,
-            .Width = SLIDER_ANNOUNCE_THROTTLE_MS,
+            .Width = 300,
             .Height = 45,
             .Minimum = -60,
             .Maximum = -10,
@@ -241,7 +241,7 @@ Public Class FormAutoRecording
             .AccessibleName = Localization.T("FormAutoRec_LblStopThreshold"),
             .AccessibleRole = AccessibleRole.Slider,
             .AccessibleDescription = "",
-            .RightToLeft = RightToLeft.Yes  ' ✅ Abilita accessibilità
+            .RightToLeft = RightToLeft.Yes  ' Abilita accessibilità
         }
 
 
@@ -343,7 +343,7 @@ Public Class FormAutoRecording
             .Height = 20,
             .Text = Localization.T("FormAutoRec_TestIdle"),
             .TextAlign = ContentAlignment.MiddleLeft,
-            .Tag = "FormAutoRec_TestIdle",  ' ✅ Lingua dinamica
+            .Tag = "FormAutoRec_TestIdle",  ' Lingua dinamica
             .TabStop = False
         }
 
@@ -455,7 +455,7 @@ Public Class FormAutoRecording
             .Value = 10,
             .Increment = 1,
             .AccessibleName = Localization.T("FormAutoRec_LblInactivityTimeout") & ", min",
-            .Enabled = False  ' ✅ Inizialmente disabilitato
+            .Enabled = False  ' Inizialmente disabilitato
         }
 
         lblInactivityTimeoutUnit = New Label With {
@@ -657,9 +657,7 @@ Public Class FormAutoRecording
     ''' Salva valori da controlli UI to config
     ''' </summary>
     Private Sub SaveUIToConfig()
-        Dim selectedIndex As Integer = cboMode.SelectedIndex
-
-        Select Case selectedIndex
+        Select Case cboMode.SelectedIndex
             Case 0
                 config.CurrentMode = AutoRecordingConfiguration.Mode.Disabled
 
@@ -756,7 +754,7 @@ Public Class FormAutoRecording
 
         ' Aggiorna anche AccessibleName per accessibilità
         If TypeOf trkStartThreshold Is AccessibleTrackBar Then
-            CType(trkStartThreshold, AccessibleTrackBar).CustomAccessibleName = Localization.T("FormAutoRec_LblStartThreshold") & " " & dbText
+            trkStartThreshold.CustomAccessibleName = Localization.T("FormAutoRec_LblStartThreshold") & " " & dbText
         End If
 
         ' ===== ANNUNCIO SINTESI VOCALE (CON THROTTLING) =====
@@ -781,7 +779,7 @@ Public Class FormAutoRecording
 
         ' Aggiorna anche AccessibleName per accessibilità
         If TypeOf trkStopThreshold Is AccessibleTrackBar Then
-            CType(trkStopThreshold, AccessibleTrackBar).CustomAccessibleName = Localization.T("FormAutoRec_LblStopThreshold") & " " & dbText
+            trkStopThreshold.CustomAccessibleName = Localization.T("FormAutoRec_LblStopThreshold") & " " & dbText
         End If
 
         ' ===== ANNUNCIO SINTESI VOCALE (CON THROTTLING) =====
@@ -972,8 +970,7 @@ Public Class FormAutoRecording
             Dim deviceProperty As PropertyInfo = selectedItem.GetType().GetProperty("Device")
             If deviceProperty Is Nothing Then Return Nothing
 
-            Dim micDevice As MMDevice = TryCast(deviceProperty.GetValue(selectedItem), MMDevice)
-            Return micDevice
+            Return TryCast(deviceProperty.GetValue(selectedItem), MMDevice)
 
         Catch ex As Exception
             ' The caller treats Nothing as no mic selected and shows the warning.
