@@ -201,14 +201,6 @@ Partial Class FormScheduler
             .Tag = "Scheduler_Lbl_Minutes"
         }
 
-        lblMinutes = New Label() With {
-            .Text = "minuti",
-            .Left = 420,
-            .Top = 70,
-            .AutoSize = True,
-            .Tag = "Scheduler_Lbl_Minutes"
-        }
-
         grpBasicData.Controls.AddRange(New Control() {lblName, txtName, lblStartDate, dtpStartDate,
                                                   lblStartTime, cboHour, cboMinute, cboSecond,
                                                   lblDuration, numDuration, lblMinutes})
