@@ -8,9 +8,10 @@ Imports System.Collections.Generic
 Imports System.Diagnostics
 Imports System.Threading
 Imports NAudio.CoreAudioApi
+Imports NAudio.Wave
 Imports NAudio.Wave.SampleProviders
 
-Namespace NAudio.Wave
+Namespace NAudio.CoreAudioApi
 
     Public Class WasapiCapture
         Implements IDisposable
@@ -101,6 +102,10 @@ Namespace NAudio.Wave
             _thread?.Join(2000)
         End Sub
     End Class
+
+End Namespace
+
+Namespace NAudio.Wave
 
     Public Class WasapiLoopbackCapture
         Inherits WasapiCapture
