@@ -223,7 +223,7 @@ Public Class GitHubUpdater
                                                                    progressBar.Value = e.ProgressPercentage
                                                                    Dim receivedMB = (e.BytesReceived / 1024 / 1024).ToString("F1")
                                                                    Dim totalMB = (e.TotalBytesToReceive / 1024 / 1024).ToString("F1")
-                                                                   progressLabel.Text = Localization.T("Update_DownloadProgress", CObj(e.ProgressPercentage), CObj(receivedMB), CObj(totalMB))
+                                                                   progressLabel.Text = Localization.T("Update_DownloadProgress", e.ProgressPercentage, receivedMB, totalMB)
                                                                    System.Windows.Forms.Application.DoEvents()
                                                                Catch
                                                                End Try
