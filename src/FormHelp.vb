@@ -247,8 +247,7 @@ Public Class FormHelp
             End If
 
             ' Formatta il testo migliorando la visualizzazione senza modificare il file
-            Dim displayContent As String = FormatContentForDisplay(topic.Content)
-            txtContent.Text = displayContent
+            txtContent.Text = FormatContentForDisplay(topic.Content)
         Catch ex As Exception
             txtContent.Text = Localization.T("Help_ErrorTopic", ex.Message)
 
