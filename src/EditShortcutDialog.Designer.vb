@@ -2,7 +2,7 @@ Partial Class EditShortcutDialog
     Inherits Form
 
     Private lblAction As Label
-    Private lblCurrentKey As Label
+    Private lblActionName As Label
     Private keyCaptureBox As KeyCaptureTextBox
     Private lblConflict As Label
     Private btnOK As Button
@@ -23,7 +23,7 @@ Partial Class EditShortcutDialog
             .Size = New Size(50, 20)
         }
 
-        lblCurrentKey = New Label With {
+        lblActionName = New Label With {
             .Location = New Point(70, 15),
             .Size = New Size(300, 20),
             .Font = New Font(Me.Font, FontStyle.Bold)
@@ -66,7 +66,7 @@ Partial Class EditShortcutDialog
             .Size = New Size(75, 23)
         }
 
-        Me.Controls.AddRange({lblAction, lblCurrentKey, lblNewKeys, keyCaptureBox,
+        Me.Controls.AddRange({lblAction, lblActionName, lblNewKeys, keyCaptureBox,
                             lblConflict, btnOK, btnCancel, btnClear})
 
         Me.AcceptButton = btnOK

@@ -12,7 +12,7 @@ Public Class EditShortcutDialog
     End Sub
 
     Private Sub SetupDialog()
-        lblCurrentKey.Text = shortcut.DisplayName
+        lblActionName.Text = shortcut.DisplayName
         keyCaptureBox.SetKeyCombination(shortcut.CurrentModifiers, shortcut.CurrentKey)
 
         ' A fixed shortcut is shown but locked: capture, OK and Clear are disabled, and the
