@@ -43,7 +43,7 @@ Public Class EditShortcutDialog
         If keyCaptureBox.HasValidCombination Then
             ' The clash check is repeated when confirming; the live warning alone never blocks
             ' saving.
-            Dim conflictAction As String = manager.IsKeyCombinationInUse(
+            Dim conflictAction As String = manager.FindActionUsingKeyCombination(
                 keyCaptureBox.CapturedModifiers, keyCaptureBox.CapturedKey, shortcut.ActionId)
 
             If Not String.IsNullOrEmpty(conflictAction) Then
@@ -77,7 +77,7 @@ Public Class EditShortcutDialog
             Return
         End If
 
-        Dim conflictAction As String = manager.IsKeyCombinationInUse(
+        Dim conflictAction As String = manager.FindActionUsingKeyCombination(
             keyCaptureBox.CapturedModifiers, keyCaptureBox.CapturedKey, shortcut.ActionId)
 
         If Not String.IsNullOrEmpty(conflictAction) Then

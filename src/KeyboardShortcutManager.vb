@@ -226,7 +226,7 @@ Public Class KeyboardShortcutManager
     End Function
 
     ' Check if key combination is already in use
-    Public Function IsKeyCombinationInUse(modifiers As Keys, key As Keys, excludeActionId As String) As String
+    Public Function FindActionUsingKeyCombination(modifiers As Keys, key As Keys, excludeActionId As String) As String
         For Each shortcut In shortcuts
             ' Excluding the edited action stops a shortcut from clashing with itself. The check
             ' covers every shortcut, customizable or not, and returns the first clashing ActionId,
